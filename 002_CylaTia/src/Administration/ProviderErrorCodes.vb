@@ -1,0 +1,7 @@
+Namespace Administration
+Public Enum ProviderErrorCodes As Integer
+    ' SetPassword
+    ' SetSystemOption
+    PasswordDoesNotSatisfyPolicy = &H8001
+End Enum
+End Namespace

@@ -1,0 +1,11 @@
+Namespace Configuration.Providers
+    ''' <summary>
+    ''' Provider for the Server table. All access goes through ProviderBase.
+    ''' </summary>
+    Public Class Server
+        Inherits ProviderBase
+        Public Sub New(ByVal Scope As AdapterBase.ColumnMatchingRules, Optional ByVal sHost As String = Nothing)
+            MyBase.New(Schemas.Tables.Server, Scope, , sHost)
+        End Sub
+    End Class
+End Namespace

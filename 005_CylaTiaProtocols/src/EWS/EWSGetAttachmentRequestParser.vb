@@ -1,0 +1,3 @@
+Namespace EWS
+
+End Namespace

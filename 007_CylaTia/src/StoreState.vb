@@ -1,0 +1,4 @@
+Public Enum StoreState
+    Closed = 0
+    Open = 1
+End Enum

@@ -1,0 +1,11 @@
+Imports System.DirectoryServices
+Imports CylaTia.Administration.AdministrationBase
+
+Public Class Whitelist
+    Inherits Administration.MailboxBlacklist
+
+    Sub New()
+
+    End Sub
+
+End Class
