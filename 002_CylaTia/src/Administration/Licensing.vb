@@ -3,6 +3,20 @@ Namespace Administration
 ''' CylaTia Product Licensing Information
 ''' </summary>
 
+''' <summary>
+''' Service ids that Licensing.GrantedLicense checks for mailbox features.
+''' </summary>
+Public Enum iLicensing
+    POP_Retrieval = Licensing.gcMME_SERVICE_POPC
+    ReportAsSpam = Licensing.gcMME_SERVICE_WEBMAIL_REPORTASSPAM
+    Scheduling = Licensing.gcMME_SERVICE_CALENDAR
+    SpamFiltering = Licensing.gcMME_SERVICE_WEBMAIL_SPAMRULES
+    Publishing = Licensing.gcMME_SERVICE_CALENDAR_PUBLISHING
+    Contacts = Licensing.gcMME_SERVICE_WEBMAIL_CONTACTS
+    FileStore = Licensing.gcMME_SERVICE_FILESTORE
+    SyncMLService = Licensing.gcMME_SERVICE_SYNCML
+End Enum
+
 Public Class Licensing
     'License Ids
     Public Const gcME_LICENSE_EVALUATION As Long = 0
@@ -71,6 +85,19 @@ Public Class Licensing
         Professional
         Enterprise
         Premium
+        Free
+        Hosted
+        EnterpriseWithMailStore
+        EnterpriseWithMicrosoftStore
+        EnterprisePlusWithMailStore
+    End Enum
+
+    ''' <summary>
+    ''' Feature ids for IsFeatureLicensed; the enterprise features go by the collaboration
+    ''' entitlement.
+    ''' </summary>
+    Public Enum Feature
+        Enterprise = FEATURE_COLLABORATION
     End Enum
 
     ''' <summary>

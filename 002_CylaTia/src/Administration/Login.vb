@@ -104,23 +104,23 @@ Namespace Administration
         oColumnRules = New Configuration.AdapterBase.ColumnMatchingRules()
 
         If (Not (String.IsNullOrEmpty(Me.Account))) Then
-            oColumnRules.AddRule(Providers.Login.LoginColumns.Account, Me.Account, False, True, False)
+            oColumnRules.AddRule(Configuration.Providers.Login.LoginColumns.Account, Me.Account, False, True, False)
         End If
 
         If (Not (String.IsNullOrEmpty(Me.UserName))) Then
-            oColumnRules.AddRule(Providers.Login.LoginColumns.LoginName, Configuration.Providers.Login.GetQualifiedUserName(Me.UserName), False, True, False)
+            oColumnRules.AddRule(Configuration.Providers.Login.LoginColumns.LoginName, Configuration.Providers.Login.GetQualifiedUserName(Me.UserName), False, True, False)
         End If
 
         If (Not (String.IsNullOrEmpty(Me.Password))) Then
-            oColumnRules.AddRule(Providers.Login.LoginColumns.LoginPassword, Me.Password, False, True, False)
+            oColumnRules.AddRule(Configuration.Providers.Login.LoginColumns.LoginPassword, Me.Password, False, True, False)
         End If
 
         If (Not (String.IsNullOrEmpty(Me.Rights))) Then
-            oColumnRules.AddRule(Providers.Login.LoginColumns.AccessRights, Me.Rights, False, True, False)
+            oColumnRules.AddRule(Configuration.Providers.Login.LoginColumns.AccessRights, Me.Rights, False, True, False)
         End If
 
         If (Me.Status <> -1) Then
-            oColumnRules.AddRule(Providers.Login.LoginColumns.Status, Me.Status, False, True)
+            oColumnRules.AddRule(Configuration.Providers.Login.LoginColumns.Status, Me.Status, False, True)
         End If
 
         If (oColumnRules.Count = 0) Then
@@ -139,13 +139,13 @@ Namespace Administration
 
         Try
             oColumns = New Configuration.AdapterBase.ColumnValues()
-            oColumns.AddValue(Providers.Login.LoginColumns.Account, Me.Account, False, True)
-            oColumns.AddValue(Providers.Login.LoginColumns.Status, Me.Status, False, True)
-            oColumns.AddValue(Providers.Login.LoginColumns.Description, Me.Description, False, True)
+            oColumns.AddValue(Configuration.Providers.Login.LoginColumns.Account, Me.Account, False, True)
+            oColumns.AddValue(Configuration.Providers.Login.LoginColumns.Status, Me.Status, False, True)
+            oColumns.AddValue(Configuration.Providers.Login.LoginColumns.Description, Me.Description, False, True)
 
-            oColumns.AddValue(Providers.Login.LoginColumns.LoginName, Me.UserName, False, True)
-            oColumns.AddValue(Providers.Login.LoginColumns.LoginPassword, Me.Password, False, True)
-            oColumns.AddValue(Providers.Login.LoginColumns.AccessRights, Me.Rights, False, True)
+            oColumns.AddValue(Configuration.Providers.Login.LoginColumns.LoginName, Me.UserName, False, True)
+            oColumns.AddValue(Configuration.Providers.Login.LoginColumns.LoginPassword, Me.Password, False, True)
+            oColumns.AddValue(Configuration.Providers.Login.LoginColumns.AccessRights, Me.Rights, False, True)
         Catch ex As Exception
             oColumns = Nothing
         End Try
@@ -160,12 +160,12 @@ Namespace Administration
         oLogin = ProviderObject
 
         Try
-            Me.Account = oLogin.GetPropertyAsString(Providers.Login.LoginColumns.Account, "")
-            Me.Description = oLogin.GetPropertyAsString(Providers.Login.LoginColumns.Description, "")
-            Me.Status = oLogin.GetPropertyAsString(Providers.Login.LoginColumns.Status, "")
-            Me.UserName = oLogin.GetPropertyAsString(Providers.Login.LoginColumns.LoginName, "")
-            Me.Password = oLogin.GetPropertyAsString(Providers.Login.LoginColumns.LoginPassword, "")
-            Me.Rights = oLogin.GetPropertyAsString(Providers.Login.LoginColumns.AccessRights, "")
+            Me.Account = oLogin.GetPropertyAsString(Configuration.Providers.Login.LoginColumns.Account, "")
+            Me.Description = oLogin.GetPropertyAsString(Configuration.Providers.Login.LoginColumns.Description, "")
+            Me.Status = oLogin.GetPropertyAsString(Configuration.Providers.Login.LoginColumns.Status, "")
+            Me.UserName = oLogin.GetPropertyAsString(Configuration.Providers.Login.LoginColumns.LoginName, "")
+            Me.Password = oLogin.GetPropertyAsString(Configuration.Providers.Login.LoginColumns.LoginPassword, "")
+            Me.Rights = oLogin.GetPropertyAsString(Configuration.Providers.Login.LoginColumns.AccessRights, "")
         Catch ex As Exception
             bReturn = False
         End Try
@@ -1134,27 +1134,27 @@ Namespace Administration
             oColumns = New Configuration.AdapterBase.ColumnValues()
 
             If (Not String.IsNullOrEmpty(NewAccount)) Then
-                oColumns.AddValue(Providers.Login.LoginColumns.Account, NewAccount, False, True)
+                oColumns.AddValue(Configuration.Providers.Login.LoginColumns.Account, NewAccount, False, True)
             End If
 
             If (Not String.IsNullOrEmpty(NewUserName)) Then
-                oColumns.AddValue(Providers.Login.LoginColumns.LoginName, NewUserName, False, True)
+                oColumns.AddValue(Configuration.Providers.Login.LoginColumns.LoginName, NewUserName, False, True)
             End If
 
             If (Not String.IsNullOrEmpty(NewPassword)) Then
-                oColumns.AddValue(Providers.Login.LoginColumns.LoginPassword, NewPassword, False, True)
+                oColumns.AddValue(Configuration.Providers.Login.LoginColumns.LoginPassword, NewPassword, False, True)
             End If
 
             If (NewStatus <> -1) Then
-                oColumns.AddValue(Providers.Login.LoginColumns.Status, NewStatus, False, True)
+                oColumns.AddValue(Configuration.Providers.Login.LoginColumns.Status, NewStatus, False, True)
             End If
 
             If (Not String.IsNullOrEmpty(NewDescription)) Then
-                oColumns.AddValue(Providers.Login.LoginColumns.Description, NewDescription, False, True)
+                oColumns.AddValue(Configuration.Providers.Login.LoginColumns.Description, NewDescription, False, True)
             End If
 
             If (Not String.IsNullOrEmpty(NewRights)) Then
-                oColumns.AddValue(Providers.Login.LoginColumns.AccessRights, NewRights, False, True)
+                oColumns.AddValue(Configuration.Providers.Login.LoginColumns.AccessRights, NewRights, False, True)
             End If
 
             If (ProviderObject.Edit(Me.GetMatchingRules(), oColumns, True)) Then

@@ -55,7 +55,7 @@ Public Class MailboxBlacklist
                 End If
                 sPath = sPath + "\" + ListName
             End If
-            Directory.CreateDirectory(sPath)
+            IO.Directory.CreateDirectory(sPath)
         Catch ex As Exception
             sPath = String.Empty
         End Try
@@ -90,7 +90,7 @@ Public Class MailboxBlacklist
                 sPath = sPath + "\Senders"
             End If
             sPath = sPath + "\Blacklist"
-            Directory.CreateDirectory(sPath)
+            IO.Directory.CreateDirectory(sPath)
         Catch ex As Exception
             sPath = String.Empty
         End Try

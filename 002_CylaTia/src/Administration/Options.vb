@@ -7,6 +7,14 @@ Namespace Administration
 	''' Summary of Options.
 	''' </summary>
     Public Class Options
+
+        ''' <summary>
+        ''' Option scopes below the global one: a plan is a postoffice.
+        ''' </summary>
+        Public Enum Scope
+            PLAN = Configuration.Schemas.OptionsScope.Postoffice
+            MAILBOX = Configuration.Schemas.OptionsScope.Mailbox
+        End Enum
         ''' <summary>
         ''' Only WebMail, WebAdmin and Mobile keep their options in an "\Options" subkey, matched
         ''' without regard to case. Every other name maps straight to its service key. Example:
@@ -31,7 +39,7 @@ Namespace Administration
         Public Shared Function GetSystemOptionStatus(ByVal OptionName As String, ByVal Account As String, ByVal User As String, Optional ByVal ApplicationName As String = "WebMail") As Integer
             Dim lValue As Integer
 
-            lValue = GetRegistryLong(GetRegistrySettingsContainer(ApplicationName), OptionName, 0, RegistryHive.HKEY_LOCAL_MACHINE)
+            lValue = modRegistry.GetRegistryLong(GetRegistrySettingsContainer(ApplicationName), OptionName, 0, modRegistry.HKEY_LOCAL_MACHINE)
 
             'No value found, default to disabled
             GetSystemOptionStatus = lValue
@@ -110,7 +118,7 @@ Namespace Administration
         End Function
 
         Public Shared Function EntLicensed() As Boolean
-            Return Licensing.Licensing.IsFeatureLicensed(Licensing.Licensing.Feature.Enterprise)
+            Return Licensing.IsFeatureLicensed(Licensing.Feature.Enterprise)
         End Function
 
         ''' <summary>
@@ -192,7 +200,7 @@ Namespace Administration
             End If
             ' A global value of 0 or 1 is returned as is. Only 2 hands control to the plan.
             ' lGlobalDefault applies when the value is missing.
-            lGlobalValue = GetRegistryLong(sContainer, OptionName, lGlobalDefault, RegistryHive.HKEY_LOCAL_MACHINE)
+            lGlobalValue = modRegistry.GetRegistryLong(sContainer, OptionName, lGlobalDefault, modRegistry.HKEY_LOCAL_MACHINE)
 
             If lGlobalValue = 2 Then
                 Dim ScopeMode As String = "1"

@@ -218,7 +218,7 @@ Public Class SMTPAccess
     Public Function SetHost() As Integer
         ' Outside native mode the host reaches the provider through its constructor in
         ' ProviderInit, so nothing is sent here.
-        If (ProviderPlatform.GetValue() <> Configuration.Providers.ProviderBase.ProviderMode.Native) Then
+        If (ProviderPlatform.GetValue() <> Configuration.ProviderBase.ProviderMode.Native) Then
             Return CylaTia.Administration.Providers.ProviderAdapterBase.Result_Success
         Else
             Return SetCurrentHost(Me.Host)
@@ -241,7 +241,7 @@ Public Class SMTPAccess
         ' Each operation checks ProviderPlatform. Native mode passes the structure to MEAISM.DLL
         ' and returns its code unchanged; any other mode goes through the provider object and
         ' returns only Result_Success or Result_Failure.
-        If (ProviderPlatform.GetValue() <> Configuration.Providers.ProviderBase.ProviderMode.Native) Then
+        If (ProviderPlatform.GetValue() <> Configuration.ProviderBase.ProviderMode.Native) Then
             Me.ProviderInit()
             If (Me.ProviderObject.Add(Me.GetColumnValues(), True)) Then
                 Return Result_Success
@@ -273,7 +273,7 @@ Public Class SMTPAccess
     ''' <returns>0 - error, 1 - success, 2 - success in Exchange directory</returns>
     Public Function GetAccess() As Integer
         'Get the Access with mType, mMode
-        If (ProviderPlatform.GetValue() <> Configuration.Providers.ProviderBase.ProviderMode.Native) Then
+        If (ProviderPlatform.GetValue() <> Configuration.ProviderBase.ProviderMode.Native) Then
             Me.ProviderInit()
             If (Me.ProviderObject.GetFirst(Me.GetMatchingRules)) Then
                 Me.GetProperties()
@@ -309,7 +309,7 @@ Public Class SMTPAccess
     Public Function EditAccess(ByVal NewMode As Long, ByVal NewAddressMask As String, ByVal NewStatus As Long, _
                                 ByVal NewAccount As String, ByVal NewRight As String) As Integer
         ' Rename an access
-        If (ProviderPlatform.GetValue() <> Configuration.Providers.ProviderBase.ProviderMode.Native) Then
+        If (ProviderPlatform.GetValue() <> Configuration.ProviderBase.ProviderMode.Native) Then
             Me.ProviderInit()
 
             Dim colValues As New CylaTia.Configuration.AdapterBase.ColumnValues
@@ -377,7 +377,7 @@ Public Class SMTPAccess
     ''' <returns>0 - error, 1 - success, 2 - success in Exchange directory</returns>
     Public Function RemoveAccess() As Integer
         ' Removes a specified address
-        If (ProviderPlatform.GetValue() <> Configuration.Providers.ProviderBase.ProviderMode.Native) Then
+        If (ProviderPlatform.GetValue() <> Configuration.ProviderBase.ProviderMode.Native) Then
             Me.ProviderInit()
 
             ' Only the properties that are set select the entries to delete, through
@@ -410,7 +410,7 @@ Public Class SMTPAccess
     ''' <returns>0 - error, 1 - success, 2 - success in Exchange directory</returns>
     Public Function FindFirstAccess() As Integer
         ' Finds the first address associated with the present settings
-        If (ProviderPlatform.GetValue() <> Configuration.Providers.ProviderBase.ProviderMode.Native) Then
+        If (ProviderPlatform.GetValue() <> Configuration.ProviderBase.ProviderMode.Native) Then
             Me.ProviderInit()
             ' The provider search stays open so FindNextAccess can continue it, and GetAccessList
             ' ends it with FindClose.
@@ -445,7 +445,7 @@ Public Class SMTPAccess
     ''' <returns>0 - error, 1 - success, 2 - success in Exchange directory</returns>
     Public Function FindNextAccess() As Integer
         ' Finds the next address associated with the present settings
-        If (ProviderPlatform.GetValue() <> Configuration.Providers.ProviderBase.ProviderMode.Native) Then
+        If (ProviderPlatform.GetValue() <> Configuration.ProviderBase.ProviderMode.Native) Then
             Me.ProviderInit()
             ' In provider mode the next record comes from the open search, and the current
             ' properties are not used as criteria.

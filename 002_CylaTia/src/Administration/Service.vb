@@ -125,7 +125,7 @@ Namespace Administration
 
         Private Function GetMatchingRules() As Configuration.AdapterBase.ColumnMatchingRules
             Dim Rules As New Configuration.AdapterBase.ColumnMatchingRules
-            If Not String.IsNullOrEmpty(ShortName) Then Rules.AddRule(Services.Columns.ShortName, ShortName, False, True, False)
+            If Not String.IsNullOrEmpty(ShortName) Then Rules.AddRule(Configuration.Providers.Services.Columns.ShortName, ShortName, False, True, False)
             ' With no ShortName the caller gets Nothing, not an empty rule set.
             If Rules.Count = 0 Then Rules = Nothing
             Return Rules
@@ -133,9 +133,9 @@ Namespace Administration
         Private Function GetColumnValues() As Configuration.AdapterBase.ColumnValues
             Try
                 Dim Values As New Configuration.AdapterBase.ColumnValues
-                Values.AddValue(Services.Columns.ShortName, ShortName, False, True)
-                Values.AddValue(Services.Columns.DisplayName, DisplayName, False, True)
-                Values.AddValue(Services.Columns.Status, Status, False, True)
+                Values.AddValue(Configuration.Providers.Services.Columns.ShortName, ShortName, False, True)
+                Values.AddValue(Configuration.Providers.Services.Columns.DisplayName, DisplayName, False, True)
+                Values.AddValue(Configuration.Providers.Services.Columns.Status, Status, False, True)
                 Return Values
             Catch ex As Exception
                 Return Nothing
@@ -148,9 +148,9 @@ Namespace Administration
         Private Function GetProperties() As Boolean
             GetProperties = True
             Try
-                ShortName = ProviderObject.GetPropertyAsString(Services.Columns.ShortName, "")
-                DisplayName = ProviderObject.GetPropertyAsString(Services.Columns.DisplayName, "")
-                Status = ProviderObject.GetPropertyAsString(Services.Columns.Status, "")
+                ShortName = ProviderObject.GetPropertyAsString(Configuration.Providers.Services.Columns.ShortName, "")
+                DisplayName = ProviderObject.GetPropertyAsString(Configuration.Providers.Services.Columns.DisplayName, "")
+                Status = ProviderObject.GetPropertyAsString(Configuration.Providers.Services.Columns.Status, "")
             Catch ex As Exception
                 Return False
             End Try
@@ -167,13 +167,13 @@ Namespace Administration
         ''' Matches the service by sServiceName and writes only the Status column. Any exception
         ''' returns False.
         ''' </summary>
-        Private Function SetState(ByVal sServiceName As String, ByVal NewState As Services.ServiceStates) As Boolean
+        Private Function SetState(ByVal sServiceName As String, ByVal NewState As Configuration.Providers.Services.ServiceStates) As Boolean
             Try
                 Dim Rules As New Configuration.AdapterBase.ColumnMatchingRules
-                Dim Rule As New Configuration.AdapterBase.ColumnMatchingRule(Services.Columns.ShortName, sServiceName, False, False)
+                Dim Rule As New Configuration.AdapterBase.ColumnMatchingRule(Configuration.Providers.Services.Columns.ShortName, sServiceName, False, False)
 
                 Dim Values As New Configuration.AdapterBase.ColumnValues
-                Dim Value As New Configuration.AdapterBase.ColumnValue(Services.Columns.Status, NewState)
+                Dim Value As New Configuration.AdapterBase.ColumnValue(Configuration.Providers.Services.Columns.Status, NewState)
                 Values.Add(Value)
 
                 Rules.Add(Rule)
@@ -198,7 +198,7 @@ Namespace Administration
             ' ProviderInit must run first, since ProviderObject is created only there.
             If UseManagedProviders() Then
                 ProviderInit()
-                If SetState(ShortName, Services.ServiceStates.Running) Then StartService = 1
+                If SetState(ShortName, Configuration.Providers.Services.ServiceStates.Running) Then StartService = 1
                 If StartService = 1 Then Status = 4
             Else
                 StartService = StartService_UnManaged()
@@ -222,7 +222,7 @@ Namespace Administration
             StopService = 0
             If UseManagedProviders() Then
                 ProviderInit()
-                If SetState(ShortName, Services.ServiceStates.Stopped) Then StopService = 1
+                If SetState(ShortName, Configuration.Providers.Services.ServiceStates.Stopped) Then StopService = 1
                 If StopService = 1 Then Status = 0
             Else
                 StopService = StopService_UnManaged()

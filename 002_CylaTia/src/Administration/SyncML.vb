@@ -219,7 +219,7 @@ Public Class SyncML
         End If
 
         Try
-            For Each sFile In Directory.GetFiles(sRoot, "*.xml")
+            For Each sFile In IO.Directory.GetFiles(sRoot, "*.xml")
                 sFilename = Path.GetFileName(sFile)
 
                 If InStr(sFilename, InternalDeviceID & "-", CompareMethod.Binary) Then
@@ -265,7 +265,7 @@ Public Class SyncML
         Try
             ' Errors here, such as a missing Devices folder, are swallowed so the later steps
             ' still run.
-            For Each File In Directory.GetFiles(lc_Path, "*.xml")
+            For Each File In IO.Directory.GetFiles(lc_Path, "*.xml")
                 sFilename = Path.GetFileName(File)
 
                 If sFilename = sInternalDeviceID & "-DevData.xml" Then
@@ -371,7 +371,7 @@ Public Class SyncML
 
 
         Try
-            For Each sFile In Directory.GetFiles(sRoot, "*.xml")
+            For Each sFile In IO.Directory.GetFiles(sRoot, "*.xml")
 
                 Row = DataView.Table.NewRow
 

@@ -33,6 +33,13 @@ Public Class SystemOption
 #End Region
 
 
+    ''' <summary>
+    ''' Scopes of the options kept for a login (a mailbox).
+    ''' </summary>
+    Public Enum SystemOptionRegistryScope
+        Login = Configuration.Schemas.OptionsScope.Mailbox
+    End Enum
+
 #Region " Class Variables "
 
     Private bUseCache As Boolean = False
@@ -143,7 +150,7 @@ Public Class SystemOption
                 Dim mappings As New CylaTia.Configuration.AdapterBase.ColumnMatchingRules()
                 mappings.AddRule(Configuration.Schemas.OptionsColumns.Scope, Scope, False, True)
                 mappings.AddRule(Configuration.Schemas.OptionsColumns.Query, Query, False, True, False)
-                mappings.AddRule(Configuration.Schemas.OptionsColumns.ValueName, ValueName, False, True, False)
+                mappings.AddRule(Configuration.Schemas.OptionsColumns.OptionName, ValueName, False, True, False)
 
                 ' Without the cache, a new provider is opened and disposed on each call. Using
                 ' closes it on the not-found path too.
@@ -151,7 +158,7 @@ Public Class SystemOption
 
                     Using x As New Configuration.Providers.Options(mappings, Host, Configuration.AdapterBase.AdapterAccess.ReadWrite, bUseCache)
                         If x.GetFirst(mappings) Then
-                            Me.Value = x.GetPropertyAsString(Configuration.Schemas.OptionsColumns.ValueData, "")
+                            Me.Value = x.GetPropertyAsString(Configuration.Schemas.OptionsColumns.OptionValue, "")
                             x.QueryConnectionClose()
                             Return 1
                         Else
@@ -174,7 +181,7 @@ Public Class SystemOption
                     End If
 
                     If ProviderObject.GetFirst(mappings) Then
-                        Me.Value = ProviderObject.GetPropertyAsString(Configuration.Schemas.OptionsColumns.ValueData, "")
+                        Me.Value = ProviderObject.GetPropertyAsString(Configuration.Schemas.OptionsColumns.OptionValue, "")
                         GetOption = 1
                     Else
                         Me.Value = String.Empty
@@ -224,13 +231,13 @@ Public Class SystemOption
             Dim values As New CylaTia.Configuration.AdapterBase.ColumnValues()
             values.AddValue(CylaTia.Configuration.Schemas.OptionsColumns.Scope, Scope, False, True)
             values.AddValue(CylaTia.Configuration.Schemas.OptionsColumns.Query, Query, False, True)
-            values.AddValue(CylaTia.Configuration.Schemas.OptionsColumns.ValueName, ValueName, False, True)
-            values.AddValue(CylaTia.Configuration.Schemas.OptionsColumns.ValueData, Value, False, True)
+            values.AddValue(CylaTia.Configuration.Schemas.OptionsColumns.OptionName, ValueName, False, True)
+            values.AddValue(CylaTia.Configuration.Schemas.OptionsColumns.OptionValue, Value, False, True)
 
 
             Try
 
-                regCollection.AddRule(Configuration.Schemas.OptionsColumns.ValueName, ValueName, False, True, False)
+                regCollection.AddRule(Configuration.Schemas.OptionsColumns.OptionName, ValueName, False, True, False)
                 x.Delete(regCollection, False, False)
 
             Catch ex As Exception
@@ -332,10 +339,10 @@ Public Class SystemOption
         If (ProviderPlatform.GetValue() <> 0) Then
 
             Dim regCollection As New CylaTia.Configuration.AdapterBase.ColumnMatchingRules()
-            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.SettingID, 0, False, True)
-            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.ParentKey, ParentKey, False, True, False)
-            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.RegistryKey, RegistryKey, False, True, False)
-            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.RegistryType, CylaTia.Configuration.Schemas.SettingsTypes.NumericValue, False, True)
+            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.Scope, 0, False, True)
+            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.Path, ParentKey, False, True, False)
+            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.Name, RegistryKey, False, True, False)
+            regCollection.AddRule(CylaTia.Configuration.Schemas.SettingsColumns.Type, CylaTia.Configuration.Schemas.SettingsTypes.NumericValue, False, True)
 
             Dim regSettings As New Configuration.Providers.Settings(regCollection, HostName)
             If regSettings.GetFirst(regCollection) Then

@@ -250,7 +250,7 @@ L0:
 
             ' Any prefix that is not an existing directory ends the walk with "". That includes a
             ' last component that names a file rather than a folder.
-            If Not Directory.Exists(sCurrentDir) Then
+            If Not IO.Directory.Exists(sCurrentDir) Then
                 GetLongFilename = ""
                 Exit Function
             End If

@@ -98,7 +98,7 @@ Public Module modLibrary
             Return (False)
         End If
 
-        If (Directory.Exists(Path)) Then
+        If (IO.Directory.Exists(Path)) Then
             Return (True)
         End If
 
@@ -229,8 +229,8 @@ Public Module modLibrary
     End Function
 
     Public Sub DeleteFiles(DirectoryPath As String, FilePattern As String, Optional SearchOption As SearchOption = IO.SearchOption.TopDirectoryOnly)
-        Dim files As String() = Directory.GetFiles(DirectoryPath, FilePattern, SearchOption)
-        ' Matches come from Directory.GetFiles and are deleted one by one. The first failed delete
+        Dim files As String() = IO.Directory.GetFiles(DirectoryPath, FilePattern, SearchOption)
+        ' Matches come from IO.Directory.GetFiles and are deleted one by one. The first failed delete
         ' throws and leaves the remaining files in place.
         For Each sFile As String In files
             File.Delete(Path.Combine(DirectoryPath, sFile))
@@ -436,7 +436,7 @@ Public Module modLibrary
 
             ' Only the top folder is listed. A failure on one file skips that file, and a failure
             ' listing the folder returns an empty table that still has all its columns.
-            For Each sFile In Directory.GetFiles(sDirectory)
+            For Each sFile In IO.Directory.GetFiles(sDirectory)
                 Try
                     Dim fi As System.IO.FileInfo
                     fi = New FileInfo(sFile)
@@ -446,7 +446,7 @@ Public Module modLibrary
 
                     If (SearchMaskSpecified) Then
                         ' The mask uses VB Like patterns such as "*.log", not the wildcard syntax
-                        ' of Directory.GetFiles.
+                        ' of IO.Directory.GetFiles.
                         bMatches = fi.Name Like SearchMask
                     End If
 

@@ -129,15 +129,17 @@ ByRef lpData As Integer, ByRef lpcbData As Integer) As Integer
             End If
         End If
 
-        lRegResult = RegOpenKeyEx(hKey, sKeyName, 0, KEY_ALL_ACCESS, lphKey)
-        ' The parameter is reused to hold the opened handle, which is then deleted from and
-        ' closed.
-        hKey = lphKey
+        ' Deleted through the managed registry; a missing key or value gives ERROR_BADKEY.
+        Dim oKey As RegistryKey = OpenRegistryKey(hKey, sKeyName, True)
 
-        lResult = lRegResult
-
-        lResult = RegDeleteValue(hKey, szValueName)
-        RegCloseKey(hKey)
+        lResult = ERROR_BADKEY
+        If oKey IsNot Nothing Then
+            If oKey.GetValue(szValueName) IsNot Nothing Then
+                oKey.DeleteValue(szValueName)
+                lResult = ERROR_SUCCESS
+            End If
+            oKey.Close()
+        End If
         Return lResult
 
     End Function
@@ -175,43 +177,39 @@ Optional ByVal ldefault As Long = 0, Optional ByVal hKey As Integer = HKEY_LOCAL
             End If
         End If
 
-        lResult = RegOpenKeyEx(hKey, sKeyName, 0, KEY_READ, lphKey)
-        hKey = lphKey
+        ' Read through the managed registry; a missing value or one that is not a DWORD gives
+        ' the default.
+        Dim oValue As Object = Registry.GetValue(GetKeyRootAsString(hKey) & "\" & sKeyName, szValueName, Nothing)
 
-        lngLastErrorCode = lResult
-        ' The first query passes no buffer, so it only learns the type and size before the real
-        ' read.
-        lngReturnCode = RegQueryValueExNULL(hKey, szValueName, 0, lngValType, 0, lngValSize)
+        If TypeOf oValue Is Integer Then
+            GetRegistryLong = CInt(oValue)
+        Else
+            'return the default value if the value was not an long
+            GetRegistryLong = System.Convert.ToInt32(ldefault)
+        End If
+    End Function
 
-        strValue = New String(Chr(0), lngValSize)
+    ''' <summary>
+    ''' Opens a key below a root handle constant through the managed registry, with the HKLM
+    ''' redirection rule of DeleteRegistryValue. Returns Nothing when the key does not exist.
+    ''' </summary>
+    Public Function OpenRegistryKey(ByVal hKey As Integer, ByVal sKeyName As String, ByVal bWritable As Boolean) As RegistryKey
+        If hKey = HKEY_LOCAL_MACHINE AndAlso IntPtr.Size > 4 Then
+            If InStr(1, sKeyName, "Wow6432Node", CompareMethod.Text) <= 0 Then
+                sKeyName = Replace(sKeyName, "CylaTia\CylaTia", "Wow6432Node\CylaTia\CylaTia", 1, 1, CompareMethod.Text)
+            End If
+        End If
 
-        Select Case lngValType
-            Case REG_DWORD 'Long
-                ' lngValSize from the first query tells the API how many bytes it may write into
-                ' lngValue.
-                lngReturnCode = RegQueryValueExLong(hKey, szValueName, 0, _
-                                lngValType, lngValue, lngValSize)
-
-                'check the return code from the registry
-
-                If lngReturnCode <> ERROR_NONE Then
-                    GetRegistryLong = System.Convert.ToInt32(ldefault)
-                Else
-
-                    'assuming that we get a long if nothing went wrong
-                    'cast the returned value to long
-
-                    GetRegistryLong = CLng(lngValue)
-                End If
-
+        Select Case hKey
+            Case HKEY_CURRENT_USER
+                Return Registry.CurrentUser.OpenSubKey(sKeyName, bWritable)
+            Case HKEY_LOCAL_MACHINE
+                Return Registry.LocalMachine.OpenSubKey(sKeyName, bWritable)
+            Case HKEY_USERS
+                Return Registry.Users.OpenSubKey(sKeyName, bWritable)
             Case Else
-
-                'return the default value if the value was not an long
-                GetRegistryLong = System.Convert.ToInt32(ldefault)
-
+                Return Registry.ClassesRoot.OpenSubKey(sKeyName, bWritable)
         End Select
-        ' Reached on every path, because errors do not stop the procedure.
-        RegCloseKey(hKey)
     End Function
 
     ''' <summary>

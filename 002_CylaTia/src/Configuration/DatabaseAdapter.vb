@@ -405,7 +405,7 @@ Private Function AppendWhereCondition(ByVal Command As OdbcCommand, Optional ByV
 
                     Param.ParameterName = "@" & Column.ColumnName
                     Select Case Column.DataType
-                        Case AdapterColumnData.ColumnDataType.String
+                        Case ColumnDataType.String
                             If (Rule.IsWildcardPattern) Then
                                 ' Wildcard patterns use "*" and become SQL LIKE patterns, e.g.
                                 ' "jo*" binds as "jo%".
@@ -414,7 +414,7 @@ Private Function AppendWhereCondition(ByVal Command As OdbcCommand, Optional ByV
                                 Param.Value = Rule.Value
                             End If
                             Param.DbType = DbType.String
-                        Case AdapterColumnData.ColumnDataType.Integer
+                        Case ColumnDataType.Integer
                             ' The parse writes into Param.Value through VB's ByRef copy-back. Text
                             ' that is not an integer binds as 0, e.g. "abc" matches rows whose
                             ' column is 0.
@@ -476,10 +476,10 @@ Private Function PrepareUpdateCommand(ByVal Command As OdbcCommand, ByVal Values
                     Param.ParameterName = "@" & Column.ColumnName
 
                     Select Case Column.DataType
-                        Case AdapterColumnData.ColumnDataType.String
+                        Case ColumnDataType.String
                             Param.Value = Val.Value
                             Param.DbType = DbType.String
-                        Case AdapterColumnData.ColumnDataType.Integer
+                        Case ColumnDataType.Integer
                             If (Int32.TryParse(Val.Value, Param.Value) = False) Then
                                 Param.Value = 0
                             End If
@@ -533,10 +533,10 @@ Private Function PrepareInsertCommand(ByVal Command As OdbcCommand, ByVal Values
                     Param.ParameterName = "@" & Column.ColumnName
 
                     Select Case Column.DataType
-                        Case AdapterColumnData.ColumnDataType.String
+                        Case ColumnDataType.String
                             Param.Value = Val.Value
                             Param.DbType = DbType.String
-                        Case AdapterColumnData.ColumnDataType.Integer
+                        Case ColumnDataType.Integer
                             If (Int32.TryParse(Val.Value, Param.Value) = False) Then
                                 Param.Value = 0
                             End If

@@ -187,6 +187,10 @@ Public Class INIFileAdapter
         FindFirst = FindNext(Criteria)
     End Function
 
+    Public Overrides Function GetFirst(Optional ByVal Criteria As AdapterBase.ColumnMatchingRules = Nothing) As Boolean
+        Return FindFirst(Criteria)
+    End Function
+
     Public Overrides Function FindNext(Optional ByVal Criteria As AdapterBase.ColumnMatchingRules = Nothing) As Boolean
         ' The enumerator is a structure held in a field, so each call moves on from where the
         ' previous one stopped.
@@ -340,7 +344,7 @@ Public Class INIFileAdapter
                         Try
                             ' A failure to create the folder is ignored here and shows up when the
                             ' file is saved.
-                            Directory.CreateDirectory(FolderPath)
+                            IO.Directory.CreateDirectory(FolderPath)
                         Catch ex As Exception
 
                         End Try
@@ -355,7 +359,7 @@ Public Class INIFileAdapter
                             FolderPath = FolderPath & "\error"
                         End If
                         Try
-                            Directory.CreateDirectory(FolderPath)
+                            IO.Directory.CreateDirectory(FolderPath)
                         Catch ex As Exception
 
                         End Try
@@ -382,7 +386,7 @@ Public Class INIFileAdapter
 
                             FolderPath = FolderPath & "\postoffices"
                             Try
-                                Directory.CreateDirectory(FolderPath)
+                                IO.Directory.CreateDirectory(FolderPath)
                             Catch ex As Exception
 
                             End Try
@@ -391,7 +395,7 @@ Public Class INIFileAdapter
                             End If
                             FolderPath = FolderPath & "\" & Tokens(0)
                             Try
-                                Directory.CreateDirectory(FolderPath)
+                                IO.Directory.CreateDirectory(FolderPath)
                             Catch ex As Exception
 
                             End Try
@@ -404,7 +408,7 @@ Public Class INIFileAdapter
                                 End If
                                 FolderPath = FolderPath & "\mailboxes"
                                 Try
-                                    Directory.CreateDirectory(FolderPath)
+                                    IO.Directory.CreateDirectory(FolderPath)
                                 Catch ex As Exception
 
                                 End Try

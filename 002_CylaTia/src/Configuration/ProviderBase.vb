@@ -275,7 +275,7 @@ Public MustInherit Class ProviderBase
                 If ColValue Is Nothing Then
                     If Not CurrentAdapter Is Nothing Then
                         If Not CurrentAdapter.Schema Is Nothing Then
-                            Dim oColItem As AdapterBase.ColumnItem
+                            Dim oColItem As AdapterBase.AdapterColumnData
                             oColItem = CurrentAdapter.Schema.Columns(ColumnIndex)
 
                             ' When a column with a TabProviderIndex of -6 is absent from the row
@@ -937,6 +937,13 @@ Public MustInherit Class ProviderBase
         AUDIT_EVENT_CREATE_MAILBOX = 111
         AUDIT_EVENT_DELETE_MAILBOX = 112
         AUDIT_EVENT_EDIT_MAILBOX = 113
+    End Enum
+
+    ''' <summary>
+    ''' The native value of the Providers "Platform" setting.
+    ''' </summary>
+    Public Enum ProviderMode
+        Native = CylaTia.Administration.Providers.PlatformCodes.Native
     End Enum
 
     Public Enum AuditSeverity

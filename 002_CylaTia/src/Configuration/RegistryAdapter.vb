@@ -15,6 +15,7 @@ Public Class RegistryAdapter
     iCurIdx As Integer = 0
 
     Private CurrentValues As ColumnValues = Nothing
+    Private oKey As RegistryKey = Nothing
     Public Path As String = ""
     Private RegistryQueryType As Schemas.SettingsTypes = Schemas.SettingsTypes.Undefined
 
@@ -170,14 +171,7 @@ Public Class RegistryAdapter
         Dim bRet As Boolean = False
         Dim QueryType As Schemas.SettingsTypes = RegistryQueryType
         Try
-            Dim lngCount As Integer = 2000, lngLen As Integer
-            Dim ft As FILETIME
-            ' Name buffer for the enumeration calls, 2000 null characters long, with lngCount
-            ' holding its size.
-            Dim null As String = New String(Chr(0), lngCount)
-            Dim classbuf As String = String.Empty
-            Dim lngClassLen As Integer = 0, _
-                lngDataLen As Integer = 0, _
+            Dim lngDataLen As Integer = 0, _
                 lngRet As Integer = 0
             Dim sb As StringBuilder = Nothing
             Dim sName = String.Empty
@@ -185,15 +179,14 @@ Public Class RegistryAdapter
             Select Case QueryType
                 Case Schemas.SettingsTypes.Container        'Must be key 
                     'This method allows us to scan the registry under the path(s) specified.
-                    lngRet = RegEnumKeyEx(lngKeyHandle, iCurIdx, null, lngCount, 0, _
-                                        classbuf, lngClassLen, ft)
+                    Dim sKeyNames() As String = oKey.GetSubKeyNames()
 
-                    If lngRet = ERROR_SUCCESS Or lngRet = ERROR_MORE_DATA Then
-                        ' RegEnumKeyEx overwrites lngCount with the name length, excluding the
-                        ' terminator, so Left$ trims the 2000-character buffer to the name.
-                        sName = Left$(null, lngCount)
+                    If iCurIdx < sKeyNames.Length Then
+                        lngRet = ERROR_SUCCESS
+                        sName = sKeyNames(iCurIdx)
                         bRet = True
                     Else
+                        lngRet = ERROR_BADKEY
                         bRet = False
                     End If
 
@@ -204,29 +197,17 @@ Public Class RegistryAdapter
                     'Eg. the fact that there may be a security or system restore issue will have the effect of limiting the number of keys returned
                     'by the query
                     sName = Criteria.GetRuleValueById(3)
-                    lngRet = RegQueryValueExNULL(lngKeyHandle, sName, 0, _
-                                                        lngDataLen, 0, lngLen)
+                    Dim oData As Object = oKey.GetValue(sName)
 
-                    ' lngDataLen sits in the lpType position of RegQueryValueEx, so it holds the
-                    ' registry value type, not a length. lngLen receives the data size in bytes.
-                    Select Case lngDataLen
-                        Case REG_DWORD
-                            Dim lngData As Integer = 0
-                            lngRet = RegQueryValueExLong(lngKeyHandle, sName, 0, _
-                                                         lngDataLen, lngData, lngLen)
-                            sb = New StringBuilder(lngData.ToString)
-                        Case Else
-                            'Repeat, we must always assume the data is of an indeterminate length
-                            Dim sData As String = New String(vbNullChar, lngLen)
-                            lngRet = RegQueryValueExString(lngKeyHandle, sName, 0, _
-                                                                      lngDataLen, sData, lngLen)
-
-                            If InStr(sData, vbNullChar) > 0 Then
-                                sData = Left(sData, InStr(sData, vbNullChar) - 1)
-                            End If
-
-                            sb = New StringBuilder(sData)
-                    End Select
+                    ' lngDataLen holds the registry value type: a DWORD is read as a number, any
+                    ' other value as text.
+                    If oData Is Nothing Then
+                        lngRet = ERROR_BADKEY
+                    Else
+                        lngRet = ERROR_SUCCESS
+                        If TypeOf oData Is Integer Then lngDataLen = REG_DWORD Else lngDataLen = REG_SZ
+                        sb = New StringBuilder(Convert.ToString(oData))
+                    End If
 
                     'Set at this point as the operation succeeded
                     If iCurIdx >= 1 Then
@@ -238,34 +219,20 @@ Public Class RegistryAdapter
 
                 Case Else 'Retrieve the next value according to the query type
                     'If no type was specified, assume this is indeterminate, so get all values
-                    Dim lngBufSize As Integer = 255
-                    sb = New StringBuilder(lngBufSize + 1)
-                    ' The arguments are the index, the name buffer and its length, the type (into
-                    ' lngDataLen), and the data buffer and its size. On ERROR_MORE_DATA,
-                    ' lngBufSize comes back as the size required.
-                    lngRet = RegEnumValue(lngKeyHandle, iCurIdx, null, lngCount, 0, _
-                                          lngDataLen, sb, lngBufSize)
+                    Dim sValueNames() As String = oKey.GetValueNames()
 
-                    ' A DWORD is re-read as an integer so the row shows the number, not the raw
-                    ' bytes left in the string buffer.
-                    If lngDataLen = REG_DWORD Then
-                        'If the length was matched to  a numeric, then get!
-                        Dim lngLongData As Integer = 0
-                        RegQueryValueExLong(lngKeyHandle, null, 0, _
-                                            lngDataLen, lngLongData, lngBufSize)
-                        sb = New StringBuilder(lngLongData.ToString)
-                    ElseIf lngRet = ERROR_MORE_DATA Then
-                        'However, if the data was more than 255 characters just retrieve the required value length and get
-                        sb = New StringBuilder(lngBufSize + 1)
-                        lngRet = RegEnumValue(lngKeyHandle, iCurIdx, null, lngCount, 0, _
-                                              lngDataLen, sb, lngBufSize)
+                    lngRet = ERROR_BADKEY
+                    If iCurIdx < sValueNames.Length Then
+                        lngRet = ERROR_SUCCESS
+                        sName = sValueNames(iCurIdx)
+
+                        ' A DWORD is reported as the number, any other value as text.
+                        Dim oData As Object = oKey.GetValue(sName)
+                        If TypeOf oData Is Integer Then lngDataLen = REG_DWORD Else lngDataLen = REG_SZ
+                        sb = New StringBuilder(Convert.ToString(oData))
                     End If
 
                     bRet = True
-                    'Set the object name from the key if there was value to return
-                    If lngRet = ERROR_SUCCESS Or lngRet = ERROR_MORE_DATA Then
-                        sName = Left$(null, lngCount)
-                    End If
             End Select
 
             'If there was a name to add then add it, otherwise quit enumeration
@@ -340,9 +307,11 @@ Public Class RegistryAdapter
         sValue = Criteria.GetRuleValueById(3)
         nScope = HKEY_LOCAL_MACHINE
         Integer.TryParse(Scope.GetRuleValueById(0), nScope)
-        ' A scope value of 1 is mapped to HKEY_CURRENT_USER.
+        ' A scope value of 1 is mapped to HKEY_CURRENT_USER, any other to HKEY_LOCAL_MACHINE.
         If nScope = 1 Then
             nScope = HKEY_CURRENT_USER
+        Else
+            nScope = HKEY_LOCAL_MACHINE
         End If
 
         sKeyPath = Criteria.GetRuleValueById(1)
@@ -455,27 +424,13 @@ Public Class RegistryAdapter
                 RegistryQueryType = Schemas.SettingsTypes.Undefined
             End Try
 
-            ' &H20019 is KEY_READ and &H3F is KEY_ALL_ACCESS. The WOW64 flag is added to the
-            ' access mask. Wow64 is always False here, so the 32-bit registry view is requested.
-            Dim iDesiredAccess As Integer = &H20019,
-                Wow64 As Boolean = False
-
-            If Access = AdapterAccess.ReadWrite Then
-                iDesiredAccess = &H3F
-            End If
-
-            If Wow64 Then
-                iDesiredAccess += KEY_WOW64_64KEY
-            Else
-                iDesiredAccess += KEY_WOW64_32KEY
-            End If
-
+            ' The 32-bit view the native call asked for is the Wow6432Node redirection that
+            ' OpenRegistryKey applies.
             Dim iScope As Integer = HKEY_LOCAL_MACHINE
             If TryGetKeyFromCriteria(Scope, iScope) Then
-                ' RegOpenKeyEx returns 0 on success. The handle is kept for FindNext and released
-                ' by Close.
-                iResult = RegOpenKeyEx(iScope, Path, 0, iDesiredAccess, lngKeyHandle)
-                Return iResult = 0
+                ' The key is kept for FindNext and released by Close.
+                oKey = OpenRegistryKey(iScope, Path, Access = AdapterAccess.ReadWrite)
+                Return oKey IsNot Nothing
             Else
                 Return False
             End If
@@ -492,12 +447,11 @@ Public Class RegistryAdapter
         Close = True
         If IsOpen() Then
             Try
-                RegCloseKey(lngKeyHandle)
-                ' The handle is cleared even if closing throws, so IsOpen reports closed
-                ' afterwards.
-                lngKeyHandle = 0
+                oKey.Close()
+                ' The key is cleared even if closing throws, so IsOpen reports closed afterwards.
+                oKey = Nothing
             Catch ex As Exception
-                lngKeyHandle = 0
+                oKey = Nothing
             End Try
         End If
         ' The query mode and path are cleared, so a reused adapter must call Open again.
@@ -509,8 +463,8 @@ Public Class RegistryAdapter
     ''' Returns whether or not the adapter is open
     ''' </summary>
     Public Overrides Function IsOpen() As Boolean
-        ' A zero handle means Open has not succeeded or Close has run.
-        IsOpen = (lngKeyHandle <> 0)
+        ' No key means Open has not succeeded or Close has run.
+        IsOpen = (oKey IsNot Nothing)
     End Function
 
     'implement IDisposable

@@ -469,6 +469,10 @@ Namespace Configuration
             Name
             Status
             Account
+            ''' <summary>
+            ''' Not a column of the postoffice table: a value given for it is not stored.
+            ''' </summary>
+            FolderType
         End Enum
 
         Public Enum ProtocolAccessColumns
@@ -501,6 +505,37 @@ Namespace Configuration
             ''' Brackets are required because Alias is a reserved word in Visual Basic.
             ''' </summary>
             [Alias]
+        End Enum
+
+        ''' <summary>
+        ''' Column names the INI file adapter uses for the Options table; each is the OptionsColumns
+        ''' column of the same position.
+        ''' </summary>
+        Public Enum ConfigurationColumns
+            ScopeType = OptionsColumns.Scope
+            SectionName = OptionsColumns.Query
+            IniValuesName = OptionsColumns.OptionName
+            IniValuesValue = OptionsColumns.OptionValue
+        End Enum
+
+        Public Enum POFolderTypes
+            Administration
+        End Enum
+
+        ''' <summary>
+        ''' Values of "Directory Provisioning Status" under Providers\Address Map.
+        ''' </summary>
+        Public Enum DirectoryProvisioning
+            Disabled
+            Enabled
+        End Enum
+
+        Public Enum AdminAccessStatus
+            Allowed = 1
+        End Enum
+
+        Public Enum AdminAccessCommunications
+            AdminTool
         End Enum
 
         Public Enum ServerColumns

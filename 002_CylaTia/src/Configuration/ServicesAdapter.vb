@@ -55,7 +55,7 @@ Namespace Configuration
             Dim bResult As Boolean = False
             Try
                 If (Not Criteria Is Nothing) Then
-                    Dim sServiceId As String = Criteria.GetRuleValueById(Schemas.ServiceColumns.ServiceId)
+                    Dim sServiceId As String = Criteria.GetRuleValueById(Schemas.ServiceColumns.ShortName)
 
                     If (bUseManagedAPI) Then
                         Dim FindService As System.ServiceProcess.ServiceController = Nothing
@@ -74,7 +74,7 @@ Namespace Configuration
                         Dim iState As Integer = 0
                         ' A missing or non-numeric Status becomes 0, which matches no case, so the
                         ' call reports True without acting.
-                        If Not Int32.TryParse(Values.GetPropertyAsString(Schemas.ServiceColumns.Status), iState) Then
+                        If Not Int32.TryParse(Values.GetPropertyAsString(Schemas.ServiceColumns.RunningState), iState) Then
                             iState = 0
                         End If
 
@@ -111,7 +111,7 @@ Namespace Configuration
 
                         If Not (FindService Is Nothing) Then
                             Dim iState As Integer = 0
-                            If Not Int32.TryParse(Values.GetPropertyAsString(Schemas.ServiceColumns.Status), iState) Then
+                            If Not Int32.TryParse(Values.GetPropertyAsString(Schemas.ServiceColumns.RunningState), iState) Then
                                 iState = 0
                             End If
 

@@ -60,7 +60,7 @@ Public Class SynchronisationMapper
             ' A rooted RelativeFolder replaces everything before it. Base "C:\cfg", "a", "b",
             ' "Inbox" gives C:\cfg\Migrate\a\b\Migration\Inbox.
             sResultPath = Path.Combine(sResultPath, RelativeFolder)
-            Directory.CreateDirectory(sResultPath)
+            IO.Directory.CreateDirectory(sResultPath)
 
             Return sResultPath
         Catch ex As Exception

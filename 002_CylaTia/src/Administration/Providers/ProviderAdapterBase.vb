@@ -5,6 +5,22 @@ Imports CylaTia.Configuration
 
 Namespace Administration.Providers
 	''' <summary>
+	''' Values of the Providers "Platform" registry value. 0 selects the native MEAI*.DLL calls;
+	''' any other value, and a missing value (Unknown), the managed configuration providers.
+	''' </summary>
+	Public Enum PlatformCodes
+		Native = 0
+		Unknown = -1
+	End Enum
+
+	''' <summary>
+	''' The native platform under the name POPRetriever tests.
+	''' </summary>
+	Public Enum Providers
+		v2 = PlatformCodes.Native
+	End Enum
+
+	''' <summary>
 	'''	Provides management capabilities for retrieving values from the scripting interpreters	
 	'''	</summary>
 	<CLSCompliant(True)> _
@@ -23,6 +39,29 @@ Namespace Administration.Providers
 		''' </summary>
 		<CLSCompliant(True)> _
 		Public Shared ProviderPlatform As New MonitoredRegistryValue("SOFTWARE\CylaTia\CylaTia\Providers", "Platform", PlatformCodes.Unknown)
+
+		''' <summary>
+		''' The native platform under the names the wrappers test.
+		''' </summary>
+		Public Enum Platform
+			LegacyPlatform = PlatformCodes.Native
+		End Enum
+
+		Public Enum PlatformOptions
+			XP = PlatformCodes.Native
+		End Enum
+
+		Public Enum PLATFORMS
+			PLATFORM_LINUX = PlatformCodes.Native
+		End Enum
+
+		''' <summary>
+		''' Results of the wrappers' operations, as the native calls return them.
+		''' </summary>
+		Public Const RETVAL_SUCCESS As Integer = 1
+		Public Const RETVAL_ERROR As Integer = 0
+		Public Const Result_Success As Integer = 1
+		Public Const Result_Failure As Integer = 0
 
         Public MustOverride Sub ProviderInit()
 

@@ -16,9 +16,9 @@ Namespace Configuration.Providers
 
         Public Sub New(ByVal Postoffice As String, Optional ByVal sHost As String = Nothing)
             Dim Criteria As New AdapterBase.ColumnMatchingRules
-            Criteria.AddRule(Schemas.AddressMapColumns.Postoffice, Postoffice, False, True, False)
+            Criteria.AddRule(Schemas.AddressMapColumns.Account, Postoffice, False, True, False)
 
-            MyBase.SetProperty(Schemas.AddressMapColumns.Postoffice, Postoffice)
+            MyBase.SetProperty(Schemas.AddressMapColumns.Account, Postoffice)
             Me.SetAdapter(Schemas.Tables.AddressMap, Criteria, AdapterBase.AdapterAccess.ReadWrite, sHost)
         End Sub
 
@@ -35,16 +35,16 @@ Namespace Configuration.Providers
         ''' </summary>
         Public Function AddToDirectory(ByVal oAddressMap As AdapterBase.ColumnValues, Optional ByVal sHost As String = "") As Boolean
             Dim oUserDetails As New Login.UserDetails
-            If oUserDetails.ResolveUserFromAddress(oAddressMap.GetPropertyAsString(Schemas.AddressMapColumns.SystemAddress)) Then
+            If oUserDetails.ResolveUserFromAddress(oAddressMap.GetPropertyAsString(Schemas.AddressMapColumns.SourceAddress)) Then
                 Dim oDirectoryValues As New AdapterBase.ColumnValues
 
                 oDirectoryValues.AddValue(Schemas.DirectoryColumns.Account, oUserDetails.Account, False, True)
                 ' The directory keeps the mailbox in brackets. For example, mailbox "sales" is
                 ' stored as "[sales]". RemoveFromDirectory builds the same form so it matches the
                 ' rows written here.
-                oDirectoryValues.AddValue(Schemas.DirectoryColumns.SystemAddress, "[" & oUserDetails.Mailbox & "]", False, True)
+                oDirectoryValues.AddValue(Schemas.DirectoryColumns.DirectoryLocatorID, "[" & oUserDetails.Mailbox & "]", False, True)
                 oDirectoryValues.AddValue(Schemas.DirectoryColumns.DisplayName, oUserDetails.Mailbox, False, True)
-                oDirectoryValues.AddValue(Schemas.DirectoryColumns.EmailAddress, GetEmailAddressFromAddressMap(oAddressMap.GetPropertyAsString(Schemas.AddressMapColumns.SystemAddress)), False, True)
+                oDirectoryValues.AddValue(Schemas.DirectoryColumns.MailAddress, GetEmailAddressFromAddressMap(oAddressMap.GetPropertyAsString(Schemas.AddressMapColumns.SourceAddress)), False, True)
                 ' The entry goes into the directory of the resolved user's account, on the given
                 ' host.
                 Using oDirectory As New Directory(oUserDetails.Account, sHost)
@@ -60,13 +60,13 @@ Namespace Configuration.Providers
             Dim oUserDetails As New Login.UserDetails
             ' The criteria must carry a SystemAddress rule, because that value is what resolves
             ' the user.
-            If oUserDetails.ResolveUserFromAddress(AddresMapCriteria.GetRuleValueById(Schemas.AddressMapColumns.SystemAddress)) Then
+            If oUserDetails.ResolveUserFromAddress(AddresMapCriteria.GetRuleValueById(Schemas.AddressMapColumns.SourceAddress)) Then
                 Using oDirectory As New Directory(oUserDetails.Account, sHost)
                     Dim oCriteria As New AdapterBase.ColumnMatchingRules
                     ' Both Account and the bracketed mailbox must match, so only the entry
                     ' AddToDirectory created for this user is removed.
                     oCriteria.AddRule(Schemas.DirectoryColumns.Account, oUserDetails.Account, False, True, False)
-                    oCriteria.AddRule(Schemas.DirectoryColumns.SystemAddress, "[" & oUserDetails.Mailbox & "]", False, True, False)
+                    oCriteria.AddRule(Schemas.DirectoryColumns.DirectoryLocatorID, "[" & oUserDetails.Mailbox & "]", False, True, False)
 
                     bResult = oDirectory.Delete(oCriteria, False, True)
                 End Using
@@ -101,8 +101,8 @@ Namespace Configuration.Providers
             Dim sHostAddress As String = ""
             ' Uses an exact type check, so any adapter that is not exactly RemoteAdapter gives ""
             ' and the provisioning calls use the local host.
-            If CurrentAdapter.GetType Is GetType(Configuration.Provisioning.CylaTia.RemoteAdapter) Then
-                Dim oRemoteAdapter As Configuration.Provisioning.CylaTia.RemoteAdapter = TryCast(CurrentAdapter, Configuration.Provisioning.CylaTia.RemoteAdapter)
+            If CurrentAdapter.GetType Is GetType(Configuration.RemoteAdapter) Then
+                Dim oRemoteAdapter As Configuration.RemoteAdapter = TryCast(CurrentAdapter, Configuration.RemoteAdapter)
                 If oRemoteAdapter IsNot Nothing Then
                     sHostAddress = oRemoteAdapter.HostAddress
                 End If

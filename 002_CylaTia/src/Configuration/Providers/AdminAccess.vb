@@ -18,11 +18,11 @@ Namespace Configuration.Providers
         ''' </summary>
         Public Overloads Function Add(ByVal AddressMask As String, Optional ByVal AccessRight As String = "CONNECT", Optional ByVal Status As Integer = Schemas.AdminAccessStatus.Allowed, Optional ByVal Account As String = "SYSTEM", Optional ByVal Mode As Integer = Schemas.AdminAccessCommunications.AdminTool) As Boolean
             Dim Values As New AdapterBase.ColumnValues
-            Values.AddValue(Schemas.AdminAccessColumns.Access, AccessRight, False, True)
-            Values.AddValue(Schemas.AdminAccessColumns.AddressMask, AddressMask, False, True)
-            Values.AddValue(Schemas.AdminAccessColumns.CommunicationMode, Mode.ToString, False, True)
-            Values.AddValue(Schemas.AdminAccessColumns.Status, Status.ToString, False, True)
-            Values.AddValue(Schemas.AdminAccessColumns.Account, Account.ToString, False, True)
+            Values.AddValue(Schemas.ProtocolAccessColumns.AccessRight, AccessRight, False, True)
+            Values.AddValue(Schemas.ProtocolAccessColumns.AddressMask, AddressMask, False, True)
+            Values.AddValue(Schemas.ProtocolAccessColumns.Mode, Mode.ToString, False, True)
+            Values.AddValue(Schemas.ProtocolAccessColumns.Status, Status.ToString, False, True)
+            Values.AddValue(Schemas.ProtocolAccessColumns.Account, Account.ToString, False, True)
             Dim bResult As Boolean = Add(Values, True)
             Return bResult
         End Function
@@ -31,11 +31,11 @@ Namespace Configuration.Providers
             Dim Criteria As New AdapterBase.ColumnMatchingRules
             ' All five columns must match. Deleting with the defaults removes only a row that was
             ' added with the same values.
-            Criteria.AddRule(Schemas.AdminAccessColumns.Access, AccessRight, False, True, False)
-            Criteria.AddRule(Schemas.AdminAccessColumns.AddressMask, AddressMask, False, True, False)
-            Criteria.AddRule(Schemas.AdminAccessColumns.CommunicationMode, Mode.ToString, False, True, False)
-            Criteria.AddRule(Schemas.AdminAccessColumns.Status, Status.ToString, False, True, False)
-            Criteria.AddRule(Schemas.AdminAccessColumns.Account, Account.ToString, False, True, False)
+            Criteria.AddRule(Schemas.ProtocolAccessColumns.AccessRight, AccessRight, False, True, False)
+            Criteria.AddRule(Schemas.ProtocolAccessColumns.AddressMask, AddressMask, False, True, False)
+            Criteria.AddRule(Schemas.ProtocolAccessColumns.Mode, Mode.ToString, False, True, False)
+            Criteria.AddRule(Schemas.ProtocolAccessColumns.Status, Status.ToString, False, True, False)
+            Criteria.AddRule(Schemas.ProtocolAccessColumns.Account, Account.ToString, False, True, False)
             Dim bResult As Boolean = MyBase.Delete(Criteria, False, True)
             Return bResult
 
@@ -50,13 +50,13 @@ Namespace Configuration.Providers
             Dim oCriteria As New AdapterBase.ColumnMatchingRules
             ' A "*.*.*.*" row grants every client, so it is checked before the client's own
             ' address.
-            oCriteria.AddRule(Schemas.AdminAccessColumns.AddressMask, "*.*.*.*", False, True, False)
+            oCriteria.AddRule(Schemas.ProtocolAccessColumns.AddressMask, "*.*.*.*", False, True, False)
             Dim bResult As Boolean = FindFirst(oCriteria)
             If Not bResult Then 'We have no matched addresses at all, check for the specific value:
                 oCriteria.Clear()
                 ' This is an exact text match against the stored mask. No wildcard or range within
                 ' the mask is evaluated here.
-                oCriteria.AddRule(Schemas.AdminAccessColumns.AddressMask, sClientIP, False, True, False)
+                oCriteria.AddRule(Schemas.ProtocolAccessColumns.AddressMask, sClientIP, False, True, False)
                 bResult = FindFirst(oCriteria)
             End If
             Return bResult

@@ -1,5 +1,5 @@
-Imports CylaTia.Database.Schemas
-Imports CylaTia.Database.AdapterBase
+Imports CylaTia.Configuration.Schemas
+Imports CylaTia.Configuration.AdapterBase
 
 Namespace Configuration.Providers
   ''' <summary>
@@ -12,7 +12,7 @@ Namespace Configuration.Providers
       Dim CM As New ColumnMatchingRules
       ' The Postoffice rule is added even when the value is empty, and no property is preset,
       ' unlike the postoffice constructors of the other providers.
-      CM.AddRule(DirectoryColumns.Postoffice, Postoffice, False, True, False)
+      CM.AddRule(DirectoryColumns.Account, Postoffice, False, True, False)
       Call SetAdapter(Tables.Directory, CM, AdapterAccess.ReadWrite, sHost)
     End Sub
 
@@ -26,6 +26,18 @@ Namespace Configuration.Providers
     ''' <param name="ColumnId"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+    ''' <summary>
+    ''' The Directory table's columns under the names the administration wrapper uses.
+    ''' </summary>
+    Public Enum Columns
+      DirectoryEntryID = DirectoryColumns.DirectoryEntryID
+      EntryType = DirectoryColumns.EntryType
+      DisplayName = DirectoryColumns.DisplayName
+      Postoffice = DirectoryColumns.Account
+      LocatorID = DirectoryColumns.DirectoryLocatorID
+      Address = DirectoryColumns.MailAddress
+    End Enum
+
     Function GetProperty(ByVal ColumnId As DirectoryColumns) As String
       Return Me.GetPropertyAsString(ColumnId)
     End Function

@@ -1,5 +1,5 @@
-Imports CylaTia.Database.Schemas
-Imports CylaTia.Database.AdapterBase
+Imports CylaTia.Configuration.Schemas
+Imports CylaTia.Configuration.AdapterBase
 
 Namespace Configuration.Providers
   ''' <summary>
@@ -22,8 +22,8 @@ Namespace Configuration.Providers
       ' An empty Postoffice adds no rule and sets no property, so the scope is not narrowed to a
       ' postoffice.
       If Not String.IsNullOrEmpty(Postoffice) Then
-        CM.AddRule(SMTPDomainColumns.Postoffice, Postoffice, False, True, False)
-        SetProperty(SMTPDomainColumns.Postoffice, Postoffice)
+        CM.AddRule(SMTPDomainColumns.Account, Postoffice, False, True, False)
+        SetProperty(SMTPDomainColumns.Account, Postoffice)
       End If
       Call SetAdapter(Tables.Domain, CM, AdapterAccess.ReadWrite, sHost)
     End Sub
@@ -80,8 +80,8 @@ Namespace Configuration.Providers
       ' Both Postoffice and Domain must be non-empty; otherwise nothing is written and False is
       ' returned.
       If Not String.IsNullOrEmpty(Postoffice) And Not String.IsNullOrEmpty(Domain) Then
-        Values.AddValue(SMTPDomainColumns.Postoffice, Postoffice, False, True)
-        Values.AddValue(SMTPDomainColumns.Domain, Domain, False, True)
+        Values.AddValue(SMTPDomainColumns.Account, Postoffice, False, True)
+        Values.AddValue(SMTPDomainColumns.DomainName, Domain, False, True)
         ' New domains are always created with Status 1, passed as a Long.
         Values.AddValue(SMTPDomainColumns.Status, 1L, False, True)
         Return MyBase.Add(Values, bCommit)

@@ -1,6 +1,6 @@
-Imports CylaTia.Database.Schemas
-Imports CylaTia.Database
-Imports CylaTia.Database.AdapterBase
+Imports CylaTia.Configuration.Schemas
+Imports CylaTia.Configuration
+Imports CylaTia.Configuration.AdapterBase
 
 Namespace Configuration.Providers
   ''' <summary>
@@ -128,19 +128,19 @@ Namespace Configuration.Providers
       ' A Values of Nothing returns False without calling the base Add.
       If Values IsNot Nothing Then
         ' Only criteria type 9 can receive a default; all other types are added exactly as given.
-        Dim CriteriaType As ColumnValue = Values.GetByIndex(FilterCriteriaColumns.CriteriaType)
+        Dim CriteriaType As ColumnValue = Values.GetByIndex(FilterCriteriaColumns.Type)
         ' If the criteria type is - Attachment file extension
         '
         If CriteriaType IsNot Nothing AndAlso CriteriaType.Value = "9" Then
           ' Get the params column
           '
-          Dim Params As ColumnValue = Values.GetByIndex(FilterCriteriaColumns.Params)
+          Dim Params As ColumnValue = Values.GetByIndex(FilterCriteriaColumns.Values)
           ' A Params column supplied by the caller, even an empty one, is kept; the default
           ' extension list is used only when the column is absent.
           If Params Is Nothing Then
             ' Use the default string of dodgy extensions
             '
-            Values.AddValue(FilterCriteriaColumns.Params, "*.386,*.ade,*.adp,*.adt,*.bas,*.bat,*.cmd,*.com,*.crt,*.dot,*.exe,*.hta,*.inf,*.ini,*.ins,*.isp,*.js,*.jse,*.msi,*.msp,*.ov,*.pcd,*.pif,*.reg,*.scr,*.sct,*.shs,*.sys,*.vb,*.vbe,*.vbs,*.wsc,*.wsf", False, True)
+            Values.AddValue(FilterCriteriaColumns.Values, "*.386,*.ade,*.adp,*.adt,*.bas,*.bat,*.cmd,*.com,*.crt,*.dot,*.exe,*.hta,*.inf,*.ini,*.ins,*.isp,*.js,*.jse,*.msi,*.msp,*.ov,*.pcd,*.pif,*.reg,*.scr,*.sct,*.shs,*.sys,*.vb,*.vbe,*.vbs,*.wsc,*.wsf", False, True)
           End If
         End If
         ' Values is changed in place, so the caller's collection holds the default Params after
@@ -176,9 +176,9 @@ Namespace Configuration.Providers
       ' Rows are selected by criteria type alone; only Params and Status are supplied as new
       ' values.
       Dim CM As New ColumnMatchingRules
-      CM.AddRule(FilterCriteriaColumns.CriteriaType, RuleId, False, True)
+      CM.AddRule(FilterCriteriaColumns.Type, RuleId, False, True)
       Dim Values As New ColumnValues
-      Values.AddValue(FilterCriteriaColumns.Params, sValue, False, True)
+      Values.AddValue(FilterCriteriaColumns.Values, sValue, False, True)
       ' Status defaults to 1 and is converted to Long, the same type Domain.Add uses for its
       ' Status value.
       Values.AddValue(FilterCriteriaColumns.Status, CLng(Status), False, True)

@@ -1,5 +1,5 @@
-Imports CylaTia.Database.Schemas
-Imports CylaTia.Database.AdapterBase
+Imports CylaTia.Configuration.Schemas
+Imports CylaTia.Configuration.AdapterBase
 
 Namespace Configuration.Providers
   ''' <summary>
@@ -24,13 +24,13 @@ Namespace Configuration.Providers
       ' Each of the three values narrows the scope only when non-empty; an empty one adds no rule
       ' and sets no property. Filters.Delete passes a filter's related id as TaskLocatorId.
       If Not String.IsNullOrEmpty(TaskLocatorId) Then
-        CM.AddRule(FilterTaskColumns.FilterTaskId, TaskLocatorId, False, True, False)
-        MyBase.SetProperty(FilterTaskColumns.FilterTaskId, TaskLocatorId)
+        CM.AddRule(FilterTaskColumns.TaskLocatorId, TaskLocatorId, False, True, False)
+        MyBase.SetProperty(FilterTaskColumns.TaskLocatorId, TaskLocatorId)
       End If
 
       If Not String.IsNullOrEmpty(Postoffice) Then
-        CM.AddRule(FilterTaskColumns.Postoffice, Postoffice, False, True, False)
-        MyBase.SetProperty(FilterTaskColumns.Postoffice, Postoffice)
+        CM.AddRule(FilterTaskColumns.Account, Postoffice, False, True, False)
+        MyBase.SetProperty(FilterTaskColumns.Account, Postoffice)
       End If
 
       If Not String.IsNullOrEmpty(Mailbox) Then

@@ -1,5 +1,5 @@
-Imports CylaTia.Database.Schemas
-Imports CylaTia.Database.AdapterBase
+Imports CylaTia.Configuration.Schemas
+Imports CylaTia.Configuration.AdapterBase
 
 Namespace Configuration.Providers
   ''' <summary>
@@ -20,8 +20,8 @@ Namespace Configuration.Providers
     Public Sub New(ByVal Postoffice As String, ByVal Mailbox As String, Optional ByVal sHost As String = Nothing)
       Dim CM As New ColumnMatchingRules
       If Not String.IsNullOrEmpty(Postoffice) Then
-        CM.AddRule(FilterColumns.Postoffice, Postoffice, False, True, False)
-        MyBase.SetProperty(FilterColumns.Postoffice, Postoffice)
+        CM.AddRule(FilterColumns.Account, Postoffice, False, True, False)
+        MyBase.SetProperty(FilterColumns.Account, Postoffice)
       End If
       If Not String.IsNullOrEmpty(Mailbox) Then
         CM.AddRule(FilterColumns.Mailbox, Mailbox, False, True, False)
@@ -76,9 +76,9 @@ Namespace Configuration.Providers
         ' FilterId.
         Dim FilterProvider As New Providers.Filters(Postoffice, Mailbox)
         Dim CM As New ColumnMatchingRules
-        CM.AddRule(FilterColumns.Postoffice, Postoffice, False, True, False)
+        CM.AddRule(FilterColumns.Account, Postoffice, False, True, False)
         CM.AddRule(FilterColumns.Mailbox, Mailbox, False, True, False)
-        CM.AddRule(FilterColumns.FilterId, FilterId, False, True, False)
+        CM.AddRule(FilterColumns.FilterEntryID, FilterId, False, True, False)
 
         ' This goes through the overridden Delete, so criteria and tasks are purged first. Any
         ' exception gives False instead of propagating.
@@ -109,7 +109,7 @@ Namespace Configuration.Providers
     ''' </summary>
     Overloads Function GetFirst(ByVal sFilterId As String) As Boolean
       Dim CM As New ColumnMatchingRules
-      CM.AddRule(FilterColumns.FilterId, sFilterId, False, True, False)
+      CM.AddRule(FilterColumns.FilterEntryID, sFilterId, False, True, False)
       Return MyBase.GetFirst(CM)
     End Function
 
@@ -124,15 +124,15 @@ Namespace Configuration.Providers
     Overloads Function Delete(Optional ByVal Criteria As ColumnMatchingRules = Nothing, Optional ByVal bDeleteFirstOnly As Boolean = False, Optional ByVal bCommit As Boolean = True) As Boolean
       ' Delete all the items in this particular filter
       '
-      Dim Postoffice As String = Criteria.GetRuleValueById(FilterColumns.Postoffice)
+      Dim Postoffice As String = Criteria.GetRuleValueById(FilterColumns.Account)
       ' Postoffice and Mailbox from the criteria scope the child providers; when one is empty, the
       ' child scope is not narrowed by that column.
       Dim Mailbox As String = Criteria.GetRuleValueById(FilterColumns.Mailbox)
 
       If FindFirst(Criteria) Then
         Const CriteriaIdCol As FilterColumns = FilterColumns.CriteriaId
-        Const FilterIdCol As FilterColumns = FilterColumns.FilterId
-        Const RelatedFilterIdCol As FilterColumns = FilterColumns.RelatedFilterId
+        Const FilterIdCol As FilterColumns = FilterColumns.FilterEntryID
+        Const RelatedFilterIdCol As FilterColumns = FilterColumns.ActionID
 
         Do
           Dim FilterId As String = GetPropertyAsString(FilterIdCol)

@@ -1,5 +1,5 @@
-Imports CylaTia.Database.Schemas
-Imports CylaTia.Database.AdapterBase
+Imports CylaTia.Configuration.Schemas
+Imports CylaTia.Configuration.AdapterBase
 
 Namespace Configuration.Providers
   ''' <summary>

@@ -1,5 +1,5 @@
-Imports CylaTia.Database.Schemas
-Imports CylaTia.Database.AdapterBase
+Imports CylaTia.Configuration.Schemas
+Imports CylaTia.Configuration.AdapterBase
 
 Namespace Configuration.Providers
   ''' <summary>
@@ -27,8 +27,8 @@ Namespace Configuration.Providers
       End If
       If Not String.IsNullOrEmpty(GroupName) Then
         ' The group name is stored in the Group column.
-        CM.AddRule(GroupMemberColumns.Group, GroupName, False, True, False)
-        MyBase.SetProperty(GroupMemberColumns.Group, GroupName)
+        CM.AddRule(GroupMemberColumns.Mailbox, GroupName, False, True, False)
+        MyBase.SetProperty(GroupMemberColumns.Mailbox, GroupName)
       End If
       Call SetAdapter(Tables.GroupMember, CM, AdapterAccess.ReadWrite, sHost)
     End Sub

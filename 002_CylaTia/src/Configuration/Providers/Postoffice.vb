@@ -7,6 +7,12 @@ Namespace Configuration.Providers
 Public Class Postoffice
     Inherits ProviderBase
 
+    Public Enum PostofficeProviderColumns
+        Name = Schemas.PostofficesColumns.Name
+        Status = Schemas.PostofficesColumns.Status
+        Account = Schemas.PostofficesColumns.Account
+    End Enum
+
     Sub New(Optional ByVal sHost As String = Nothing)
         MyBase.New(Schemas.Tables.Postoffice, Nothing, , sHost)
     End Sub
@@ -202,9 +208,9 @@ Public Class Postoffice
     Public Shadows Function GetPostoffice(ByVal Values As AdapterBase.ColumnValues) As String
         Dim sPostoffice As String
 
-        sPostoffice = Values.GetByIndex(Schemas.PostofficesColumns.PostofficeAlias).Value
+        sPostoffice = Values.GetByIndex(Schemas.PostofficesColumns.Name).Value
         If String.IsNullOrEmpty(sPostoffice) Then
-            sPostoffice = Values.GetByIndex(Schemas.PostofficesColumns.PostofficeName).Value
+            sPostoffice = Values.GetByIndex(Schemas.PostofficesColumns.Name).Value
         End If
 
         Return sPostoffice
@@ -213,9 +219,9 @@ Public Class Postoffice
     Public Shadows Function GetPostoffice(ByVal Criteria As AdapterBase.ColumnMatchingRules) As String
         Dim sPostoffice As String
 
-        sPostoffice = Criteria.GetRuleValueById(Schemas.PostofficesColumns.PostofficeAlias)
+        sPostoffice = Criteria.GetRuleValueById(Schemas.PostofficesColumns.Name)
         If String.IsNullOrEmpty(sPostoffice) Then
-            sPostoffice = Criteria.GetRuleValueById(Schemas.PostofficesColumns.PostofficeName)
+            sPostoffice = Criteria.GetRuleValueById(Schemas.PostofficesColumns.Name)
         End If
 
         Return sPostoffice
@@ -229,8 +235,8 @@ Public Class Postoffice
                                    Optional ByVal bCommit As Boolean = True) As Boolean
         Dim ValueItems As New AdapterBase.ColumnValues
 
-        ValueItems.AddValue(Schemas.PostofficesColumns.PostofficeName, sName)
-        ValueItems.AddValue(Schemas.PostofficesColumns.PostofficeAlias, sName)
+        ValueItems.AddValue(Schemas.PostofficesColumns.Name, sName)
+        ValueItems.AddValue(Schemas.PostofficesColumns.Name, sName)
         ValueItems.AddValue(Schemas.PostofficesColumns.FolderType, Schemas.POFolderTypes.Administration)
 
         Return Add(ValueItems, bCommit)
@@ -270,7 +276,7 @@ Public Class Postoffice
         Dim rule As New AdapterBase.ColumnMatchingRules
 
         ' Matches on the alias only and deletes at most the first matching row.
-        rule.AddRule(Schemas.PostofficesColumns.PostofficeAlias, sName, False)
+        rule.AddRule(Schemas.PostofficesColumns.Name, sName, False)
 
         Return Delete(rule, True, bCommit)
     End Function

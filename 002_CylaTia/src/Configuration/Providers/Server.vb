@@ -4,6 +4,13 @@ Namespace Configuration.Providers
     ''' </summary>
     Public Class Server
         Inherits ProviderBase
+        Public Enum ServerProviderColumns
+            Address = Schemas.ServerColumns.IPAddress
+            Port = Schemas.ServerColumns.Port
+            DisplayName = Schemas.ServerColumns.DisplayName
+            Status = Schemas.ServerColumns.Status
+        End Enum
+
         Public Sub New(ByVal Scope As AdapterBase.ColumnMatchingRules, Optional ByVal sHost As String = Nothing)
             MyBase.New(Schemas.Tables.Server, Scope, , sHost)
         End Sub

@@ -14,10 +14,10 @@ Namespace Configuration.Providers
         Public Function SetState(ByVal sServiceName As String, ByVal NewState As ServiceStates) As Boolean
             Try
                 Dim Scope As New CylaTia.Configuration.AdapterBase.ColumnMatchingRules
-                Dim Filter As New CylaTia.Configuration.AdapterBase.ColumnMatchingRule(CylaTia.Configuration.Schemas.ServiceColumns.ServiceId, sServiceName, False, False)
+                Dim Filter As New CylaTia.Configuration.AdapterBase.ColumnMatchingRule(CylaTia.Configuration.Schemas.ServiceColumns.ShortName, sServiceName, False, False)
 
                 Dim Values As New CylaTia.Configuration.AdapterBase.ColumnValues
-                Dim NewValue As New CylaTia.Configuration.AdapterBase.ColumnValue(CylaTia.Configuration.Schemas.ServiceColumns.Status, CInt(NewState))
+                Dim NewValue As New CylaTia.Configuration.AdapterBase.ColumnValue(CylaTia.Configuration.Schemas.ServiceColumns.RunningState, CInt(NewState))
                 Values.Add(NewValue)
 
                 Scope.Add(Filter)
@@ -26,6 +26,12 @@ Namespace Configuration.Providers
                 Return False
             End Try
         End Function
+
+        Public Enum Columns
+            ShortName = ServiceColumns.ShortName
+            Status = ServiceColumns.RunningState
+            DisplayName = ServiceColumns.DisplayName
+        End Enum
 
         ''' <summary>
         ''' These codes equal ServiceControllerStatus Stopped (1) and Running (4), which the adapter

@@ -42,6 +42,17 @@ Namespace Configuration.Providers
                 Value = GetRegistryLong(sKeyName, ValueName, ldefault, "")
             End Sub
 
+            ''' <summary>
+            ''' The native value of the Providers "Platform" setting under the names its callers use.
+            ''' </summary>
+            Public Enum ProviderTypes
+                Unmanaged = CylaTia.Administration.Providers.PlatformCodes.Native
+            End Enum
+
+            Public Enum Values
+                mePlatformWindows = CylaTia.Administration.Providers.PlatformCodes.Native
+            End Enum
+
             Public Function GetValue() As Int32
                 ' With the default of 60, a value loaded at 10:00:00 is re-read on a call at
                 ' 10:01:01, while a call at 10:00:59 returns the cached value.
@@ -157,6 +168,7 @@ Namespace Configuration.Providers
             End If
             Scope.AddRule(0, CInt(iKeyRoot), False, True)
             Scope.AddRule(1, sPath, False, True, False)
+            Scope.AddRule(3, sValueName, False, True, False)
 
             Dim Settings As New Providers.Settings(Scope, sHost)
             Return Settings.Delete(Scope, False, True)

@@ -24,6 +24,17 @@ Namespace Configuration.Providers
             MyBase.SetProperty(4, Mode)
             Me.SetAdapter(Schemas.Tables.SMTPAccess, Scope, AdapterBase.AdapterAccess.ReadWrite, sHost)
         End Sub
+        ''' <summary>
+        ''' The access table's columns under the names the administration wrapper uses.
+        ''' </summary>
+        Public Enum ColumnNames
+            AddressMask = ProtocolAccessColumns.AddressMask
+            Status = ProtocolAccessColumns.Status
+            Right = ProtocolAccessColumns.AccessRight
+            Account = ProtocolAccessColumns.Account
+            Mode = ProtocolAccessColumns.Mode
+        End Enum
+
         Public Function GetProperty(ByVal ColumnId As Schemas.ProtocolAccessColumns) As String
             Return MyBase.GetPropertyAsString(ColumnId, "")
         End Function

@@ -11,6 +11,13 @@ Namespace Configuration.Providers
             MyBase.New(Schemas.Tables.SMTPBlacklist, Scope, , sHost)
         End Sub
 
+        Public Enum ColumnNames
+            SMTPBlackListTargetDomain = SMTPBlacklistColumns.TargetDomainName
+            SMTPBlackListBannedDomain = SMTPBlacklistColumns.BannedDomainName
+            SMTPBlackListStatus = SMTPBlacklistColumns.Status
+            SMTPBlackListAccount = SMTPBlacklistColumns.Account
+        End Enum
+
         Public Function GetProperty(ByVal ColumnId As Schemas.SMTPBlacklistColumns) As String
             Return MyBase.GetPropertyAsString(ColumnId, "")
         End Function

@@ -15,8 +15,8 @@ Public Class List
 
         Dim Scope As New AdapterBase.ColumnMatchingRules
         If String.IsNullOrEmpty(Postoffice) = False Then
-            Scope.AddRule(Schemas.ListColumns.PostOffice, Postoffice, False, True, False)
-            MyBase.SetProperty(Schemas.ListColumns.PostOffice, Postoffice)
+            Scope.AddRule(Schemas.ListColumns.AccountName, Postoffice, False, True, False)
+            MyBase.SetProperty(Schemas.ListColumns.AccountName, Postoffice)
         End If
         SetAdapter(Tables.List, Scope, AdapterBase.AdapterAccess.ReadWrite, sHost)
     End Sub
@@ -53,8 +53,8 @@ Public Class ListMember
             MyBase.SetProperty(Schemas.ListMemberColumns.PostOffice, Postoffice)
         End If
         If String.IsNullOrEmpty(ListName) = False Then
-            Scope.AddRule(Schemas.ListMemberColumns.ListName, ListName, False, True, False)
-            MyBase.SetProperty(Schemas.ListMemberColumns.ListName, ListName)
+            Scope.AddRule(Schemas.ListMemberColumns.Mailbox, ListName, False, True, False)
+            MyBase.SetProperty(Schemas.ListMemberColumns.Mailbox, ListName)
         End If
         SetAdapter(Tables.ListMember, Scope, AdapterBase.AdapterAccess.ReadWrite, sHost)
     End Sub

@@ -216,9 +216,9 @@ Namespace Administration.Web.Servers
    ' what fails when WebRoot does not exist, which is why it sits in its own Try.
    Dim oWebRootCheck As DirectoryEntry = New DirectoryEntry(WebRoot)
 
-   If Not Directory.Exists(DirectoryPath) Then
+   If Not IO.Directory.Exists(DirectoryPath) Then
 
-    Directory.CreateDirectory(DirectoryPath)
+    IO.Directory.CreateDirectory(DirectoryPath)
     WebSiteCreated = True
 
    End If

@@ -449,8 +449,8 @@ Namespace Administration.Web.Servers
 
                     ' Check whether the folder exists or not
                     crObj = New DirectoryEntry(WebRoot)
-                    If Not Directory.Exists(DirectoryPath) Then
-                        Directory.CreateDirectory(DirectoryPath)
+                    If Not IO.Directory.Exists(DirectoryPath) Then
+                        IO.Directory.CreateDirectory(DirectoryPath)
                         bFolderCreated = True
                     End If
 
