@@ -103,7 +103,7 @@ Module modAuto
     End Function
 
     Function FolderExists(ByVal sPath As String) As Boolean
-        FolderExists = Directory.Exists(sPath)
+        FolderExists = IO.Directory.Exists(sPath)
     End Function
 
 
@@ -121,7 +121,7 @@ Module modAuto
         For Each subDirInfo In dirInfo.GetDirectories("*.")
             'Only process if the folder is not "now folder" or "parent folder", and only if a "skins" subfolder exists
             If Not subDirInfo.Name = "." And Not subDirInfo.Name = ".." Then
-                If Directory.Exists(subDirInfo.FullName + "\Skins") Then
+                If IO.Directory.Exists(subDirInfo.FullName + "\Skins") Then
                     Dim sDirectory As String = subDirInfo.FullName + "\Skins"
                     Dim bSecureTree As Boolean = False
                     Dim bRetainInheritedACL As Boolean = True
@@ -461,12 +461,16 @@ CleanupError:
         Dim sCommand As String
 
         sAppDirectory = GetMailConfigDirectory()
-        ' /S recurses into subfolders and /Q suppresses the confirmation prompt, so every .BLK
-        ' file under the config directory is removed.
+        ' Every .BLK file under the config directory, subfolders included, is removed. erase is a
+        ' command of the Windows shell, so the files are deleted here instead.
         sCommand = "erase """ & sAppDirectory & "\*.BLK"" /Q /S"
-        If Execute(sCommand, sAppDirectory, enumShowWindowMode.SW_HIDE, True, -1) = False Then
+        Try
+            For Each sFile As String In System.IO.Directory.GetFiles(sAppDirectory, "*.BLK", System.IO.SearchOption.AllDirectories)
+                System.IO.File.Delete(sFile)
+            Next
+        Catch ex As Exception
             LogActivity(0, "Unable to Execute - " & sCommand)
-        End If
+        End Try
     End Sub
 
 

@@ -377,7 +377,7 @@ Public Module modLogin
         If xi_lngPtrToString > 0 And lngStringLen > 0 Then
             bRetString = Space$(lngStringLen + 1)
             lngResult = StrCopyA(bRetString, xi_lngPtrToString)
-            lngPosOfNull = InStr(bRetString, Chr$(0))
+            lngPosOfNull = InStr(bRetString, Chr(0))
 
             If lngPosOfNull > 0 Then
                 PointerToAsciiStr = Left$(bRetString, lngPosOfNull - 1)
@@ -417,9 +417,9 @@ Public Module modLogin
         If ServerName = "" Then
             ' An empty string has the effect of getting all users 
             ' rather than getting all users on a particular server.
-            bServerName = System.Text.Encoding.Unicode.GetBytes(Chr$(0))
+            bServerName = System.Text.Encoding.Unicode.GetBytes(Chr(0))
         Else
-            bServerName = System.Text.Encoding.Unicode.GetBytes("\\" + ServerName + Chr$(0))
+            bServerName = System.Text.Encoding.Unicode.GetBytes("\\" + ServerName + Chr(0))
         End If
 
         lngError = NetUserEnum(bServerName(0), 10, 0, lngBufferPtr, 16384, lngEntriesRead, lngTotalEntries, lngResumeHwnd)
@@ -443,7 +443,7 @@ Public Module modLogin
             ' off.
             strUsername = PointerToUnicodeStr(strUsers(lngLoop).Name)
 
-            bUsername = System.Text.Encoding.Unicode.GetBytes(strUsername & Chr$(0))
+            bUsername = System.Text.Encoding.Unicode.GetBytes(strUsername & Chr(0))
             lngError = NetUserGetInfo(bServerName(0), bUsername(0), 2, lngUserinfo)
 
             If lngError <> 0 Then

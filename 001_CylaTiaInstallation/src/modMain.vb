@@ -137,7 +137,7 @@ Module modMain
         If ConfigurableWebServerIsAvailable() Then
             Dim user As String = "IME_USER"
             Try
-                Using manager As IWebServerManager = modIISLibrary.GetWebServerManagerFactory.InstantiateManager()
+                Using manager As IWebServerManager = GetWebServerManagerFactory.InstantiateManager()
                     LogActivity(0, String.Format("(SetAllWebSiteProxyAccounts): Setting proxy user for ROOT/{0} to {1}", AliasName, user))
                     For Each app As IApplication In modIISLibrary.FindApplications(manager, AliasName, True)
                         SetWebProxyUserAccount(app, user, InstallPassword, bForceAppCreate)
@@ -287,14 +287,14 @@ ErrorHandler:
         Try
             ' A creation failure is ignored; the existence check below reports it and returns
             ' False.
-            If Not Directory.Exists(Path) Then
-                Directory.CreateDirectory(Path)
+            If Not IO.Directory.Exists(Path) Then
+                IO.Directory.CreateDirectory(Path)
             End If
         Catch ex As Exception
 
         End Try
         Try
-            If Not Directory.Exists(Path) Then
+            If Not IO.Directory.Exists(Path) Then
                 LogActivity(0, "GrantDirectoryOwnerReadAccess: Path does not exist. Could not locate path " & Path)
                 GrantDirectoryOwnerReadAccess = False
                 Exit Function
@@ -319,7 +319,7 @@ ErrorHandler:
         On Error Resume Next
         Dim commandline As String
 
-        If Not Directory.Exists(Path) And Not File.Exists(Path) Then
+        If Not IO.Directory.Exists(Path) And Not File.Exists(Path) Then
             LogActivity(0, "DenyDirectoryOwnerAccess: Path does not exist. Could not locate path " & Path)
             DenyDirectoryOwnerAccess = False
             Exit Function
@@ -362,7 +362,7 @@ ErrorHandler:
         If bPathIsFile Then
             bPropInherit = False
         End If
-        If Not Directory.Exists(Path) And Not bPathIsFile Then
+        If Not IO.Directory.Exists(Path) And Not bPathIsFile Then
             If bCreate Then
                 Try
                     ' A creation failure is ignored here; the check after it reports the missing
@@ -374,7 +374,7 @@ ErrorHandler:
             End If
         End If
 
-        If Not Directory.Exists(Path) And Not File.Exists(Path) Then
+        If Not IO.Directory.Exists(Path) And Not File.Exists(Path) Then
             LogActivity(0, "GrantDirectoryOwnerAccess: Path does not exist. Could not locate path " & Path)
             GrantOwnerAccess = False
             Exit Function

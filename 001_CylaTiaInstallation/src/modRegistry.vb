@@ -23,8 +23,11 @@ Public Module modRegistry
     Public Const HKEY_CURRENT_USER As Integer = &H80000001
     Public Const HKEY_LOCAL_MACHINE As Integer = &H80000002
     Public Const HKEY_USERS As Integer = &H80000003
+    Public Const HKEY_PERFORMANCE_DATA As Integer = &H80000004
 
     Public Const ERROR_SUCCESS As Short = 0
+    Public Const ERROR_FILE_NOT_FOUND As Short = 2
+    Public Const ERROR_MORE_DATA As Short = 234
 
     Public Const SYNCHRONIZE As Integer = &H100000
 
@@ -56,34 +59,118 @@ Public Module modRegistry
     ''' <summary>
     ''' The "A" entry points marshal strings as ANSI, so buffer sizes are in bytes.
     ''' </summary>
-    Public Declare Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
-
-    Public Declare Function RegEnumKeyEx Lib "advapi32.dll" Alias "RegEnumKeyExA" (ByVal hKey As Integer, ByVal dwIndex As Integer, ByVal lpName As String, ByRef lpcbName As Integer, ByVal lpReserved As Integer, ByVal lpClass As String, ByRef lpcbClass As Integer, ByRef lpftLastWriteTime As FILETIME) As Integer
-
     Public Declare Function RegEnumValue Lib "advapi32.dll" Alias "RegEnumValueA" (ByVal hKey As Integer, ByVal dwIndex As Integer, ByVal lpValueName As String, ByRef lpcbValueName As Integer, ByVal lpReserved As Integer, ByRef lpType As Integer, ByRef lpData As Integer, ByRef lpcbData As Integer) As Integer
 
-    Public Declare Function RegCloseKey Lib "advapi32.dll" (ByVal hKey As Integer) As Integer
-
-    ''' <summary>
-    ''' Three declarations of RegQueryValueExA that differ only in how lpData is passed. They are a
-    ''' null pointer for the size probe, a string buffer, and an Integer by reference.
-    ''' </summary>
-    Public Declare Function RegQueryValueExNULL Lib "advapi32.dll" Alias "RegQueryValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByVal lpData As Integer, ByRef lpcbData As Integer) As Integer
-
-    Public Declare Function RegQueryValueExString Lib "advapi32.dll" Alias "RegQueryValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByVal lpData As String, ByRef lpcbData As Integer) As Integer
-
     Public Declare Function RegCreateKeyEx Lib "advapi32" Alias "RegCreateKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal Reserved As Integer, ByVal lpClass As String, ByVal dwOptions As Integer, ByVal samDesired As Integer, ByRef lpSecurityAttributes As SECURITY_ATTRIBUTES, ByRef phkResult As Integer, ByRef lpdwDisposition As Integer) As Integer
-
-
-    Public Declare Function RegQueryValueExLong Lib "advapi32.dll" Alias "RegQueryValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByRef lpData As Integer, ByRef lpcbData As Integer) As Integer
 
     Public Declare Function RegSetValueEx Lib "advapi32" Alias "RegSetValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal Reserved As Integer, ByVal dwType As Integer, ByVal lpData As String, ByVal cbData As Integer) As Integer
 
     Public Declare Function RegSetValueExLong Lib "advapi32.dll" Alias "RegSetValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal Reserved As Integer, ByVal dwType As Integer, ByRef lpValue As Integer, ByVal cbData As Integer) As Integer
 
-    Public Declare Function RegDeleteKey Lib "advapi32.dll" Alias "RegDeleteKeyA" (ByVal hKey As Integer, ByVal lpSubKey As String) As Integer
 
-    Public Declare Function RegDeleteValue Lib "advapi32.dll" Alias "RegDeleteValueA" (ByVal hKey As Integer, ByVal lpValueName As String) As Integer
+
+    ''' <summary>
+    ''' advapi32 does not exist under Mono: these keep the advapi32 names and signatures (string buffers
+    ''' are ByRef so they can be filled) and do the work on Microsoft.Win32.Registry. A handle stands
+    ''' for an opened RegistryKey.
+    ''' </summary>
+    Private ReadOnly OpenKeys As New Dictionary(Of Integer, RegistryKey)
+    Private NextHandle As Integer = 1
+
+    Private Function KeyOf(ByVal hKey As Integer) As RegistryKey
+        Select Case hKey
+            Case HKEY_CLASSES_ROOT : Return Registry.ClassesRoot
+            Case HKEY_CURRENT_USER : Return Registry.CurrentUser
+            Case HKEY_LOCAL_MACHINE : Return Registry.LocalMachine
+            Case HKEY_USERS : Return Registry.Users
+        End Select
+        Return OpenKeys(hKey)
+    End Function
+
+    Public Function RegOpenKeyEx(ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
+        Try
+            Dim Key As RegistryKey = KeyOf(hKey).OpenSubKey(lpSubKey, (samDesired And (KEY_SET_VALUE Or KEY_CREATE_SUB_KEY)) <> 0)
+            If Key Is Nothing Then Return ERROR_FILE_NOT_FOUND
+            phkResult = NextHandle
+            NextHandle += 1
+            OpenKeys(phkResult) = Key
+            Return ERROR_SUCCESS
+        Catch ex As Exception
+            Return 5 ' ERROR_ACCESS_DENIED
+        End Try
+    End Function
+
+    Public Function RegCloseKey(ByVal hKey As Integer) As Integer
+        If Not OpenKeys.ContainsKey(hKey) Then Return 6 ' ERROR_INVALID_HANDLE
+        OpenKeys(hKey).Close()
+        OpenKeys.Remove(hKey)
+        Return ERROR_SUCCESS
+    End Function
+
+    ''' <summary>
+    ''' Gives the name of subkey dwIndex and its length in lpcbName; 259 when there are no more.
+    ''' </summary>
+    Public Function RegEnumKeyEx(ByVal hKey As Integer, ByVal dwIndex As Integer, ByRef lpName As String, ByRef lpcbName As Integer, ByVal lpReserved As Integer, ByVal lpClass As String, ByRef lpcbClass As Integer, ByRef lpftLastWriteTime As FILETIME) As Integer
+        Dim Names() As String = KeyOf(hKey).GetSubKeyNames()
+        If dwIndex >= Names.Length Then Return 259 ' ERROR_NO_MORE_ITEMS
+        If Names(dwIndex).Length >= lpcbName Then Return ERROR_MORE_DATA
+        lpName = Names(dwIndex) & New String(vbNullChar, lpcbName - Names(dwIndex).Length)
+        lpcbName = Names(dwIndex).Length
+        Return ERROR_SUCCESS
+    End Function
+
+    ''' <summary>
+    ''' The type and the size in bytes (a string counts its terminator) of a value.
+    ''' </summary>
+    Public Function RegQueryValueExNULL(ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByVal lpData As Integer, ByRef lpcbData As Integer) As Integer
+        Dim Value As Object = KeyOf(hKey).GetValue(lpValueName, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
+        If Value Is Nothing Then Return ERROR_FILE_NOT_FOUND
+        If TypeOf Value Is Integer Then
+            lpType = REG_DWORD : lpcbData = 4
+        ElseIf TypeOf Value Is Byte() Then
+            lpType = REG_BINARY : lpcbData = CType(Value, Byte()).Length
+        Else
+            lpType = IIf(KeyOf(hKey).GetValueKind(lpValueName) = RegistryValueKind.ExpandString, 2, REG_SZ) : lpcbData = Len(CStr(Value)) + 1
+        End If
+        Return ERROR_SUCCESS
+    End Function
+
+    Public Function RegQueryValueExString(ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByRef lpData As String, ByRef lpcbData As Integer) As Integer
+        Dim lRet As Integer = RegQueryValueExNULL(hKey, lpValueName, 0, lpType, 0, lpcbData)
+        If lRet = ERROR_SUCCESS Then lpData = Left(CStr(KeyOf(hKey).GetValue(lpValueName, "", RegistryValueOptions.DoNotExpandEnvironmentNames)) & vbNullChar, Math.Max(Len(lpData), 1))
+        Return lRet
+    End Function
+
+    Public Function RegQueryValueExLong(ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByRef lpData As Integer, ByRef lpcbData As Integer) As Integer
+        Dim lRet As Integer = RegQueryValueExNULL(hKey, lpValueName, 0, lpType, 0, lpcbData)
+        If lRet = ERROR_SUCCESS And lpType = REG_DWORD Then lpData = CInt(KeyOf(hKey).GetValue(lpValueName))
+        Return lRet
+    End Function
+
+    ''' <summary>
+    ''' Fails, as advapi32 does, on a key that still has subkeys.
+    ''' </summary>
+    Public Function RegDeleteKey(ByVal hKey As Integer, ByVal lpSubKey As String) As Integer
+        Try
+            KeyOf(hKey).DeleteSubKey(lpSubKey, True)
+            Return ERROR_SUCCESS
+        Catch ex As ArgumentException
+            Return ERROR_FILE_NOT_FOUND
+        Catch ex As Exception
+            Return 5 ' ERROR_ACCESS_DENIED
+        End Try
+    End Function
+
+    Public Function RegDeleteValue(ByVal hKey As Integer, ByVal lpValueName As String) As Integer
+        Try
+            KeyOf(hKey).DeleteValue(lpValueName, True)
+            Return ERROR_SUCCESS
+        Catch ex As ArgumentException
+            Return ERROR_FILE_NOT_FOUND
+        Catch ex As Exception
+            Return 5 ' ERROR_ACCESS_DENIED
+        End Try
+    End Function
 
     Public Const REG_DWORD As Short = 4                         ' 32-bit number.
     Public Const REG_BINARY As Short = 3                     ' Free form binary

@@ -84,50 +84,30 @@ Public Module modShell
           ByVal WindowMode As enumShowWindowMode, ByVal bWaitOnReturn As Boolean, Optional ByVal lTimeout As Integer = INFINITE _
         ) As Integer
 
-        Dim lRet As Short, lExitCode As Integer
-        Dim uProcess As PROCESS_INFORMATION
-        Dim uStartupInfo As STARTUPINFO
-
-        Const NORMAL_PRIORITY_CLASS = &H20&
-
-        ' CreateProcess needs cb set to the structure size.
-        uStartupInfo.cb = System.Runtime.InteropServices.Marshal.SizeOf(GetType(STARTUPINFO))
-        uStartupInfo.wShowWindow = WindowMode
-        ' Without this flag wShowWindow is ignored.
-        uStartupInfo.dwFlags = STARTF_USESHOWWINDOW
-
-        Dim lWaitResult As Short
-
-        ' An empty directory passes null, so the child starts in the caller's current directory.
-        If Len(strCurrentDirectory) > 0 Then
-            lRet = CreateProcessA(0&, strCommandLine, 0&, 0&, 1, NORMAL_PRIORITY_CLASS, _
-                                        0&, strCurrentDirectory, uStartupInfo, uProcess)
-
-        Else
-            lRet = CreateProcessA(0&, strCommandLine, 0&, 0&, 1, NORMAL_PRIORITY_CLASS, _
-                                        0&, vbNullString, uStartupInfo, uProcess)
+        ' kernel32's CreateProcessA does not exist under Mono: System.Diagnostics.Process starts the
+        ' program instead. The program is the first word of the command line, or its quoted start.
+        Dim sProgram As String = strCommandLine
+        Dim sArguments As String = ""
+        Dim iEnd As Integer = IIf(strCommandLine.StartsWith(""""), strCommandLine.IndexOf("""", 1) + 1, strCommandLine.IndexOf(" "))
+        If iEnd > 0 Then
+            sProgram = strCommandLine.Substring(0, iEnd).Trim(""""c)
+            sArguments = strCommandLine.Substring(iEnd).Trim()
         End If
 
-        If lRet = 1 Then
-            Do
-                ' Each wait lasts at most lTimeout ms, and messages are pumped between waits. With
-                ' INFINITE the wait returns only when the process ends, so the form does not
-                ' repaint until then.
-                lWaitResult = WaitForSingleObject(uProcess.hProcess, lTimeout)
-                System.Windows.Forms.Application.DoEvents()
-            Loop While lWaitResult = 258
-
-            If GetExitCodeProcess(uProcess.hProcess, lExitCode) <> 0 Then
-                Execute = lExitCode
-            Else
-                Execute = 1
-            End If
-        Else
+        Try
+            Dim StartInfo As New ProcessStartInfo(sProgram, sArguments)
+            StartInfo.UseShellExecute = False
+            StartInfo.CreateNoWindow = (WindowMode = enumShowWindowMode.SW_HIDE)
+            ' An empty directory keeps the caller's current directory.
+            If Len(strCurrentDirectory) > 0 Then StartInfo.WorkingDirectory = strCurrentDirectory
+            ' As before, the wait lasts until the process ends, whatever bWaitOnReturn and lTimeout say.
+            Using uProcess As Process = Process.Start(StartInfo)
+                uProcess.WaitForExit()
+                Execute = uProcess.ExitCode
+            End Using
+        Catch ex As Exception
             Execute = 1
-        End If
-
-        ' Only the process handle is closed here.
-        Call CloseHandle(uProcess.hProcess)
+        End Try
 
       End Function
 

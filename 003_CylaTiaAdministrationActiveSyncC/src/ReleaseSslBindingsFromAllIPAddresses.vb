@@ -40,9 +40,9 @@ Public Class ReleaseSslBindingsFromAllIPAddresses
     End Function
 
     Public Overrides Function IsCurrentlyRelevant() As Boolean
-        ' Only deployment modes ordered after RootOnly need this, and the page shows only if some
+        ' Only deployment modes ordered after SslBindingOnAllInterfacesSite need this, and the page shows only if some
         ' site binds SSL to all addresses.
-        Dim result As Boolean = Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode > ActiveSyncConfiguration.AutoDiscoverDeploymentOption.RootOnly
+        Dim result As Boolean = Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode > AutoDiscoverDeploymentMode.SslBindingOnAllInterfacesSite
 
         If result Then
             ActiveSyncConfiguration.LoadListOfSitesWithAllIPSslBindings(SitesList, Me.Wizard, True)

@@ -35,7 +35,7 @@ Public Class SelectEligibleSslSite
     Public Overrides Function IsCurrentlyRelevant() As Boolean
         ' The list is rebuilt each time relevance is checked, so it reflects the current domain
         ' and sites.
-        Dim isRelevant = Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode >= AutoDiscoverDeploymentMode.NoSite
+        Dim isRelevant = Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode >= AutoDiscoverDeploymentMode.EligibleSslSite
         If isRelevant Then
             SitesList.Items.Clear()
             ' The image list is created only once. Its keys must match the ImageKey strings

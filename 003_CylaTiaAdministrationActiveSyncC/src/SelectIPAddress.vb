@@ -44,7 +44,7 @@ Public Class SelectIPAddress
     Public Overrides Function IsCurrentlyRelevant() As Boolean
         ' Any deployment mode ordered at or after Shared qualifies, so this depends on the enum's
         ' order.
-        Dim relevant As Boolean = (Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode >= AutoDiscoverDeploymentType.Shared)
+        Dim relevant As Boolean = (Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode >= AutoDiscoverDeploymentMode.CylaTiaProtocolsSite)
 
         If (relevant) Then
             ' The page applies when no AutoDiscover site is chosen yet or the protocols site is

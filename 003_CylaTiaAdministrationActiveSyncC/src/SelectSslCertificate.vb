@@ -43,7 +43,7 @@ Public Class SelectSslCertificate
     Public Overrides Function IsCurrentlyRelevant() As Boolean
         ' This is the same rule as SelectIPAddress, but without selecting the protocols site as a
         ' side effect.
-        Dim relevant As Boolean = (Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode >= AutoDiscoverDeploymentType.Shared)
+        Dim relevant As Boolean = (Config.ConfigureAutoDiscover AndAlso Config.AutoDiscoverDeploymentMode >= AutoDiscoverDeploymentMode.CylaTiaProtocolsSite)
 
         If (relevant) Then
             relevant = ((String.IsNullOrEmpty(Config.SelectedAutoDiscoverSiteId) OrElse _

@@ -65,9 +65,9 @@ Public Class MigrationProgress
         ' Set before starting so that closing can cancel the analysis.
         ActiveWorker = Data.WizardSource.Source
         Select Case Data.Scope
-            Case CylaTia.Migration.[Interface].MigrationScope.EntireSystem
+            Case CylaTia.Migration.[Interface].MigrationScope.Server
                 Data.WizardSource.Source.ConstructModelAsync()
-            Case CylaTia.Migration.[Interface].MigrationScope.CurrentPostoffice
+            Case CylaTia.Migration.[Interface].MigrationScope.Postoffice
                 Data.WizardSource.Source.ConstructModelOfPostofficeAsync(Data.PostofficeName)
         End Select
     End Sub

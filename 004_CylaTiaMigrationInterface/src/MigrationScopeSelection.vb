@@ -53,7 +53,7 @@ Public Class MigrationScopeSelection
 
     Public Overrides Sub OnPageAdvance()
         ' IIf returns Object, which is converted back to MigrationScope on assignment.
-        Data.Scope = IIf(MigratePostofficeRadioButton.Checked, MigrationScope.Postoffice, MigrationScope.AllPostoffices)
+        Data.Scope = IIf(MigratePostofficeRadioButton.Checked, MigrationScope.Postoffice, MigrationScope.Server)
         ' ValidatePage has already ensured an item is selected when this radio button is checked.
         If MigratePostofficeRadioButton.Checked Then Data.PostofficeName = SourcePostoffficesList.SelectedItem
     End Sub

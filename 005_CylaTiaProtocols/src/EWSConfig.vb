@@ -385,4 +385,25 @@ Public Class EWSConfig
         End If
     End Sub
 
+
+    ' Values of ItemIdFormat: 1 (the default) is the legacy id layout, 2 the web service item id.
+    Public Enum IdFormatType
+        Legacy = 1
+        WebServiceItemId = 2
+    End Enum
+
+    Public Enum ItemIdFormatOptions
+        Legacy = 1
+        WebServiceFormat = 2
+    End Enum
+
+    ' Values of FolderMappingMode: 1 addresses folders by path, 2 (the default) by mapped folder id.
+    Public Enum FolderMappingModeType
+        Paths = 1
+        Folders = 2
+    End Enum
+
+    ' Key part of the mailbox's distribution group folder
+    Public Const SpecialType_Groups As String = "$Groups"
+
 End Class

@@ -92,6 +92,12 @@ Public Class EWSConfigManager
 
             Return CurrentValue
         End Function
+
+        ' Values of an on/off setting such as "Public Folders Enabled".
+        Public Enum [Enum]
+            Disabled = 0
+            Enabled = 1
+        End Enum
     End Class
 
     Public Class EWSGlobalStringSetting

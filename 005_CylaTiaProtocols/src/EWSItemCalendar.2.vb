@@ -306,7 +306,7 @@ Partial Public Class EWSItemCalendar
     ''' <param name="recurrence">The recurrence which the rule is generated from</param>
     ''' <returns></returns>
     ''' <remarks>If LastOccurence is sepecifed this method will create an until value in the rules. include this if possible for best performance</remarks>
-    Public Shared Function GetRRule(ByVal recurrence As RecurrenceType, LastOccurence As OccurrenceInfoType) As String
+    Public Shared Function GetRRule(ByVal recurrence As EWS.RecurrenceType, LastOccurence As OccurrenceInfoType) As String
         Dim RRule As String = ""
 
 

@@ -289,14 +289,14 @@ Partial Public Class EWSItemCalendar
         AddressMap.UseCache = True
 
         Try
-            AddressMap.AddFilter(Configuration.Schemas.AddressMapColumns.PostOffice, Postoffice)
+            AddressMap.AddFilter(Configuration.Schemas.AddressMapColumns.Account, Postoffice)
             ' Mailbox entries are keyed in the form "[SF:postoffice/mailbox]".
-            AddressMap.AddFilter(Configuration.Schemas.AddressMapColumns.Mailbox, "[SF:" & Postoffice & "/" & Mailbox & "]")
+            AddressMap.AddFilter(Configuration.Schemas.AddressMapColumns.DestinationAddress, "[SF:" & Postoffice & "/" & Mailbox & "]")
 
             If AddressMap.FindFirst Then
                 Do
 
-                    sAttributes = AddressMap.GetProperty(Configuration.Schemas.AddressMapColumns.EmailAddress)
+                    sAttributes = AddressMap.GetProperty(Configuration.Schemas.AddressMapColumns.SourceAddress)
 
                     If Not String.IsNullOrEmpty(sAttributes) Then
                         If sAttributes.StartsWith("[SMTP:") Then

@@ -5,7 +5,7 @@ Partial Public Class EWSItemCalendar
 
     Public Shared Function SetMeetingRequestPropertiesFromStore( _
         ByRef item As EWS.MeetingRequestMessageType, _
-        ByVal oStoreItem As CylaTia.Store.StoreItem, _
+        ByVal oStoreItem As CylaTia.StoreItem, _
         ByVal pathDetails As ItemPathDetailsType, _
         ByVal itemShape As EWS.ItemResponseShapeType, _
         Optional ByVal LoadContext As EWSUtility.MessageLoadContext = EWSUtility.MessageLoadContext.Message) As Boolean

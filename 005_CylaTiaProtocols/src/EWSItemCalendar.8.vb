@@ -408,11 +408,11 @@ Partial Public Class EWSItemCalendar
     Public Shared Function GetTransitionRecurrenceRule(ByVal recurringDate As RecurringDayTransitionType) As String
         Dim Result As String = "FREQ=YEARLY"
 
-        If Not String.IsNullOrEmpty(recurringDate.DayOfWeek) Then
+        If Not String.IsNullOrEmpty(recurringDate.DayOfWeek.ToString) Then
             Result = Result & ";BYDAY="
             Result = Result & recurringDate.Occurrence.ToString
             ' DayOfWeek must have at least two characters, or Substring throws.
-            Result = Result & recurringDate.DayOfWeek.Substring(0, 2).ToUpperInvariant
+            Result = Result & recurringDate.DayOfWeek.ToString.Substring(0, 2).ToUpperInvariant
         End If
 
         ' A Month of 0 or less leaves BYMONTH out.

@@ -731,4 +731,15 @@ Partial Public Class EWSItemCalendar
            Return bReturn
        End Function
 #End Region
+
+    ''' <summary>
+    ''' Selects the required attendees of an event for removal: ATTENDEE values that are neither the
+    ''' chair nor optional or non-participants (an attendee without ROLE is required).
+    ''' </summary>
+    Private Shared Function RemoveNonChairAttendee(ByVal oValue As PriraTo.DAVLIB.VDataValue) As Boolean
+        If oValue Is Nothing OrElse String.Compare(oValue.Name, "ATTENDEE", True) <> 0 Then Return False
+        Dim sAttributes As String = If(oValue.Attributes, "").ToUpperInvariant()
+        Return Not (sAttributes.Contains("CHAIR") OrElse sAttributes.Contains("OPT-PARTICIPANT") OrElse sAttributes.Contains("NON-PARTICIPANT"))
+    End Function
+
    End Class

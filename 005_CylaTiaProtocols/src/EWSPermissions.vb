@@ -1,4 +1,4 @@
-Imports CylaTiaUtility
+Imports CylaTia.Protocols.CylaTiaUtility
 Imports CylaTia.Administration
 Imports CylaTia.Protocols.EWS
 

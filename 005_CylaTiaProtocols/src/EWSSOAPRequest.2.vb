@@ -52,6 +52,10 @@ Public MustInherit Class SOAPRequestProcessor
         EWSSOAPRequest.LogActivity(message, Nothing)
     End Sub
 
+    Public Sub LogActivity(ByVal message As String)
+        EWSSOAPRequest.LogActivity(message, oRequest.User, oRequest.RequestId)
+    End Sub
+
     ''' <summary>
     ''' The MajorBuildNumber and Version config values are written as they are; the other three
     ''' are converted with ToString.

@@ -1,4 +1,4 @@
-Imports StoreIndexUtility
+Imports CylaTia.Protocols.StoreIndexUtility
 Imports CylaTia.Protocols.Diagnostics.PerformanceMonitor
 
 Public Class EWSData

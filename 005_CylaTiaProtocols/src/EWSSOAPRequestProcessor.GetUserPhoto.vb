@@ -6,7 +6,7 @@ Imports System.IO
 Imports System.Xml
 Imports PriraTo.DAVLIB
 Imports CylaTia.Administration
-Imports CylaTia.Common.EWS
+Imports CylaTia.Protocols
 Imports CylaTia.Protocols.EWS
 
 ''' <summary>

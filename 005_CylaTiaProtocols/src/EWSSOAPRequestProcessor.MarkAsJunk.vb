@@ -1,8 +1,8 @@
 Option Explicit On
 Imports CylaTia.MIME
-Imports CylaTia.Common.EWS
+Imports CylaTia.Protocols
 Imports CylaTia.Protocols.EWS
-Imports TypeParser = CylaTia.StoreUtility.EwsTypeParser
+Imports TypeParser = CylaTia.Protocols.TypeParser
 
 ''' <summary>
 ''' Handles MarkAsJunk. For each item it blocks or allows the sender for the mailbox owner and,

@@ -1,5 +1,5 @@
 Imports CylaTia.Administration
-Imports CylaTia.Common.EWS
+Imports CylaTia.Protocols
 Imports CylaTia.Protocols.EWS
 
 ''' <summary>
@@ -27,8 +27,8 @@ Public Class MoveFolderRequestProcessor
             Select Case xmlNode.LocalName.ToLower
                 ' One ToFolderId and any number of FolderIds are read; other elements are
                 ' ignored.
-                Case "tofolderid" : StoreUtility.EwsTypeParser.Parse(xmlNode, Request.ToFolderId, oRequest.nm)
-                Case "folderids" : StoreUtility.EwsTypeParser.Parse(xmlNode, Request.FolderIds, oRequest.nm)
+                Case "tofolderid" : TypeParser.Parse(xmlNode, Request.ToFolderId, oRequest.nm)
+                Case "folderids" : TypeParser.Parse(xmlNode, Request.FolderIds, oRequest.nm)
 
             End Select
         Next
@@ -46,7 +46,7 @@ Public Class MoveFolderRequestProcessor
         Dim oResponseMessagesType As New System.Collections.Generic.List(Of ItemsChoiceType4)
 
         ' The target is resolved once and shared by every folder in the loop.
-        Dim folderTarget = CylaTia.Common.EWS.EWSUtility.GetItemPathDetailsFromFolderId(Request.ToFolderId, oRequest.User)
+        Dim folderTarget = EWSUtility.GetItemPathDetailsFromFolderId(Request.ToFolderId, oRequest.User)
 
         For Each oItem As FolderIdType In Request.FolderIds
 
@@ -64,7 +64,7 @@ Public Class MoveFolderRequestProcessor
                 oMailUserAccess.ValidateAccess(pathInfo, True)
 
                 If oMailUserAccess.HasAccess("F") Then
-                    Dim pathInfoDst = New CylaTia.Common.EWS.ItemPathDetailsType()
+                    Dim pathInfoDst = New ItemPathDetailsType()
                     pathInfoDst = pathInfo.GetClone()
                     Dim name = ItemPathDetailsType.GetChildFolderPathSegment(pathInfo.RelativePath)
                     ' The destination is the target folder path with the segment that

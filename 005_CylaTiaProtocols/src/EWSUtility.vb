@@ -10,6 +10,9 @@ Imports CylaTia.Protocols.EWS
 
 Public Class EWSUtility
 
+    Public Const EWS_MSG_NAMESPACE As String = "http://schemas.microsoft.com/exchange/services/2006/messages"
+
+
     ''' <summary>
     ''' Local domain names, used to avoid config DB hit
     ''' </summary>
@@ -133,10 +136,10 @@ Public Class EWSUtility
                     Using oDomain = New CylaTia.Configuration.Providers.Domain()
                         oDomain.UseCache = True
                         Try
-                            oDomain.AddFilter(CylaTia.Configuration.Schemas.SMTPDomainColumns.ADMINISTRATION, CStr(1))
+                            oDomain.AddFilter(CylaTia.Configuration.Schemas.SMTPDomainColumns.Status, CStr(1))
                             If oDomain.FindFirst Then
                                 Do
-                                    LocalDomains.Add(oDomain.GetPropertyAsString(CylaTia.Configuration.Schemas.SMTPDomainColumns.NAME))
+                                    LocalDomains.Add(oDomain.GetPropertyAsString(CylaTia.Configuration.Schemas.SMTPDomainColumns.DomainName))
                                 Loop While oDomain.FindNext()
                             End If
                         Catch ex As Exception
@@ -159,8 +162,8 @@ Public Class EWSUtility
             Using oDomain = New CylaTia.Configuration.Providers.Domain()
                 oDomain.UseCache = True
                 Try
-                    oDomain.AddFilter(CylaTia.Configuration.Schemas.SMTPDomainColumns.NAME, DomainName)
-                    oDomain.AddFilter(CylaTia.Configuration.Schemas.SMTPDomainColumns.ADMINISTRATION, CStr(1))
+                    oDomain.AddFilter(CylaTia.Configuration.Schemas.SMTPDomainColumns.DomainName, DomainName)
+                    oDomain.AddFilter(CylaTia.Configuration.Schemas.SMTPDomainColumns.Status, CStr(1))
                     ' Without the cache, each call queries for the exact name together with
                     ' the ADMINISTRATION filter.
                     Return oDomain.FindFirst()
@@ -742,7 +745,7 @@ Public Class EWSUtility
                 End Try
             End If
 
-            Dim AttachmentId As String = attachment.AttachmentId
+            Dim AttachmentId As String = attachment.AttachmentId.Id
 
 
         End If

@@ -1,4 +1,4 @@
-Imports CylaTia.Protocols.Common
+Imports CylaTia.Protocols.EWSUtility
 Imports System.Xml
 Imports System.Web
 Imports CylaTia.Protocols.EWS

@@ -1,3 +1,4 @@
+Imports CylaTia.Protocols.EWSUtility
 Imports System.Xml
 Imports CylaTia.Protocols.EWS
 
@@ -46,10 +47,10 @@ Public Class GetAttachmentRequestProcessor
       For Each oChildNode In oRequest.xMethodNode.ChildNodes
         Select Case oChildNode.LocalName.ToLower
           Case "attachmentshape"
-            Call parse(oChildNode, .AttachmentShape, oRequest.nm)
+            Call TypeParser.Parse(oChildNode, .AttachmentShape, oRequest.nm)
 
           Case "attachmentids"
-            Call parseAttachmentIds(oChildNode, .AttachmentIds, oRequest.nm)
+            Call TypeParser.Parse(oChildNode, .AttachmentIds, oRequest.nm)
 
           Case Else
             DoAssert("warning")

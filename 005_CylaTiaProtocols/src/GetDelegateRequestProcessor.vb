@@ -7,7 +7,7 @@ Imports CylaTia.Settings
 Imports CylaTiaUtility.Security
 Imports CylaTia.Administration
 Imports CylaTia.Store
-Imports CylaTiaUtility
+Imports CylaTia.Protocols.CylaTiaUtility
 
 
 ''' <summary>

@@ -1,6 +1,6 @@
 Imports System.Xml
 Imports CylaTia.Protocols.EWS
-Imports CylaTiaUtility
+Imports CylaTia.Protocols.CylaTiaUtility
 Imports System.Web
 
 ''' <summary>

@@ -1,6 +1,6 @@
 Imports CylaTia.Protocols.EWS
 Imports System.Xml
-Imports CylaTiaUtility
+Imports CylaTia.Protocols.CylaTiaUtility
 
 ''' <summary>
 ''' Handles GetUserConfiguration. Only the "CategoryList" configuration gets a reply with data,

@@ -3,7 +3,7 @@ Imports System.Xml
 Imports CylaTia.Administration
 Imports PriraTo
 Imports PriraTo.DAVLIB
-Imports CylaTiaUtility
+Imports CylaTia.Protocols.CylaTiaUtility
 
 ''' <summary>
 ''' Reports the mailbox's autoresponder as EWS out-of-office settings.

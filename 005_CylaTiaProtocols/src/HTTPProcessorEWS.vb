@@ -33,7 +33,7 @@ Public Class HTTPProcessorEWS
         LogActivity("ProcessEWSHTTPRequest:: " & Context.Request.UserHostAddress)
 
         Dim oRequest As EWSSOAPRequest = New EWSSOAPRequest(Context)
-        Dim httpRequest As Web.HttpRequest = Context.Request
+        Dim httpRequest As System.Web.HttpRequest = Context.Request
 
         Try
             ' Returns without writing any response body or status.
@@ -422,7 +422,7 @@ Public Class HTTPProcessorEWS
                             Optional ByVal sStatus As String = "403 Forbidden", _
                             Optional ByVal sResponse As String = "Forbidden")
 
-        Dim oResponse As Web.HttpResponse = Context.Response
+        Dim oResponse As System.Web.HttpResponse = Context.Response
 
         ' Clear discards any buffered output, so the body holds only sResponse.
         oResponse.Clear()

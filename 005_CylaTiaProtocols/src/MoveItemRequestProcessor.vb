@@ -1,3 +1,4 @@
+Imports CylaTia.Protocols.EWSUtility
 Imports System.Xml
 Imports CylaTia.Protocols.EWS
 Imports CylaTia.Administration

@@ -336,14 +336,14 @@ Public Class SubsribeRequestProcessor
                 End If
             End If
 
-            Dim oSubscriptionRegister As Subscriptions.SubscriptionRegister.Subscription = Nothing
+            Dim oSubscriptionRegister As SubscriptionRegister.Subscription = Nothing
             ' The fourth argument is False here and True for the streaming subscription below.
-            oSubscriptionRegister = Subscriptions.SubscriptionRegister.Subscriptions.AddSubscription(Watermark, Me.GetPostoffice, GetMailbox, False, sAgent)
+            oSubscriptionRegister = SubscriptionRegister.Subscriptions.AddSubscription(Watermark, Me.GetPostoffice, GetMailbox, False, sAgent)
             ' The timeout is never below 30. For example, a request of 10 gives 30, and a
             ' request of 45 stays 45.
             oSubscriptionRegister.PullRequestTimeout = Math.Max(pull.Timeout, 30)
             oSubscriptionRegister.WaitTimeoutInMilliSeconds = 30000
-            oSubscriptionRegister.SubscriptionType = Subscriptions.SubscriptionRegister.Subscription.SubscriptionTypes.Pull
+            oSubscriptionRegister.SubscriptionType = SubscriptionRegister.Subscription.SubscriptionTypes.Pull
 
             oSubscriptionRegister.Watermark = Watermark
 
@@ -369,8 +369,8 @@ Public Class SubsribeRequestProcessor
             ' The pull branch logs afterwards, so its count includes it.
             EWSSOAPRequest.LogRequest("Adding Streaming Subscription: " & Watermark & ", Client=" & sAgent & ", Count=" & SubscriptionRegister.Subscriptions.Count, Me.oRequest.User, Me.oRequest.RequestId, Nothing)
 
-            oSubscriptionRegister = Subscriptions.SubscriptionRegister.Subscriptions.AddSubscription(Watermark, Me.GetPostoffice, GetMailbox, True, sAgent)
-            oSubscriptionRegister.SubscriptionType = Subscriptions.SubscriptionRegister.Subscription.SubscriptionTypes.Streaming
+            oSubscriptionRegister = SubscriptionRegister.Subscriptions.AddSubscription(Watermark, Me.GetPostoffice, GetMailbox, True, sAgent)
+            oSubscriptionRegister.SubscriptionType = SubscriptionRegister.Subscription.SubscriptionTypes.Streaming
             oSubscriptionRegister.WaitTimeoutInMilliSeconds = 30000
             oSubscriptionRegister.PullRequestTimeout = 30
 

@@ -424,7 +424,7 @@ Public Class UpdateInboxRulesRequestProcessor
                     If Not Request.Operations Is Nothing Then
                         ' Sets the mailbox rules status option to "1" whenever any operations are
                         ' sent, before any of them run.
-                        Options.SetMailboxOption(Me.GetPostoffice(), User.GetMailboxName(), "MailBox-MailboxRulesStatus", "1")
+                        CylaTia.Configuration.Providers.Options.SetMailboxOption(Me.GetPostoffice(), User.GetMailboxName(), "MailBox-MailboxRulesStatus", "1")
 
                         For Each op In Request.Operations
                             If op.GetType() Is GetType(CreateRuleOperationType) Then

@@ -767,7 +767,7 @@ Public Class AppointmentItems
 
         Using oMailbox As New CylaTia.Administration.Mailbox
             oMailbox.Postoffice = Postoffice
-            oMailbox.Mailbox = Mailbox
+            oMailbox.MailboxName = Mailbox
 
             TimeZoneID = oMailbox.GetTimeZone
             If Not String.IsNullOrEmpty(TimeZoneID) Then
@@ -823,7 +823,7 @@ Public Class AppointmentItems
             Dim sTimeZone As String
             Using oMailbox As New CylaTia.Administration.Mailbox
                 oMailbox.Postoffice = Postoffice
-                oMailbox.Mailbox = Mailbox
+                oMailbox.MailboxName = Mailbox
                 sTimeZone = oMailbox.GetTimeZone
             End Using
 

@@ -137,7 +137,7 @@ L0:
         End If
         Dim Count As Integer = GetFieldCount(AddressList, sDelimiter)
         For n = 1 To Count
-            sItem = GetListItem(AddressList, sDelimiter, n)
+            sItem = PriraTo.modStrings.GetListItem(AddressList, sDelimiter, n)
             If (InStr(1, sList, sDelimiter & sItem & sDelimiter, CompareMethod.Text) >= 1) Or (InStr(1, sList, sItem & sDelimiter, CompareMethod.Text) >= 1) Or (LCase(sList) = LCase(sItem)) Or (InStr(1, sList, sItem & sDelimiter, CompareMethod.Text) = Len(sList) - (Len(sItem) - 1)) Then
             Else
                 If Len(sList) <= 0 Then
@@ -638,6 +638,15 @@ L0:
         End If
         Return (sTime)
     End Function
+    ''' <summary>
+    ''' The RFC 822 date of CurrentDateTime as seen in the zone whose bias is lOffset (the minutes
+    ''' added to local time to reach UTC, as Mailbox.GetGMTAdjustment gives them): 480 gives "-0800".
+    ''' </summary>
+    Public Function FormatMessageMailTime(ByVal CurrentDateTime As DateTime, ByVal lOffset As Integer) As String
+        Dim LocalTime As DateTime = CurrentDateTime.ToUniversalTime().AddMinutes(-lOffset)
+        Dim iZone As Integer = Math.Abs(lOffset)
+        Return GetWeekDay(LocalTime) & ", " & Day(LocalTime) & " " & GetMonth(LocalTime) & " " & LocalTime.Year & " " & Format(LocalTime, "HH:mm:ss") & " " & If(lOffset > 0, "-", "+") & Format(iZone \ 60, "00") & Format(iZone Mod 60, "00")
+    End Function
     Public Function GetMailboxTimeOffset(ByRef CurrentDateTime As DateTime, ByRef sMailbox As String, ByRef sPostoffice As String, ByRef sOffset As String) As Long
         Dim lOffset As Integer = 0
         Dim sTime As String
@@ -653,13 +662,13 @@ L0:
         If Len(sOffset) = 0 Or IsNumeric(sOffset) = False Then
             Dim Mailbox As New CylaTia.Administration.Mailbox
             Mailbox.Postoffice = sPostoffice
-            Mailbox.Mailbox = sMailbox
+            Mailbox.MailboxName = sMailbox
             Dim sZone As String = Mailbox.GetTimeZone()
             If Len(sZone) = 0 Then
                 'No time zone, use 0 as the offset
                 lOffset = CInt(-1 * GetMailboxTimeOffset)
             Else
-                lOffset = Mailbox.GetGMTAdjustment(sZone)
+                lOffset = CInt(Mailbox.GetGMTAdjustment(sZone))
             End If
         Else
             lOffset = CInt(sOffset)
@@ -718,11 +727,11 @@ L0:
     Public Function GetNameFromString(ByVal sItem As String) As String
         Dim sTemp As String = ""
 
-        sTemp = GetSubString(LCase(sItem), "name=""", """")
+        sTemp = PriraTo.modStrings.GetSubString(LCase(sItem), "name=""", """")
         If Len(sTemp) = 0 Then
-            sTemp = GetSubString(LCase(sItem), "name=", vbCrLf)
+            sTemp = PriraTo.modStrings.GetSubString(LCase(sItem), "name=", vbCrLf)
             If Len(sTemp) = 0 Then
-                sTemp = GetSubString(LCase(sItem), "name = """, """")
+                sTemp = PriraTo.modStrings.GetSubString(LCase(sItem), "name = """, """")
             End If
         End If
 

@@ -1,6 +1,6 @@
 Option Strict On
 
-Imports ARPDev.HTMLProcessor
+Imports PriraTo.HTMLProcessor
 
 
 Public Module HTTPMessage

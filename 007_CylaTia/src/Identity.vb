@@ -95,7 +95,7 @@ Public Class DefaultAddressMapIdentity : Inherits Identity
         SignatureID = ""
         Dim oMailbox As New Mailbox
         oMailbox.Postoffice = Postoffice
-        oMailbox.Mailbox = Mailbox
+        oMailbox.MailboxName = Mailbox
         DisplayName = oMailbox.GetDisplayName()
     End Sub
 

@@ -54,7 +54,7 @@ Public Class LanguageTokens
         Dim sFileName, sFilePath As String
 
         Try
-            For Each sFileName In Directory.GetFiles(sRootLanguageFolder, sFileMask)
+            For Each sFileName In System.IO.Directory.GetFiles(sRootLanguageFolder, sFileMask)
                 sFilePath = Path.GetFileName(sFileName)
 
                 sLang = LanguageTokens.GetLanguageFromFileName(sFilePath, "en")
@@ -85,7 +85,7 @@ Public Class LanguageTokens
                 LanguageNamespaces.Items.Add(sNamespace, oLanguages)
             End If
 
-            For Each sFileName In Directory.GetFiles(sRootLanguageFolder, sFileMask)
+            For Each sFileName In System.IO.Directory.GetFiles(sRootLanguageFolder, sFileMask)
                 sFilePath = Path.GetFileName(sFileName)
 
                 sLang = LanguageTokens.GetLanguageFromFileName(sFilePath, "en")

@@ -159,7 +159,7 @@ Public Class Mailbox
             ' whole file is passed to the header decoder.
             Dim lHeader As Long = Len("Subject: ")
             Dim lSubjStart As Long = lStart + lHeader
-            lEnd = InStr(lStart, sContents, ControlChars.CrLf)
+            lEnd = InStr(CInt(lStart), sContents, ControlChars.CrLf)
             sSubject = Mid(sContents, lSubjStart, lEnd - lSubjStart)
         Else
             sSubject = sContents

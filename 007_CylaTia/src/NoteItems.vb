@@ -11,7 +11,7 @@ Public Class NoteItems
     ''' Returns 1 only when the start date was read and offset. A Subject failure does not
     ''' change the result, and errors reading ID are not caught.
     ''' </summary>
-    Public Function GetNoteItemProps(ByRef AppProps As NoteItemProps, ByVal oStoreItem As Store.StoreItem, Optional lOffset As Long = 0) As Long
+    Public Function GetNoteItemProps(ByRef AppProps As NoteItemProps, ByVal oStoreItem As StoreItem, Optional lOffset As Long = 0) As Long
 
         Dim HadError As Boolean = False
 

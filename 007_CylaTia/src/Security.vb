@@ -420,7 +420,7 @@ Public Class Security
                     sThisItem = "<MAILBOX ID=""" & sMailbox.ToUpperInvariant & """>"
                     If InStr(1, SB, sThisItem) <= 0 Then
                         'get mailbox display name
-                        oMailbox = New Mailbox() With {.Postoffice = sPostoffice, .Mailbox = sMailbox}
+                        oMailbox = New Mailbox() With {.Postoffice = sPostoffice, .MailboxName = sMailbox}
                         sDisplayName = oMailbox.GetDisplayName
                         If sDisplayName = "" Then sDisplayName = sMailbox
 
@@ -804,7 +804,7 @@ Public Class Security
             ' 30/06/10 - remove reference to CMS , was causing ME-12071 and ME-12073
             MyConnectionsFile = GetPostofficeRootPath(Me.CurrentPostoffice) & "\MAILROOT\" & Me.CurrentUser & "\_Connections.XML"
 
-            If Not modLibrary.FileExists(MyConnectionsFile) Then Return Nothing
+            If Not Administration.modLibrary.FileExists(MyConnectionsFile) Then Return Nothing
             oDataSet1.ReadXml(MyConnectionsFile, XmlReadMode.InferSchema)
             If oDataSet1.Tables.Count > 0 Then
                 dv2 = New DataView(oDataSet1.Tables(0))
@@ -1249,7 +1249,7 @@ Public Class Security
             sDir = GetPostofficeRootPath(Me.CurrentPostoffice) & "\MAILROOT\" & Me.CurrentUser & "\Calendar"
             bHasTable = False
 
-            For Each sFile In Directory.GetFiles(sDir, "*.ics")
+            For Each sFile In System.IO.Directory.GetFiles(sDir, "*.ics")
                 If Not bHasTable And dvCylaTia Is Nothing Then
                     ioTable = New DataTable("shares")
 

@@ -16,7 +16,7 @@ Public Class StoreFolders
     Public Host As String
 
     Public Function SetHost() As Integer
-        Return SetCurrentHost(Host)
+        Return modStore.SetCurrentHost(Host)
     End Function
 
     Public Function FindFirstFolder() As Integer
@@ -115,8 +115,8 @@ Public Class StoreFolders
     ''' ParentFolderPath names the folder to scan; ReScan goes through by reference to
     ''' ScanFolders.
     ''' </summary>
-    Public Function IndexFolder(ByRef ReScan As Boolean) As Integer
-        IndexFolder = ScanFolders(CString(ParentFolderPath), ReScan)
+    Public Function IndexFolder(Optional ByRef ReScan As Boolean = False) As Integer
+        IndexFolder = ScanFolders(CString(ParentFolderPath), ReScan, False)
     End Function
     Public Function IndexContactsFolder(ByRef ReScan As Boolean) As Integer
         IndexContactsFolder = ScanContacts(CString(ParentFolderPath), ReScan)
@@ -124,16 +124,16 @@ Public Class StoreFolders
 
     Public Function GetPhysicalPath(ByVal RelativePath As String, ByVal Username As String, ByVal Postoffice As String) As String
         ' Forward slashes become backslashes before SecurePath sees the path.
-        Dim PhysicalPath As String = ItemPathDetails.SecurePath(Replace(RelativePath, "/", "\"))
+        Dim PhysicalPath As String = ItemPathDetailsBase.SecurePath(Replace(RelativePath, "/", "\"))
         Dim BasePath As String = ""
 
         'If we haven't specified a fileroot path, then we must put the base path in here...
         If Not PhysicalPath.StartsWith("$FILEROOT") Or PhysicalPath.Contains(":") Then
-            BasePath = CylaTia.Administration.Common.GetPostofficeRoot(Postoffice) & "\FILEROOT\" & Username
+            BasePath = CylaTia.Common.GetPostofficeRoot(Postoffice) & "\FILEROOT\" & Username
         Else
             ' Example: with post office root R and user U, "$FILEROOT\Docs" becomes
             ' "R\FILEROOT\U\Docs".
-            BasePath = Replace(PhysicalPath, "$FILEROOT", CylaTia.Administration.Common.GetPostofficeRoot(Postoffice) & "\FILEROOT\" & Username)
+            BasePath = Replace(PhysicalPath, "$FILEROOT", CylaTia.Common.GetPostofficeRoot(Postoffice) & "\FILEROOT\" & Username)
         End If
 
         ' If we specify a UNC share, then we have to reinstate the leading //
@@ -153,7 +153,7 @@ Public Class StoreFolders
         Dim MailRoot As String
         Using SysOption As New SystemOption
             SysOption.Host = Host
-            SysOption.Scope = Administration.SystemOptionScope.PostOffice
+            SysOption.Scope = Configuration.Schemas.OptionsScope.Postoffice
             SysOption.Query = Postoffice
             SysOption.ValueName = "MailRoot"
             SysOption.GetOption()

@@ -146,7 +146,7 @@ Public Class StoreUtilities
     End Function
 
     Public Function Date_GetWeekday(ByVal InDate As Date) As String
-        Date_GetWeekday = WeekdayName(Weekday(InDate, vbSunday), True, FirstDayOfWeek.System)
+        Date_GetWeekday = WeekdayName(Weekday(InDate, vbSunday), True, Microsoft.VisualBasic.FirstDayOfWeek.System)
     End Function
 
     Public Function Date_GetMonth(ByVal InDate As Date) As String

@@ -16,6 +16,23 @@ Public Module modLogging
     Public Const Action_Errors As Long = 11
     Public Const Action_Debug As Long = 12
 
+    ''' <summary>Action numbers of LogAction for message details (the Action_ values).</summary>
+    Public Enum LogActionTypes
+        ActionMessageGetDetails = Action_GetMessageDetails
+        ActionMessageGetDetailsCompleted = Action_Debug
+    End Enum
+
+    ''' <summary>Action numbers of LogAction for message copying.</summary>
+    Public Enum LogAreaNumber
+        Message = Action_Debug
+        MessageError = Action_Errors
+    End Enum
+
+    ''' <summary>Action numbers of LogAction for web mail events.</summary>
+    Public Enum Events
+        WebMailError = Action_Errors
+    End Enum
+
     Public gSystemLogActions As String
     Public LoggingStatus As Long = 0
     Public sIdentity As String

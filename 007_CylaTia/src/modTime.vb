@@ -1,4 +1,4 @@
-Imports ARPDev.DAVLIB
+Imports PriraTo.DAVLIB
 
 Public Module modTime
 

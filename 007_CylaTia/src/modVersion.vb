@@ -31,21 +31,19 @@ Module modVersion
 
         Dim sVersion As String
 
-        With Administration.RegistryAccess
             ' Get the version for the local machine
-            sVersion = .GetRegistryString("SOFTWARE\cylatia\cylatia", "Enterprise Version", "", "")
+            sVersion = Administration.RegistryAccess.GetRegistryString("SOFTWARE\cylatia\cylatia", "Enterprise Version", "", "")
             ' The Enterprise value wins over the Professional one. "2.0" is returned when
             ' neither is set.
             If Len(sVersion) = 0 Then
 
-                sVersion = .GetRegistryString("SOFTWARE\cylatia\cylatia", "Professional Version", "", "")
+                sVersion = Administration.RegistryAccess.GetRegistryString("SOFTWARE\cylatia\cylatia", "Professional Version", "", "")
                 If Len(sVersion) = 0 Then
                     sVersion = "2.0"
                 End If
 
 
             End If
-        End With
 
         Return sVersion
 

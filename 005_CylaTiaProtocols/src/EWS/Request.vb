@@ -92,14 +92,12 @@ Partial Public MustInherit Class BaseMoveCopyFolderType
     ''' Shared body of MoveFolderType and CopyFolderType. The subclasses add no members, so the
     ''' class of the request alone tells a move from a copy.
     ''' </summary>
-    Private toFolderIdField As BaseFolderIdType
+    Private toFolderIdField As TargetFolderIdType
     
     Private folderIdsField() As BaseFolderIdType
     
     '''<remarks/>
-    <System.Xml.Serialization.XmlElementAttribute("DistinguishedFolderId", GetType(DistinguishedFolderIdType)),  _
-     System.Xml.Serialization.XmlElementAttribute("FolderId", GetType(FolderIdType))>  _
-    Public Property ToFolderId() As BaseFolderIdType
+    Public Property ToFolderId() As TargetFolderIdType
         Get
             Return Me.toFolderIdField
         End Get
@@ -277,7 +275,7 @@ Partial Public MustInherit Class BaseMoveCopyItemType
     ''' Shared body of MoveItemType and CopyItemType. The empty subclasses leave the request class
     ''' as the only difference between a move and a copy.
     ''' </summary>
-    Private toFolderIdField As BaseFolderIdType
+    Private toFolderIdField As TargetFolderIdType
     
     ''' <summary>
     ''' Entries are written inside an ItemIds element, and Nothing entries are dropped because
@@ -294,9 +292,7 @@ Partial Public MustInherit Class BaseMoveCopyItemType
     Private returnNewItemIdsFieldSpecified As Boolean
     
     '''<remarks/>
-    <System.Xml.Serialization.XmlElementAttribute("DistinguishedFolderId", GetType(DistinguishedFolderIdType)),  _
-     System.Xml.Serialization.XmlElementAttribute("FolderId", GetType(FolderIdType))>  _
-    Public Property ToFolderId() As BaseFolderIdType
+    Public Property ToFolderId() As TargetFolderIdType
         Get
             Return Me.toFolderIdField
         End Get
@@ -375,7 +371,7 @@ Partial Public Class ResolveNamesType
     ''' Without SearchScopeSpecified, no scope is sent, and SearchScope holds the enum's zero value,
     ''' which the client did not pick.
     ''' </summary>
-    Private searchScopeField As ResolveNamesSearchLocationType
+    Private searchScopeField As ResolveNamesSearchScopeType
     
     Private searchScopeFieldSpecified As Boolean
     
@@ -417,7 +413,7 @@ Partial Public Class ResolveNamesType
     End Property
     
     '''<remarks/>
-    Public Property SearchScope() As ResolveNamesSearchLocationType
+    Public Property SearchScope() As ResolveNamesSearchScopeType
         Get
             Return Me.searchScopeField
         End Get
@@ -995,7 +991,7 @@ Partial Public Class FindItemType
     ''' <summary>
     ''' Each entry becomes a SortDirection element inside SortOrder, and array order is kept.
     ''' </summary>
-    Private sortOrderField() As SortResultsType
+    Private sortOrderField() As FieldOrderType
     
     Private queryStringField As SearchQueryStringType
     
@@ -1144,8 +1140,8 @@ Partial Public Class FindItemType
     End Property
     
     '''<remarks/>
-    <System.Xml.Serialization.XmlArrayItemAttribute("SortDirection", IsNullable:=False)>  _
-    Public Property SortOrder() As SortResultsType()
+    <System.Xml.Serialization.XmlArrayItemAttribute("FieldOrder", IsNullable:=False)>  _
+    Public Property SortOrder() As FieldOrderType()
         Get
             Return Me.sortOrderField
         End Get
@@ -1460,7 +1456,7 @@ Partial Public Class GetItemType
     ''' Item maps to the ItemShape element. Shape is a second element of the same type, and each
     ''' reads back only into its own property.
     ''' </summary>
-    Private itemShape As ItemResponseShapeType
+    Private itemShapeField As ItemResponseShapeType
     
     Private shapeField As ItemResponseShapeType
     
@@ -1468,12 +1464,12 @@ Partial Public Class GetItemType
     
     '''<remarks/>
     <System.Xml.Serialization.XmlElementAttribute("ItemShape")>  _
-    Public Property Item() As ItemResponseShapeType
+    Public Property ItemShape() As ItemResponseShapeType
         Get
-            Return Me.itemShape
+            Return Me.itemShapeField
         End Get
         Set
-            Me.itemShape = Value
+            Me.itemShapeField = Value
         End Set
     End Property
     
@@ -1528,7 +1524,7 @@ Partial Public Class CreateItemType
     ''' <summary>
     ''' Entries are written inside Items, and Nothing entries are dropped.
     ''' </summary>
-    Private itemsField() As NonEmptyArrayOfAllItemsType
+    Private itemsField As NonEmptyArrayOfAllItemsType
     
     ''' <summary>
     ''' MessageDisposition is sent only while MessageDispositionSpecified is True; otherwise its
@@ -1556,8 +1552,7 @@ Partial Public Class CreateItemType
     End Property
     
     '''<remarks/>
-    <System.Xml.Serialization.XmlArrayItemAttribute(IsNullable:=False)>  _
-    Public Property Items() As NonEmptyArrayOfAllItemsType()
+    Public Property Items() As NonEmptyArrayOfAllItemsType
         Get
             Return Me.itemsField
         End Get
@@ -1696,7 +1691,7 @@ Partial Public Class SyncFolderItemsType
     ''' <summary>
     ''' Item maps to the ItemShape element, kept apart from the Shape element.
     ''' </summary>
-    Private itemShape As ItemResponseShapeType
+    Private itemShapeField As ItemResponseShapeType
     
     Private shapeField As ItemResponseShapeType
     
@@ -1724,12 +1719,12 @@ Partial Public Class SyncFolderItemsType
     
     '''<remarks/>
     <System.Xml.Serialization.XmlElementAttribute("ItemShape")>  _
-    Public Property Item() As ItemResponseShapeType
+    Public Property ItemShape() As ItemResponseShapeType
         Get
-            Return Me.itemShape
+            Return Me.itemShapeField
         End Get
         Set
-            Me.itemShape = Value
+            Me.itemShapeField = Value
         End Set
     End Property
     
@@ -1812,7 +1807,7 @@ Partial Public Class SyncFolderHierarchyType
     ''' <summary>
     ''' Folder maps to the FolderShape element, separate from Shape.
     ''' </summary>
-    Private folderShape As FolderResponseShapeType
+    Private folderShapeField As FolderResponseShapeType
     
     Private shapeField As FolderResponseShapeType
     
@@ -1825,12 +1820,12 @@ Partial Public Class SyncFolderHierarchyType
     
     '''<remarks/>
     <System.Xml.Serialization.XmlElementAttribute("FolderShape")>  _
-    Public Property Folder() As FolderResponseShapeType
+    Public Property FolderShape() As FolderResponseShapeType
         Get
-            Return Me.folderShape
+            Return Me.folderShapeField
         End Get
         Set
-            Me.folderShape = Value
+            Me.folderShapeField = Value
         End Set
     End Property
     

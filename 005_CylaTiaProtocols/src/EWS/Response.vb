@@ -4,7 +4,7 @@ Imports System.Xml.Serialization
 
 Namespace EWS
 Partial Public Class ArchiveItemResponseType
-	Inherits ResponseObjectType
+	Inherits BaseResponseMessageType
 	
     ''' <summary>
     ''' Each id is written as an ArchiveItemResult element inside Items, and Nothing entries are
@@ -25,7 +25,7 @@ Partial Public Class ArchiveItemResponseType
 End Class
 
 Partial Public Class ResolveNamesResponseType
-	Inherits ResponseObjectType
+	Inherits BaseResponseMessageType
 	
     Private resolutionSetField As ArrayOfResolutionType
     
@@ -59,16 +59,6 @@ End Class
 '''<remarks/>
 Partial Public Class ConvertIdResponseMessageType
     Inherits ResponseMessageType
-    
-    '''<remarks/>
-    Public Property AlternateId() As AlternateIdBaseType
-        Get
-            Return Me.alternateIdField
-        End Get
-        Set
-            Me.alternateIdField = value
-        End Set
-    End Property
 End Class
 
 Partial Public Class FindMessageTrackingReportResponseMessageType
@@ -120,32 +110,23 @@ End Class
 Partial Public Class GetSharingFolderResponseMessageType
     Inherits ResponseMessageType
     
-    '''<remarks/>
-    Public Property SharingFolderId() As SharingFolderIdType
-        Get
-            Return Me.sharingFolderIdField
-        End Get
-        Set
-            Me.sharingFolderIdField = Value
-        End Set
-    End Property
 End Class
 
 Partial Public Class GetUserOofSettingsResponseMessageType
     Inherits ResponseMessageType
     
-    Private oofSettingsField As OofSettingsType
+    Private oofSettingsField As UserOofSettings
     
     ''' <summary>
     ''' AllowExternalOof is sent only while AllowExternalOofSpecified is True; otherwise the enum's
     ''' zero value it holds was not reported.
     ''' </summary>
-    Private allowExternalOofField As ExternalAudienceType
+    Private allowExternalOofField As ExternalAudience
     
     Private allowExternalOofFieldSpecified As Boolean
     
     '''<remarks/>
-    Public Property OofSettings() As OofSettingsType
+    Public Property OofSettings() As UserOofSettings
         Get
             Return Me.oofSettingsField
         End Get
@@ -155,7 +136,7 @@ Partial Public Class GetUserOofSettingsResponseMessageType
     End Property
     
     '''<remarks/>
-    Public Property AllowExternalOof() As ExternalAudienceType
+    Public Property AllowExternalOof() As ExternalAudience
         Get
             Return Me.allowExternalOofField
         End Get
@@ -187,15 +168,15 @@ Partial Public Class GetRoomListsResponseMessageType
 	''' Entries are typed Object under the element name Address, so each value's runtime type
 	''' decides how it is written, and Nothing entries are dropped.
 	''' </summary>
-	Private roomListsField() As Object
+	Private roomListsField() As EmailAddressType
 
 	'''<remarks/>
 	<System.Xml.Serialization.XmlArrayItemAttribute("Address", IsNullable:=False)>  _
-	Public Property RoomLists() As Object()
+	Public Property RoomLists() As EmailAddressType()
 		Get
 			Return Me.roomListsField
 		End Get
-		Set(ByVal value As Object())
+		Set(ByVal value As EmailAddressType())
 			Me.roomListsField = value
 		End Set
 	End Property

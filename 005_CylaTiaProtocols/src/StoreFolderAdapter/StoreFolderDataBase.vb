@@ -6,7 +6,7 @@ Friend Class ItemRow
 
     Private DataRow As System.Data.DataRow
 
-    Private IndexItem As Store.StoreIndex.XMLIndex.IndexItem
+    Private IndexItem As StoreIndex.XMLIndex.IndexItem
 
     ''' <summary>
     ''' Returns False when the record's elements cannot be read. GetRows then skips the row.
@@ -261,14 +261,14 @@ Friend Class StoreFolderDataBaseXML
         bSuccess = True
         Select Case LocationDetails.ContainerObjectType
             Case EWSUtility.EWSFolderObjectType.Contacts
-                Dim IndexReaderContacts As New CylaTia.Store.StoreIndex.XMLIndex
+                Dim IndexReaderContacts As New CylaTia.StoreIndex.XMLIndex
                 ' Contacts load from the fully qualified path, while other folders load from the
                 ' store folder path.
                 If IndexReaderContacts.Load(LocationDetails.GetFullyQualifiedPath(False, Nothing), True, True) Then
                     IndexReader = IndexReaderContacts
                 End If
             Case Else
-                Dim IndexReaderCollection As New CylaTia.Store.StoreIndex.XMLIndex
+                Dim IndexReaderCollection As New CylaTia.StoreIndex.XMLIndex
                 If IndexReaderCollection.Load(LocationDetails.GetStoreFolderPath(), True, True) Then
                     IndexReader = IndexReaderCollection
                 Else
@@ -372,7 +372,7 @@ Friend MustInherit Class StoreFolderDataBase
 
 
             ' Headers are read only when the load context reaches ReadHeaders.
-            If LoadContext >= EWSUtility.MessageLoadContext.ReadHeaders Then
+            If LoadContext >= EWSUtility.MessageLoadContext.Headers Then
                 bSuccess = EWSItemMessage.SetMessageItemProperties(item, extendedProperties, pathDetails, ItemShape, Nothing, LoadContext)
             End If
 

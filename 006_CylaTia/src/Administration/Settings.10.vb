@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Xml.Serialization
 Imports CylaTia.Administration.SettingsHelper
 Imports CylaTia.Administration.IniSupport
-Imports CylaTia.Library.RegistrySupport.RegistryAccess
+Imports CylaTia.Administration.RegistryAccess
 
 Namespace Administration
 Partial Public Class Settings
@@ -181,7 +181,7 @@ Partial Public Class Settings
 
         ' Splits at the first colon only, so later colons stay in the remainder. For example
         ' "smtproot:\Commands" gives "smtproot" and "\Commands".
-        Dim strSource As String() = oSetting.Source.Split(":", 2)
+        Dim strSource As String() = oSetting.Source.Split(New Char() {":"c}, 2)
 
         If strSource.Length >= 1 AndAlso Not strSource(0) = "registry" Then
 

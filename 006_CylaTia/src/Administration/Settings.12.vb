@@ -210,8 +210,8 @@ Partial Public Class Settings
         End If
         ' Each access entry is used as both key and value.
         For Each sValue In POPAccess.GetAccessList(sServiceCode, iAccess, "")
-            list.Add(New SettingKeyValuePair(key:=sValue,
-                                             value:=sValue))
+            list.Add(New SettingKeyValuePair(oKey:=sValue,
+                                             oValue:=sValue))
         Next
         Return list
     End Function
@@ -454,8 +454,8 @@ Partial Public Class Settings
         End If
 
         For Each sValue In SMTPAccess.GetAccessList(sServiceCode, iAccess, "")
-            list.Add(New SettingKeyValuePair(key:=sValue,
-                                             value:=sValue))
+            list.Add(New SettingKeyValuePair(oKey:=sValue,
+                                             oValue:=sValue))
         Next
         Return list
     End Function
@@ -467,8 +467,8 @@ Partial Public Class Settings
 
         sSection = ""
         For Each sValue In SMTPAccess.GetSMTPBlockedAddressList(sSection)
-            list.Add(New SettingKeyValuePair(key:=sValue,
-                                             value:=sValue))
+            list.Add(New SettingKeyValuePair(oKey:=sValue,
+                                             oValue:=sValue))
         Next
 
         Return list
@@ -540,8 +540,8 @@ Partial Public Class Settings
         ' Otherwise only 0 and 1 are offered.
         If GetProductVersion("") > 9 Then
             Select Case Licensing.GetEdition("")
-                Case Licensing.ProductEdition.EnterpriseWithMailStore, Licensing.ProductEdition.EnterpriseWithMicrosoftStore,
-                    Licensing.ProductEdition.EnterprisePlusWithMailStore
+                Case Licensing.ProductEdition.Enterprise,
+                    Licensing.ProductEdition.Premium
 
                     list.Add(New SettingKeyValuePair("2", "Both (Smarthost and copy if mailbox is local)"))
             End Select

@@ -289,7 +289,7 @@ Partial Public Class Settings
                         Case "ipaddresslist"
                             ' Disables validation for the above template type.
                         Case "domainname"
-                            If Not Domain.ValidDomainName(value) Then
+                            If Not Domain.ValidDomain(value, True) Then
                                 HasError = True
                                 ErrorString = "Invalid Domain Name."
                             End If

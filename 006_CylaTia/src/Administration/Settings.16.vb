@@ -364,7 +364,8 @@ Partial Public Class Settings
 
             Dim size As Integer = buffer.Capacity
 
-            GetLongPathName(shortName, buffer, size)
+            ' As GetLongPathName, an existing path is given back and a missing one gives "".
+            If IO.File.Exists(shortName) OrElse IO.Directory.Exists(shortName) Then buffer.Append(shortName)
 
             Return (buffer.ToString)
         End Function
@@ -405,21 +406,21 @@ Partial Public Class Settings
             Return bStatus
         End Function
 
-        Private Function SetGeoRestriction(Optional ByVal dicParams As Dictionary(Of String, String) = Nothing, Optional ByVal Scope As Integer = SystemOption.Scope.Postoffice)
+        Private Function SetGeoRestriction(Optional ByVal dicParams As Dictionary(Of String, String) = Nothing, Optional ByVal Scope As Integer = SystemOptionScope.Postoffice)
             Dim iResult As Integer = 0
 
             Dim sRestrictionType As String = "Blacklist"
             Dim sRestriction As String = ""
             Dim sPostoffice As String = "GLOBAL"
 
-            If (Scope = CylaTia.Administration.SystemOption.Scope.Mailbox) Then
+            If (Scope = SystemOptionScope.Mailbox) Then
                 dicParams.TryGetValue("Postoffice", sPostoffice)
             End If
 
             If Not String.IsNullOrEmpty(sPostoffice) Then
 
                 Try
-                    If (Scope = CylaTia.Administration.SystemOption.Scope.Postoffice) Then
+                    If (Scope = SystemOptionScope.Postoffice) Then
                         sRestrictionType = dicParams("sysGeo-Login-RestrictionType")
                     Else
                         sRestrictionType = dicParams("poGeo-Login-RestrictionType")

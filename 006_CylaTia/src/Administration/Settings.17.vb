@@ -121,7 +121,7 @@ Partial Public Class Settings
                                 ' Not Implented, included as per controls
                                 iResult = 1
                             Else
-                                iResult = SystemOption.SetSystemOption(SystemOptionType.Global, "GLOBAL", Me.keyname, Me.value, "")
+                                iResult = SystemOption.SetSystemOption(SystemOptionScope.Global, "GLOBAL", Me.keyname, Me.value, "")
 
                                 ' Unlike the registry branch, only a result of 0 is treated as
                                 ' failure for SetSystemOption.
@@ -413,7 +413,7 @@ Partial Public Class Settings
                                     ElseIf Me.id = "mailboxPublish" Then
                                         Using ADSetter As New CylaTia.Mailbox
                                             ADSetter.Postoffice = sPostoffice
-                                            ADSetter.Mailbox = sMailbox
+                                            ADSetter.MailboxName = sMailbox
                                             iResult = 0
                                             ' Me.value is a String compared with an Integer, so it
                                             ' is compared as a number and text that is not numeric
@@ -469,7 +469,7 @@ Partial Public Class Settings
                                         ' Mailbox options are keyed by post office and mailbox
                                         ' joined with a slash: post office "Sales" and mailbox
                                         ' "info" give "Sales/info".
-                                        iResult = SystemOption.SetSystemOption(SystemOptionType.Mailbox, sPostoffice + "/" + sMailbox, Me.keyname, Me.value, "")
+                                        iResult = SystemOption.SetSystemOption(SystemOptionScope.Mailbox, sPostoffice + "/" + sMailbox, Me.keyname, Me.value, "")
 
                                         If iResult = 0 Then
                                             sError = "Set mailbox option failed for: " + Me.keyname
@@ -533,7 +533,7 @@ Partial Public Class Settings
 
                                             End Using
                                         Else
-                                            iResult = SystemOption.SetSystemOption(SystemOptionType.postoffice, sPostoffice, Me.keyname, Me.value, "")
+                                            iResult = SystemOption.SetSystemOption(SystemOptionScope.Postoffice, sPostoffice, Me.keyname, Me.value, "")
 
                                             If iResult = 0 Then
                                                 sError = "Set postoffice option failed for: " + Me.keyname

@@ -1,5 +1,5 @@
 Imports CylaTia.Administration.Web.Servers
-Imports ARPDev.Core.Helper
+Imports PriraTo.Core.Helper
 Imports Microsoft.Win32
 
 Namespace Administration
@@ -10,9 +10,6 @@ Namespace Administration
 
 
         Partial Public Class Setting
-            <Xml.Serialization.XmlAttribute("datatype")> Public datatype As String
-            <Xml.Serialization.XmlAttribute("control")> Public control As String
-            <Xml.Serialization.XmlElement("key")> Public keyname As String
 
             ''' <summary>
             ''' Any datatype other than "regsz" or "dword" returns an empty string.

@@ -13,13 +13,6 @@ Namespace Administration
 
 
 			''' <summary>
-			''' Excluded from XML so that expansion state never persists with the setting
-			''' definition.
-			''' </summary>
-			<Xml.Serialization.XmlIgnore()> Public SourceExpanded As Boolean
-
-
-			''' <summary>
 			''' These numbers are written into the string ControlState. 2 marks a value taken from
 			''' an overriding setting.
 			''' </summary>
@@ -421,7 +414,7 @@ Namespace Administration
 												With oMbox
 													.Host = sHost
 													.Postoffice = sPO
-													.Mailbox = sMailbox
+													.MailboxName = sMailbox
 
 													' The directory-publishing flag is returned as "1"
 													' or "0".

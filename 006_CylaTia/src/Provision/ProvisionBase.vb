@@ -158,9 +158,9 @@ Public MustInherit Class ProvisionBase
                 Dim sPath As String
                 sPath = CylaTia.Administration.modConfig.GetMailConfigDirectory("")
                 sPath += "\Services"
-                Directory.CreateDirectory(sPath)
+                IO.Directory.CreateDirectory(sPath)
                 sPath += "\" & Code
-                Directory.CreateDirectory(sPath)
+                IO.Directory.CreateDirectory(sPath)
                 _OutputDirectory = New DirectoryInfo(sPath)
             End If
             Return _OutputDirectory

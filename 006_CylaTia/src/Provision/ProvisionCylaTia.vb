@@ -1,5 +1,5 @@
 Imports System.Net
-Imports CylaTia.Administration.Common
+Imports CylaTia.Administration.modConfig
 Imports System.IO
 Imports CylaTia.Administration
 Imports System.ComponentModel
@@ -585,11 +585,11 @@ Partial Public Class ProvisionCylaTia
                     ' Folders are deleted only for a local host. Both deletes are recursive and
                     ' remove all stored mail for the postoffice.
                     If Not IsRemote(sHost) Then
-                        If IO.Directory.Exists(Administration.Common.GetMailConfigDirectory(sHost) & "\postoffices\" & Postoffice) Then
-                            IO.Directory.Delete(Administration.Common.GetMailConfigDirectory(sHost) & "\postoffices\" & Postoffice, True)
+                        If IO.Directory.Exists(Administration.modConfig.GetMailConfigDirectory(sHost) & "\postoffices\" & Postoffice) Then
+                            IO.Directory.Delete(Administration.modConfig.GetMailConfigDirectory(sHost) & "\postoffices\" & Postoffice, True)
                         End If
 
-                        If IO.Directory.Exists(Administration.Common.GetMailRoot() & "\" & Postoffice) Then
+                        If IO.Directory.Exists(Administration.modConfig.GetMailRoot() & "\" & Postoffice) Then
                             IO.Directory.Delete(GetMailRoot() & "\" & Postoffice, True)
                         End If
                     End If
@@ -1195,7 +1195,7 @@ Partial Public Class ProvisionCylaTia
                                         ' root>\<postoffice>\mailroot\<mailbox>\<folder>.
                                         ' CreateDirectory also creates the missing parents and
                                         ' does nothing for folders that already exist.
-                                        Dim strPathToMailbox As String = Administration.Common.GetMailRoot() & "\" & oMailbox.Postoffice & "\mailroot\" & sMailbox
+                                        Dim strPathToMailbox As String = Administration.modConfig.GetMailRoot() & "\" & oMailbox.Postoffice & "\mailroot\" & sMailbox
                                         IO.Directory.CreateDirectory(strPathToMailbox & "\Inbox")
                                         IO.Directory.CreateDirectory(strPathToMailbox & "\Sent Items")
                                         IO.Directory.CreateDirectory(strPathToMailbox & "\Drafts")
@@ -1274,22 +1274,22 @@ Partial Public Class ProvisionCylaTia
     Public Shared Sub CreatePostofficeDirectoryStructure(ByVal sPostoffice As String)
         ' Directory.CreateDirectory also creates missing parents and does nothing for an existing
         ' folder, so each Exists check only skips a redundant call.
-        If Not IO.Directory.Exists(Administration.Common.GetMailConfigDirectory("") & "\postoffices") Then
-            IO.Directory.CreateDirectory(Administration.Common.GetMailConfigDirectory("") & "\postoffices")
+        If Not IO.Directory.Exists(Administration.modConfig.GetMailConfigDirectory("") & "\postoffices") Then
+            IO.Directory.CreateDirectory(Administration.modConfig.GetMailConfigDirectory("") & "\postoffices")
         End If
 
-        If Not IO.Directory.Exists(Administration.Common.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice) Then
-            IO.Directory.CreateDirectory(Administration.Common.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice)
+        If Not IO.Directory.Exists(Administration.modConfig.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice) Then
+            IO.Directory.CreateDirectory(Administration.modConfig.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice)
         End If
 
 
-        If Not IO.Directory.Exists(Administration.Common.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice & "\groups") Then
-            IO.Directory.CreateDirectory(Administration.Common.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice & "\groups")
+        If Not IO.Directory.Exists(Administration.modConfig.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice & "\groups") Then
+            IO.Directory.CreateDirectory(Administration.modConfig.GetMailConfigDirectory("") & "\postoffices\" & sPostoffice & "\groups")
 
         End If
 
-        If Not IO.Directory.Exists(Administration.Common.GetMailRoot() & "\" & sPostoffice) Then
-            IO.Directory.CreateDirectory(Administration.Common.GetMailRoot() & "\" & sPostoffice)
+        If Not IO.Directory.Exists(Administration.modConfig.GetMailRoot() & "\" & sPostoffice) Then
+            IO.Directory.CreateDirectory(Administration.modConfig.GetMailRoot() & "\" & sPostoffice)
         End If
 
         If Not IO.Directory.Exists(GetMailRoot() & "\" & sPostoffice & "\mailroot") Then

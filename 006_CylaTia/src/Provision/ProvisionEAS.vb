@@ -145,7 +145,7 @@ Public Class ProvisionEAS
 
                     ProvisionParameterManager.SetItemsFromStringArray("DNS_SRV", arrDomains)
                     ProvisionParameterManager.SetItem("SRVHostPrefix", "_autodiscover._tcp", True)
-                    ProvisionParameterManager.SetItem("SRVHostPort", "443", True)
+                    ProvisionParameterManager.SetItem("SRVPortNumber", "443", True)
                     ProvisionParameterManager.SetItem("SRVHostName", AutoDiscoveryHost, True)
 
                     ProvisionParameterManager.SetItem("dnsServer", dnsServer, True)
@@ -159,7 +159,7 @@ Public Class ProvisionEAS
             ' The autodiscover host and binding are configured independently of the SRV step, even
             ' when no AutoDiscoveryHost is set.
             If ConfigureSRVAutoDiscoveryHost Then
-                CylaTia.Core.CylaTiaHelper.ProvisionCylaTiaService(arrDomains, "autodiscover", "CylaTia Protocols", Nothing, Nothing, Progress)
+                CylaTia.Provision.CylaTiaHelper.ProvisionCylaTiaService(arrDomains, "autodiscover", "CylaTia Protocols", Nothing, Nothing, Progress)
             End If
 
             MyBase.Provision(Options, Scope)

@@ -174,7 +174,7 @@ Public Module modProvision
             ' give "DNS,EAS". An empty Services folder gives "", which loads every service.
             Dim sAuditFolder As String = Get_AuditFolder(PostofficeName)
             Dim commasep As String = ""
-            For Each sFile As String In Directory.GetFiles(sAuditFolder)
+            For Each sFile As String In IO.Directory.GetFiles(sAuditFolder)
                 Dim i As New FileInfo(sFile)
 
                 If Not String.IsNullOrEmpty(commasep) Then
@@ -257,11 +257,11 @@ Public Module modProvision
     Private Function Get_AuditFolder(ByVal PostofficeName As String) As String
         Dim auditFolder As String = CylaTia.Administration.modConfig.GetMailConfigDirectory("")
         auditFolder += "\Postoffices"
-        Directory.CreateDirectory(auditFolder)
+        IO.Directory.CreateDirectory(auditFolder)
         auditFolder += "\" & PostofficeName
-        Directory.CreateDirectory(auditFolder)
+        IO.Directory.CreateDirectory(auditFolder)
         auditFolder += "\Services"
-        Directory.CreateDirectory(auditFolder)
+        IO.Directory.CreateDirectory(auditFolder)
         Return auditFolder
     End Function
 

@@ -502,7 +502,7 @@ Namespace Appointments
                     Dim sUserTimeZoneId = ""
                     Using oMailbox As New CylaTia.Mailbox
                         oMailbox.Postoffice = sPostoffice
-                        oMailbox.MailBox = sMailbox
+                        oMailbox.MailboxName = sMailbox
                         sUserTimeZoneId = oMailbox.GetTimeZone
                     End Using
                     Dim sUserTimeZone As InteropTimeZoneInfo = Nothing
@@ -1913,7 +1913,7 @@ Namespace Appointments
             sUserTimeZoneId = ""
             Using oMailbox As New CylaTia.Mailbox
                 oMailbox.Postoffice = Postoffice
-                oMailbox.MailBox = Mailbox
+                oMailbox.MailboxName = Mailbox
                 sUserTimeZoneId = oMailbox.GetTimeZone
             End Using
             sUserTimeZone = Nothing

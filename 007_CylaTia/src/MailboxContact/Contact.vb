@@ -60,12 +60,12 @@ namespace MailboxContact
 		End Function
 
 		Public Function GetQueueDirectory() As String
-			Return CylaTia.Store.Common.GetConnectorRootDirectory()
+			Return CylaTia.Common.GetConnectorRootDirectory()
 		End Function
 
 
 		Public Function GetMailRoot() As String
-			Return CylaTia.Store.Common.GetMailroot()
+			Return CylaTia.Common.GetMailroot()
 		End Function
 
         ''' <summary>
@@ -373,7 +373,7 @@ ErrorHandler:
 
                     ' Errors are swallowed here. If the folder is still missing, the CreateText or
                     ' OpenText below fails and the result is -1.
-                    CylaTia.Store.Common.MakeDir( _
+                    CylaTia.Common.MakeDir( _
                         GetPostofficeRootPath() & "\MAILROOT\" & _
                         username & RelativeFolderPath)
 
@@ -636,7 +636,7 @@ ErrorHandler:
 				Exit Function
 			End If
 			
-			PostofficeRootPath = cylaTia.Store.common.getPostofficeRoot(Postoffice)
+			PostofficeRootPath = CylaTia.Common.GetPostofficeRoot(Postoffice)
 
 			GetPostofficeRootPath = PostofficeRootPath
 

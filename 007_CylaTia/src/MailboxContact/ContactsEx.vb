@@ -1252,7 +1252,7 @@ ErrorHandler:
             If Left(ItemList, 1) = """" Then
                 RetVal = GetListItemEx(ItemList, Delimiter, ItemNumber)
             Else
-                RetVal = GetListItem(ItemList, Delimiter, ItemNumber)
+                RetVal = PriraTo.modStrings.GetListItem(ItemList, Delimiter, ItemNumber)
             End If
 
             If Left(RetVal, 1) = """" Then RetVal = Right(RetVal, Len(RetVal) - 1)

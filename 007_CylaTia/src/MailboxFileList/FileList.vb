@@ -88,7 +88,7 @@ Namespace MailboxFileList
 
         Using oMailbox As New Mailbox
             oMailbox.Postoffice = Postoffice
-            oMailbox.UserName = UserName
+            oMailbox.MailboxName = UserName
             sTimeZone = oMailbox.GetTimeZone
         End Using
 

@@ -411,7 +411,7 @@ Public Class TaskList
     Public Sub AddElement(ByRef oXMLDOMDoc As Xml.XmlDocument, ByRef oMessageRoot As XmlElement, ByVal ElementName As String, ByVal ElementValue As String)
         On Error Resume Next
         Dim oNode As XmlElement
-        oNode = oXMLDOMDoc.CreateNode(NODE_ELEMENT, ElementName, "")
+        oNode = oXMLDOMDoc.CreateNode(CType(NODE_ELEMENT, XmlNodeType), ElementName, "")
         oNode.InnerText = ElementValue
         oMessageRoot.AppendChild(oNode)
         oNode = Nothing

@@ -94,7 +94,7 @@ Namespace Messages
             ' does not match, so no Sent Items copy is made.
             If SaveToSentItems = True Then
 
-                If Not Directory.Exists(sMailRoot + "\MAILROOT\" + UserName + "\Sent Items") Then
+                If Not System.IO.Directory.Exists(sMailRoot + "\MAILROOT\" + UserName + "\Sent Items") Then
                     Common.MakeDir(sMailRoot + "\MAILROOT\" + UserName + "\Sent Items")
                 End If
 
@@ -156,7 +156,7 @@ Namespace Messages
                         'We will create a new entry for this 
 
                         sTmpMsgID = GetUniqueMessageID()
-                        CopyFile(sNewFileName, GetQueueDirectory() & "\SF\Inbound\Messages\" & sTmpMsgID)
+                        File.Copy(sNewFileName, GetQueueDirectory() & "\SF\Inbound\Messages\" & sTmpMsgID)
                         CreateCommandFile(Me.FromRecipients, sRcpString, sTmpMsgID, Priority)
                         LogAction(4, "MESSAGE-SEND", Postoffice, UserName, BuildLogLine(sTmpMsgID, sRcpString), 0, 0)
                         sRcpString = sItem
@@ -237,7 +237,7 @@ Namespace Messages
             sw.WriteLine("Account=" & Postoffice)
             ' Seconds from 1970-01-01 to the current UTC time. One minute past that instant gives
             ' 60.
-            sw.WriteLine("TimeAcquired=" & (DateDiff(Microsoft.VisualBasic.DateInterval.Second, #1/1/1970#, modTime.LocalToUTC(Now))))
+            sw.WriteLine("TimeAcquired=" & (DateDiff(Microsoft.VisualBasic.DateInterval.Second, #1/1/1970#, CDate(modTime.LocalToUTC(Now)))))
 
             sw.WriteLine("MessageID=" & sMessageID)
 
@@ -450,7 +450,7 @@ Namespace Messages
             sFileDir = GetPostofficeRootPath() & "\" + sBasePath + "\" & UserName & sSubPath & "\" & MessageID
 
 
-            If Not Directory.Exists(GetPostofficeRootPath() & "\" & sBasePath & "\" & Me.UserName & sSubPath) Then
+            If Not System.IO.Directory.Exists(GetPostofficeRootPath() & "\" & sBasePath & "\" & Me.UserName & sSubPath) Then
                 Call Common.MakeDir(GetPostofficeRootPath() & "\" & sBasePath & "\" & UserName & sSubPath)
             End If
 
@@ -596,7 +596,7 @@ Namespace Messages
             sFileDir = GetPostofficeRootPath() & "\" + sBasePath + "\" & UserName & sSubPath & "\" & MessageID
 
 
-            If Not Directory.Exists(GetPostofficeRootPath() & "\" & sBasePath & "\" & Me.UserName & sSubPath) Then
+            If Not System.IO.Directory.Exists(GetPostofficeRootPath() & "\" & sBasePath & "\" & Me.UserName & sSubPath) Then
                 Call Common.MakeDir(GetPostofficeRootPath() & "\" & sBasePath & "\" & UserName & sSubPath)
             End If
 
@@ -652,7 +652,7 @@ Namespace Messages
 
             sOutputFileName = sMailRoot & "\MAILROOT\" & UserName & RelativeFolderPathEncoded & "\_" & MessageID & "D"
 
-            If Not Directory.Exists(sMailRoot & "\MAILROOT\" & UserName & RelativeFolderPathEncoded) Then
+            If Not System.IO.Directory.Exists(sMailRoot & "\MAILROOT\" & UserName & RelativeFolderPathEncoded) Then
                 Call Common.MakeDir(sMailRoot & "\MAILROOT\" & UserName & RelativeFolderPathEncoded)
             End If
 

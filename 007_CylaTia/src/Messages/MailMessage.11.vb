@@ -880,6 +880,71 @@ Namespace Messages
         End Function
 
 
+        ''' <summary>Copies one message; 1 when it was copied.</summary>
+        Public Function CopyMessage(ByVal RelativeSourceFolder As String, ByVal RelativeTargetFolder As String, ByVal ItemID As String) As Integer
+            Dim oResult As New CopyItemsResult
+            Return If(CopyMessages(RelativeSourceFolder, RelativeTargetFolder, New String() {ItemID}, oResult) = 1, 1, 0)
+        End Function
+
+        ''' <summary>
+        ''' Copies the message files ItemIDs from one folder of the mailbox (or \PUBLIC) to another under the
+        ''' same names. Returns how many were copied; CopyResult lists each item with Status 1 (copied), 2
+        ''' (no such file) or 0 (failed), and its flags and class.
+        ''' </summary>
+        Public Function CopyMessages(ByVal RelativeSourceFolder As String, ByVal RelativeTargetFolder As String, ByVal ItemIDs() As String, ByRef CopyResult As CopyItemsResult) As Integer
+            If CopyResult Is Nothing Then CopyResult = New CopyItemsResult
+            Dim oItems As New List(Of ItemInfo)
+            Dim iCopied As Integer = 0
+            Dim sSource As String = FolderPathOnDisk(RelativeSourceFolder)
+            Dim sTarget As String = FolderPathOnDisk(RelativeTargetFolder)
+            If sSource Is Nothing OrElse sTarget Is Nothing OrElse ItemIDs Is Nothing OrElse Not ValidFolderName(Replace(RelativeTargetFolder, "/", "\")) Then
+                CopyResult.Status = 0
+                CopyResult.Items = oItems.ToArray()
+                Return 0
+            End If
+
+            Dim lstFlags As New List(Of String)
+            Dim lstClasses As New List(Of String)
+            Dim oMessages As New MailMessages With {.Postoffice = Postoffice, .UserName = UserName, .RelativeFolderPath = RelativeSourceFolder}
+            oMessages.GetMessageDetails(String.Join(",", ItemIDs), lstFlags, lstClasses)
+
+            For i As Integer = 0 To ItemIDs.Length - 1
+                Dim oInfo As New ItemInfo With {.ItemId = ItemIDs(i), .Status = 0, .Flags = "", .ItemClass = ""}
+                If i < lstFlags.Count Then oInfo.Flags = lstFlags(i)
+                If i < lstClasses.Count Then oInfo.ItemClass = lstClasses(i)
+                If IsPlainItemName(ItemIDs(i)) Then
+                    Dim sFile As String = sSource & "\" & ItemIDs(i)
+                    If Not File.Exists(sFile) Then
+                        oInfo.Status = 2
+                    Else
+                        Try
+                            File.Copy(sFile, sTarget & "\" & ItemIDs(i), True)
+                            oInfo.Status = 1
+                            iCopied += 1
+                            LogAction(10, "MESSAGE-COPY", Postoffice, UserName, RelativeSourceFolder & "\" & ItemIDs(i), 0, 0)
+                        Catch ex As IOException
+                            oInfo.Status = 0
+                        Catch ex As UnauthorizedAccessException
+                            oInfo.Status = 0
+                        End Try
+                    End If
+                End If
+                oItems.Add(oInfo)
+            Next
+
+            CopyResult.Items = oItems.ToArray()
+            CopyResult.Status = If(iCopied = ItemIDs.Length, 1, 0)
+            Return iCopied
+        End Function
+
+        ''' <summary>The directory of a mailbox folder, or of \PUBLIC\...; Nothing for a path that is not rooted or leaves the store.</summary>
+        Private Function FolderPathOnDisk(ByVal RelativeFolder As String) As String
+            Dim sFolder As String = Replace(If(RelativeFolder, ""), "/", "\")
+            If Left(sFolder, 1) <> "\" OrElse InStr(sFolder, "..") > 0 Then Return Nothing
+            If MailFolders.FolderRootMatches(sFolder, "PUBLIC") Then Return GetPostofficeRootPath() & "\PUBROOT" & Mid(sFolder, 8)
+            Return GetPostofficeRootPath() & "\MAILROOT\" & UserName & sFolder
+        End Function
+
     End Class
 
 

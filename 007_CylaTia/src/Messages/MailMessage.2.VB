@@ -22,9 +22,9 @@ Partial Public Class MailMessage
 
         Dim sValue As String
 
-        sValue = SystemOption.GetSystemOption(CType(AdministrationScope.SystemServer, String), Me.Postoffice & "/" & Me.UserName, CType("WebMail-Event_SendMessage_Status", String), "", "", Nothing)
+        sValue = SystemOption.GetSystemOption(CType(Configuration.Schemas.OptionsScope.SystemGlobal, String), Me.Postoffice & "/" & Me.UserName, CType("WebMail-Event_SendMessage_Status", String), "", "", Nothing)
         If (sValue = "1") Then
-            sValue = SystemOption.GetSystemOption(CType(AdministrationScope.SystemServer, String), Me.Postoffice & "/" & Me.UserName, CType("WebMail-Event_SendMessage", String), "", "", Nothing)
+            sValue = SystemOption.GetSystemOption(CType(Configuration.Schemas.OptionsScope.SystemGlobal, String), Me.Postoffice & "/" & Me.UserName, CType("WebMail-Event_SendMessage", String), "", "", Nothing)
             sValue = Replace(sValue, "%ME_USERNAME%", Replace(Me.UserName, """", ""))
             sValue = Replace(sValue, "%ME_CONNECTOR%", "SF")
             sValue = Replace(sValue, "%ME_ACCOUNT%", Replace(Me.Postoffice, """", ""))
@@ -111,7 +111,7 @@ Partial Public Class MailMessage
         GetMailboxCharset = ""
 
         oMailbox.Postoffice = Postoffice
-        oMailbox.UserName = UserName
+        oMailbox.MailboxName = UserName
         GetMailboxCharset = oMailbox.GetCharset()
         oMailbox = Nothing
     End Function
@@ -198,6 +198,14 @@ Partial Public Class MailMessage
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Writes the compose fields into the message file through the MIME library; 1 on success, 0 on
+    ''' failure, as the dispatch above reports.
+    ''' </summary>
+    Private Function UpdateMessageDetails_Legacy(ByVal MessageInputFileName As String, Optional ByVal bQuotedPrintableEncode As Boolean = True) As Integer
+        Return If(UpdateMessageDetails_MIME(MessageInputFileName, bQuotedPrintableEncode) = 0, 0, 1)
+    End Function
 
 End Class
 End Namespace

@@ -37,7 +37,7 @@ Partial Public Class MailMessage
         ' A Nothing body or subject is written as empty. Line feeds are stripped from the subject
         ' so the header stays on one line.
         E_Body = IIf(Body Is Nothing, "", Body)
-        Dim E_Subject As String = StripLineFeeds(IIf(Subject Is Nothing, "", Subject))
+        Dim E_Subject As String = PriraTo.modStrings.StripLineFeeds(IIf(Subject Is Nothing, "", Subject))
 
         'Get the body and subject charset from each item to maintain UPP, GB2312 content
         sChSet = GetOutboundMessageCharset(E_Body, CS_Val)
@@ -260,7 +260,7 @@ SaveMessageDetailError:
 
         ' This check runs before any directory is created or any file is written, so a folder name
         ' containing ".." cannot put a draft in another user's mailbox.
-        If Not IsPathWithinFolder(AbsoluteFolderPath, GetPostofficeRootPath() + "\MAILROOT\" & UserName) Then
+        If Not IsPathWithinBaseFolder(AbsoluteFolderPath, GetPostofficeRootPath() + "\MAILROOT\" & UserName) Then
             LogErrorString("Compose_SaveMessageDetails: message path is outside the user mailbox", "CylaTia")
             Return 0
         End If
@@ -306,7 +306,7 @@ SaveMessageDetailError:
     ''' "\MAILROOT\bobby\...". Any exception, such as a path with illegal characters, counts as
     ''' outside the folder.
     ''' </summary>
-    Private Shared Function IsPathWithinFolder(ByVal CandidatePath As String, ByVal BaseFolder As String) As Boolean
+    Private Shared Function IsPathWithinBaseFolder(ByVal CandidatePath As String, ByVal BaseFolder As String) As Boolean
         Try
             Dim sBase As String = Path.GetFullPath(BaseFolder).TrimEnd("\"c, "/"c) & "\"
             Dim sFull As String = Path.GetFullPath(CandidatePath)
@@ -421,6 +421,11 @@ SaveMessageDetailError:
 
         Return RetVal
 
+    End Function
+
+    ''' <summary>The attachment DataSet of the message file, read through the MIME library.</summary>
+    Private Function GetAttachmentsFromMessageFile_Legacy() As DataSet
+        Return GetAttachmentsFromMessageFile_MIME(True, False)
     End Function
 
 End Class

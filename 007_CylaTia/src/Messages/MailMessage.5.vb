@@ -37,11 +37,11 @@ Namespace Messages
             Else
 
                 If FromRecipients IsNot Nothing Then
-                    s.Append("<FROM>" & CDATA(Replace(ExtractAddressAlias(UnEncodeXMLString(DecodeMIMEHeader(FromRecipients, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</FROM>")
+                    s.Append("<FROM>" & CDATA(Replace(ExtractAddressAlias(MailMessages.UnEncodeXMLString(DecodeMIMEHeader(FromRecipients, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</FROM>")
                 End If
 
                 If FromRecipientsEmail IsNot Nothing Then
-                    s.Append("<FROM_ADDRESS>" & CDATA(Replace(ExtractAddressAlias(UnEncodeXMLString(DecodeMIMEHeader(FromRecipientsEmail, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</FROM_ADDRESS>")
+                    s.Append("<FROM_ADDRESS>" & CDATA(Replace(ExtractAddressAlias(MailMessages.UnEncodeXMLString(DecodeMIMEHeader(FromRecipientsEmail, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</FROM_ADDRESS>")
                 End If
 
             End If
@@ -53,7 +53,7 @@ Namespace Messages
 
             If DispositionNotificationTo <> "" Then
                 If Left(DispositionNotificationTo, 1) <> " " Then
-                    s.Append("<RECEIPTTO>" & CDATA(Replace(ExtractAddressAlias(UnEncodeXMLString(DecodeMIMEHeader(DispositionNotificationTo, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</RECEIPTTO>")
+                    s.Append("<RECEIPTTO>" & CDATA(Replace(ExtractAddressAlias(MailMessages.UnEncodeXMLString(DecodeMIMEHeader(DispositionNotificationTo, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</RECEIPTTO>")
                 End If
             End If
 
@@ -71,20 +71,20 @@ Namespace Messages
                 End If
             Else
                 If ToRecipientsAlias IsNot Nothing Then
-                    s.Append("<TO>" & CDATA(Replace(ExtractAddressAlias(UnEncodeXMLString(DecodeMIMEHeader(ToRecipientsAlias, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</TO>")
+                    s.Append("<TO>" & CDATA(Replace(ExtractAddressAlias(MailMessages.UnEncodeXMLString(DecodeMIMEHeader(ToRecipientsAlias, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</TO>")
                 End If
 
                 If CCRecipients IsNot Nothing Then
-                    s.Append("<CC>" & CDATA(Replace(ExtractAddressAlias(UnEncodeXMLString(DecodeMIMEHeader(CCRecipientsAlias, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</CC>")
+                    s.Append("<CC>" & CDATA(Replace(ExtractAddressAlias(MailMessages.UnEncodeXMLString(DecodeMIMEHeader(CCRecipientsAlias, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</CC>")
                 End If
 
                 If BCCRecipients IsNot Nothing Then
-                    s.Append("<BCC>" & CDATA(Replace(ExtractAddressAlias(UnEncodeXMLString(DecodeMIMEHeader(BCCRecipients, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</BCC>")
+                    s.Append("<BCC>" & CDATA(Replace(ExtractAddressAlias(MailMessages.UnEncodeXMLString(DecodeMIMEHeader(BCCRecipients, "", False, False)), Me.MaximumRecipientsToRender), Chr(92) & Chr(34), Chr(34))) & "</BCC>")
                 End If
             End If
 
             If Subject IsNot Nothing Then
-                s.Append(WriteElement("SUBJECT", UnEncodeXMLString(DecodeMIMEHeader(Subject, "", False, False)), True, True))
+                s.Append(WriteElement("SUBJECT", MailMessages.UnEncodeXMLString(DecodeMIMEHeader(Subject, "", False, False)), True, True))
             End If
 
             If MessageDate IsNot Nothing Then
@@ -227,7 +227,7 @@ Namespace Messages
                         Dim sTzId As String = ""
                         Using oMb As New Mailbox
                             oMb.Postoffice = Postoffice
-                            oMb.UserName = UserName
+                            oMb.MailboxName = UserName
                             sTzId = oMb.GetTimeZone
                         End Using
 
@@ -360,7 +360,7 @@ Namespace Messages
                 Exit Sub
             End If
 
-            Global.modLogging.LogAction(7, "MESSAGE-GETDETAILS", Postoffice, UserName, RelativeFolderPathEncoded & "\" & MessageID, 0, 0)
+            CylaTia.modLogging.LogAction(7, "MESSAGE-GETDETAILS", Postoffice, UserName, RelativeFolderPathEncoded & "\" & MessageID, 0, 0)
 
             Dim sMessagePath As String
             If Len(RelativeFolderPathEncoded) <= 0 Then
@@ -402,7 +402,7 @@ Namespace Messages
 
             End Try
 
-            Global.modLogging.LogAction(12, "COMPLETED-MESSAGE-GETDETAILS", Postoffice, UserName, RelativeFolderPathEncoded & "\" & MessageID, 0, 0)
+            CylaTia.modLogging.LogAction(12, "COMPLETED-MESSAGE-GETDETAILS", Postoffice, UserName, RelativeFolderPathEncoded & "\" & MessageID, 0, 0)
         End Sub
 
     End Class

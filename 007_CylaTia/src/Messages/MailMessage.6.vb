@@ -630,7 +630,7 @@ Namespace Messages
         End Function
 
 
-        Private Function GetHeaderValue(ByVal sHeader As String, ByVal HeaderLabel As String) As String
+        Private Overloads Function GetHeaderValue(ByVal sHeader As String, ByVal HeaderLabel As String) As String
             Dim nLen As Integer
             Dim headerParts() As String
             Dim vTemp() As String

@@ -512,7 +512,7 @@ Namespace Messages
 
                     ' The query values are literal placeholder words. This string is only passed
                     ' on to RemoveScriptAndStyleTags.
-                    Dim sClientNewComposePath As String = Me.ClientNewWindowFunction & "('" & ApplicationPath & "/" & sBase & "/lang/" & CylaTia.Administration.Common.GetBaseLangBranch(sBase, sLanguage) & "/Forms/MAI/" & GetEditorPage & "?MsgTo=EmailAddress&MsgSubject=SubjectText&MsgCc=CCText&MsgBcc=BCCText&MsgBody=BodyText',600,500)"
+                    Dim sClientNewComposePath As String = Me.ClientNewWindowFunction & "('" & ApplicationPath & "/" & sBase & "/lang/" & CylaTia.Common.GetBaseLangBranch(sBase, sLanguage) & "/Forms/MAI/" & GetEditorPage & "?MsgTo=EmailAddress&MsgSubject=SubjectText&MsgCc=CCText&MsgBcc=BCCText&MsgBody=BodyText',600,500)"
 
                     ' Without markup the body is plain text. With markup but HTML formatting off,
                     ' it is text with links highlighted. Otherwise it is the filtered HTML body,
@@ -533,7 +533,7 @@ Namespace Messages
                             Else
                                 ' Script is always blocked here. JavascriptAllowed only reaches
                                 ' HilightLinks on the text paths.
-                                Me.Body = HTTPMessage.RemoveScriptAndStyleTags(strBodyPart, Me.gGetContentPagePath, Me.MessageID, Me.RelativeFolderPathEncoded, sCharset, sClientNewComposePath, ReadOnlyMode:=ReadOnlyMode, BlockRemoteImages:=BlockRemoteImages, TransformURLs:=True, BlockJavascript:=True, TransformIframeSrc:=True, sTargetInstance:=sTargetInstance)
+                                Me.Body = HTTPMessage.RemoveScriptAndStyleTags(strBodyPart, Me.gGetContentPagePath, Me.MessageID, Me.RelativeFolderPathEncoded, sCharset, sClientNewComposePath, bReadOnlyMode:=ReadOnlyMode, bNoRemoteImages:=BlockRemoteImages, bRemoveScript:=True, sTargetInstance:=sTargetInstance)
                             End If
                         Else
 

@@ -1197,5 +1197,28 @@ ErrorHandler:
             sCandidate.StartsWith(sBase & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
     End Function
 
+    ''' <summary>The value of header Name (given with or without its colon) in a header block, folded lines joined, or "".</summary>
+    Private Function GetHeaderItem(ByVal HeaderBlock As String, ByVal Name As String) As String
+        If String.IsNullOrEmpty(HeaderBlock) OrElse String.IsNullOrEmpty(Name) Then Return ""
+        Return modStrings.GetMimeSectionFieldFromBuffer(HeaderBlock, Name.TrimEnd(":"c) & ":")
+    End Function
+
+    ''' <summary>
+    ''' The part of a header value before its first ";", trimmed ("text/plain; charset=x" gives
+    ''' "text/plain"). With a Label (such as "content-id:"), that header is first taken from the block.
+    ''' </summary>
+    Private Function GetBaseHeaderItem(ByVal HeaderValue As String, ByVal Label As String) As String
+        Dim sValue As String = If(String.IsNullOrEmpty(Label), If(HeaderValue, ""), GetHeaderItem(HeaderValue, Label))
+        Return sValue.Split(";"c)(0).Trim()
+    End Function
+
+    Private Function IsTextBoundary(ByVal ContentType As String) As Boolean
+        Return If(ContentType, "").Trim().StartsWith("text/", StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    Private Function IsMultiPartBoundary(ByVal ContentType As String) As Boolean
+        Return If(ContentType, "").Trim().StartsWith("multipart/", StringComparison.OrdinalIgnoreCase)
+    End Function
+
 End Class
 End Namespace

@@ -566,7 +566,7 @@ Namespace Messages
                     sDeletedMessagePath = GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\DELETED ITEMS"
 
                     Dim sMessageID As String
-                    For Each sMessageID In Directory.GetFiles(sRootPath)
+                    For Each sMessageID In System.IO.Directory.GetFiles(sRootPath)
                         If UCase(sMessageID) Like "*.MAI" Then
                             If bUseDeleteItemsFolder Then
 

@@ -89,7 +89,7 @@ Namespace Messages
                     Dim MB As New Mailbox()
 
                     MB.Postoffice = Postoffice
-                    MB.Mailbox = UserName
+                    MB.MailboxName = UserName
 
                     UserTimeZoneId = MB.GetTimeZone()
 
@@ -231,7 +231,7 @@ Namespace Messages
                 Return ""
             End If
 
-            Dim sURIEncoded As String = SessionValidation.ParseArgument(oRequest, "URI", SessionValidation.ArgumentShape.Any, "", True)
+            Dim sURIEncoded As String = SessionValidation.ParseArgument(oRequest, "URI", SessionValidation.ArgumentShape.UnSecureString, "", True)
 
             If (Not String.IsNullOrEmpty(sURIEncoded)) Then
                 sURL = sBaseURL & "/Mondo/lang/sys/Forms/MAI/GetAttachment.aspx?URI=" & sURIEncoded & "&"
@@ -256,8 +256,8 @@ Namespace Messages
 
                 bPlayerAdded = False
 
-                Dim sEncodedRelativeFolderPath As String = Web.HttpUtility.UrlEncode(RelativeFolderPath)
-                Dim sAttachmentFilenameEncoded As String = Web.HttpUtility.UrlEncode(oDR("ContentDepositionFileName"))
+                Dim sEncodedRelativeFolderPath As String = System.Web.HttpUtility.UrlEncode(RelativeFolderPath)
+                Dim sAttachmentFilenameEncoded As String = System.Web.HttpUtility.UrlEncode(oDR("ContentDepositionFileName"))
 
                 strContentType = oDR("ContentType")
 
@@ -284,7 +284,7 @@ Namespace Messages
                 sConstruction = sConstruction & "&Folder=" & Replace(sEncodedRelativeFolderPath, "'", "%27")
                 sConstruction = sConstruction & "&Filename=" & Replace(sAttachmentFilenameEncoded, "'", "%27")
                 sConstruction = sConstruction & "&Seq=" & oDR("ContentCount") & "\'>"
-                sConstruction = sConstruction & Web.HttpUtility.JavaScriptStringEncode(Web.HttpUtility.HtmlEncode(Convert.ToString(oDR("ContentTypeName"))))
+                sConstruction = sConstruction & System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.HtmlEncode(Convert.ToString(oDR("ContentTypeName"))))
 
                 sConstruction = sConstruction & "</a>"
 

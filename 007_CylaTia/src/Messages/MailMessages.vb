@@ -297,7 +297,7 @@ Public Function GetMessageDetails(ByVal MessageIDs As String, ByRef lstFlags As 
 
         GetMessageDetails(MessageIDs, lstFlags)
 
-        GetMessageFlags = modLibrary.SerialzeArray(lstFlags.ToArray(), ",")
+        GetMessageFlags = Administration.modLibrary.SerialzeArray(lstFlags.ToArray(), ",")
 
     End Function
 
@@ -867,7 +867,7 @@ End Function
     End Function
 
 
-    Private Function GetMatchingMessages(ByVal MessageNodeList As Xml.XmlNodeList, ByVal sFilterString As String, ByVal iLocation As Integer, ByVal Response As Web.HttpResponse, ByVal MaxTime As Integer, ByVal Clock As Stopwatch) As List(Of Xml.XmlNode)
+    Private Function GetMatchingMessages(ByVal MessageNodeList As Xml.XmlNodeList, ByVal sFilterString As String, ByVal iLocation As Integer, ByVal Response As System.Web.HttpResponse, ByVal MaxTime As Integer, ByVal Clock As Stopwatch) As List(Of Xml.XmlNode)
 
         Dim MatchingMessages As New List(Of Xml.XmlNode)
         Dim FilterAsList As List(Of String) = Nothing
@@ -1120,7 +1120,7 @@ End Function
 
     End Function
 
-    Public Function ListFilteredMessages(ByVal sFilterString As String, ByVal iLocation As Integer, Optional ByVal SortField As String = "", Optional MaxTime As Integer = -1, Optional Response As Web.HttpResponse = Nothing) As Data.DataView
+    Public Function ListFilteredMessages(ByVal sFilterString As String, ByVal iLocation As Integer, Optional ByVal SortField As String = "", Optional MaxTime As Integer = -1, Optional Response As System.Web.HttpResponse = Nothing) As Data.DataView
 
         Dim oMessage As New MailMessage
 
@@ -1660,7 +1660,7 @@ End Function
         On Error Resume Next
         Me.IndexResult = -1
 
-        If Directory.Exists(sFolderPath) Then
+        If System.IO.Directory.Exists(sFolderPath) Then
 
             If modStore.FolderIsDirty(Me.Postoffice, Me.UserName, "", Me.RelativeFolderPathEncoded) Then
                 If PriraTo.TransferEncoding.HasExtendedChars(sFolderPath) Then
@@ -2044,7 +2044,7 @@ End Function
 
         Dim iWaitHandle As IntPtr
 
-        If Directory.Exists(sFolderPath) Then
+        If System.IO.Directory.Exists(sFolderPath) Then
 
             If File.Exists(sFolderPath & "\_index.xml") Then
 
@@ -2121,7 +2121,7 @@ End Function
 
         oDirInfo = New DirectoryInfo(sFolderPath)
 
-        If Directory.Exists(sFolderPath) Then
+        If System.IO.Directory.Exists(sFolderPath) Then
 
             FilesList = oDirInfo.GetFiles()
 

@@ -35,7 +35,7 @@ Partial Public Class MailMessage
 
         Dim oMailbox As New Mailbox
         oMailbox.Postoffice = Postoffice
-        oMailbox.UserName = UserName
+        oMailbox.MailboxName = UserName
 
         sMessageBodyCharset = oMailbox.GetCharset()
 
@@ -629,7 +629,7 @@ SourceFileError:
                 For Each oM As Match In oMC
                     If oM.Success = True Then
                         ' we have a match
-                        Dim oGroup As Group = oM.Groups("VideoId")
+                        Dim oGroup As System.Text.RegularExpressions.Group = oM.Groups("VideoId")
                         If oGroup.Success = True Then
                             If String.IsNullOrEmpty(oGroup.Value) = False Then
                                 If ReferencedYouTubeVideoIds.ContainsKey(oGroup.Value) = False Then
@@ -726,6 +726,79 @@ SourceFileError:
         End If
         Return (lQWSCalendar = 1)
     End Function
+
+    ''' <summary>
+    ''' Copies the message headers, from MessageLine on, to the output up to the blank line that ends
+    ''' them, which is left in MessageLine. A multipart Content-Type is copied and its boundary becomes
+    ''' MIMEBoundary (BoundaryFound; alternative and related bodies set bRemoveAlternate). A single
+    ''' part's Content-Type, Content-Transfer-Encoding, Content-Description and Content-Disposition are
+    ''' held back in the MessageParse, for the part the original becomes, and a non-text part is marked
+    ''' bIsAttachment.
+    ''' </summary>
+    Private Sub ExtractHeadersFromMessage(ByRef oMessageParse As MessageParse)
+        Dim sHeader As String = Nothing
+        Do
+            Dim sLine As String = oMessageParse.MessageLine
+            Dim bEnd As Boolean = sLine Is Nothing OrElse EndOfHeader(sLine)
+            If Not bEnd AndAlso sHeader IsNot Nothing AndAlso (sLine.StartsWith(" ") OrElse sLine.StartsWith(vbTab)) Then
+                sHeader &= vbCrLf & sLine
+            Else
+                If sHeader IsNot Nothing Then WriteExtractedHeader(oMessageParse, sHeader)
+                sHeader = sLine
+            End If
+            If bEnd Then
+                oMessageParse.MessageLine = If(sLine, "")
+                Exit Do
+            End If
+            If oMessageParse.oInFile.Peek() = -1 Then
+                WriteExtractedHeader(oMessageParse, sHeader)
+                oMessageParse.MessageLine = ""
+                Exit Do
+            End If
+            oMessageParse.MessageLine = oMessageParse.oInFile.ReadLine()
+            oMessageParse.lHeaderCount += 1
+        Loop
+    End Sub
+
+    Private Sub WriteExtractedHeader(ByRef oMessageParse As MessageParse, ByVal sHeader As String)
+        Dim sName As String = LCase(PriraTo.modStrings.GetListItem(sHeader, ":", 1)).Trim()
+        Dim sValue As String = Mid(sHeader, Len(sName) + 2).Trim()
+        Select Case sName
+            Case "content-type"
+                Dim sType As String = GetBaseHeaderItem(sValue, "")
+                If IsMultiPartBoundary(sType) Then
+                    oMessageParse.bHasContentType = True
+                    oMessageParse.BoundaryFound = True
+                    Me.MIMEBoundary = HTMLProcessor.TrimItem(Common.GetValueFromString(sValue, "boundary", "="))
+                    oMessageParse.bRemoveAlternate = sType.EndsWith("/alternative", StringComparison.OrdinalIgnoreCase) OrElse sType.EndsWith("/related", StringComparison.OrdinalIgnoreCase)
+                    oMessageParse.oOutFile.WriteLine(sHeader)
+                Else
+                    oMessageParse.sContentType = sType
+                    oMessageParse.sContentTypeName = HTMLProcessor.TrimItem(Common.GetValueFromString(sValue, "name", "="))
+                    oMessageParse.bIsAttachment = Not IsTextBoundary(sType)
+                End If
+            Case "content-transfer-encoding"
+                oMessageParse.sMessageEncoding = sHeader
+            Case "content-description"
+                oMessageParse.sContentDescription = sHeader
+            Case "content-disposition"
+                oMessageParse.sContentDisposition = sHeader
+                If InStr(1, sValue, "attachment", CompareMethod.Text) = 1 Then oMessageParse.bIsAttachment = True
+            Case "mime-version"
+                oMessageParse.bHasMIMEType = True
+                oMessageParse.oOutFile.WriteLine(sHeader)
+            Case Else
+                oMessageParse.oOutFile.WriteLine(sHeader)
+        End Select
+    End Sub
+
+    ''' <summary>Reads on until the next line that opens a part of MIMEBoundary ("--boundary"), left in MessageLine.</summary>
+    Private Sub SkipToNextBoundary(ByRef oInFile As IO.StreamReader, ByRef MessageLine As String)
+        Do While oInFile.Peek() <> -1
+            MessageLine = oInFile.ReadLine()
+            If InStr(1, MessageLine, "--" & MIMEBoundary, CompareMethod.Text) = 1 Then Exit Do
+        Loop
+    End Sub
 
 End Class
 End Namespace

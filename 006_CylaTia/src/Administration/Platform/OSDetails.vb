@@ -250,7 +250,12 @@ Namespace Administration.Platform
             '*****************************************
             '*    Retrieve version info
             '*
-            ret = GetOSVersion(osvi)
+            ' Environment.OSVersion gives what GetVersionExA gives, on every platform.
+            osvi.dwPlatformId = Environment.OSVersion.Platform
+            osvi.dwMajorVersion = Environment.OSVersion.Version.Major
+            osvi.dwMinorVersion = Environment.OSVersion.Version.Minor
+            osvi.dwBuildNumber = Environment.OSVersion.Version.Build
+            osvi.szCSDVersion = Environment.OSVersion.ServicePack.ToCharArray()
 
             ' The plain structure is queried first. The extended one is requested only on
             ' NT-platform systems with major version 5 or higher, so older systems never receive

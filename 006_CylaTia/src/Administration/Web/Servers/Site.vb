@@ -14,7 +14,7 @@ Namespace Administration.Web.Servers
     ''' its work.
     ''' </summary>
     Public Shared Function GetWebServerManagerFactory() As IWebServerManagerFactory
-      If _WebServerManagerFactory Is Nothing Then _WebServerManagerFactory = CylaTia.Administration.WebServerManagement.GetManagerFactory
+      If _WebServerManagerFactory Is Nothing Then _WebServerManagerFactory = WebServerManagement.GetManagerFactory
       Return _WebServerManagerFactory
     End Function
 

@@ -76,7 +76,7 @@ Namespace Administration.Web.WebApplication
             ' value on sHost, then the literal "default".
             Dim Result = GetSiteTabFileDetail(SiteName, sHost, "SITE-BASES.TAB")
             If String.IsNullOrEmpty(Result) Then
-                Dim sSettings = CylaTia.Administration.Platform.RegistryAccess.GetRegistryString( _
+                Dim sSettings = CylaTia.Administration.RegistryAccess.GetRegistryString( _
                     "SOFTWARE\cylatia\cylatia\Services\webmail\Options", "DefaultBase", "", sHost)
 
                 If String.IsNullOrEmpty(sSettings) Then
