@@ -339,7 +339,7 @@ Namespace Messages
 
             If Load(dirInfo, True, True) Then
                 Try
-                    Dim FileInfo As New FileInfo(MessageFileName)
+                    Dim FileInfo As New FileInfo(Common.LocalPath(MessageFileName))
 
                     ' FileInfo.Length is a Long. A size that does not fit Size throws and is
                     ' recorded as 0, as is any file error.

@@ -2119,9 +2119,9 @@ End Function
 
         FilesList = Nothing
 
-        oDirInfo = New DirectoryInfo(sFolderPath)
+        oDirInfo = New DirectoryInfo(Common.LocalPath(sFolderPath))
 
-        If System.IO.Directory.Exists(sFolderPath) Then
+        If System.IO.Directory.Exists(Common.LocalPath(sFolderPath)) Then
 
             FilesList = oDirInfo.GetFiles()
 

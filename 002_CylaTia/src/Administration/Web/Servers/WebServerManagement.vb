@@ -136,10 +136,7 @@ Namespace Administration.Web.Servers
         ''' Microsoft.Web.Administration: HKLM\SOFTWARE\Microsoft\InetStp MajorVersion.
         ''' </summary>
         Public Shared Function IsServerTypeInstalled(ByVal ServerType As WebServerType) As Boolean
-            Using Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\InetStp")
-                If Key Is Nothing Then Return False
-                Return CInt(Key.GetValue("MajorVersion", 0)) >= 7
-            End Using
+            Return RegistryAccess.GetRegistryLong("SOFTWARE\Microsoft\InetStp", "MajorVersion", 0, "") >= 7
         End Function
 
         ''' <summary>The factory of the installed web server, or Nothing when none is.</summary>

@@ -1,0 +1,76 @@
+Imports System.IO
+Imports Microsoft.Win32
+Imports CylaTia.Administration
+Imports CylaTia.Provision
+Imports Xunit
+
+''' <summary>
+''' The provisioning engine over a temporary tab-file configuration: the service list loads the
+''' core provisioner, which creates a postoffice with one domain and its Postmaster mailbox, and
+''' the list's Remove takes them away again.
+''' </summary>
+Public Class ProvisioningTests
+
+    ' RegistryAccess reads the 32-bit view from a 64-bit process.
+    Private Shared ReadOnly ProductKey As String = If(IntPtr.Size > 4, "SOFTWARE\Wow6432Node\CylaTia\CylaTia", "SOFTWARE\CylaTia\CylaTia")
+
+    <Fact>
+    Public Sub ProvisionsAndRemovesAPostofficeWithOneDomainAndMailbox()
+        Dim Root = Path.Combine(Path.GetTempPath(), "CylaTiaProvisioningTest-" & Guid.NewGuid().ToString("N"))
+        Dim ConfigurationDirectory = Path.Combine(Root, "config")
+        Dim MailRoot = Path.Combine(Root, "mail")
+        IO.Directory.CreateDirectory(ConfigurationDirectory)
+        Dim Saved = SaveValues({ProductKey, "Configuration Directory"}, {ProductKey, "Mail Root"}, {ProductKey, "Create Emails for All Domains"})
+        Try
+            Using Key = Registry.LocalMachine.CreateSubKey(ProductKey)
+                Key.SetValue("Configuration Directory", ConfigurationDirectory)
+                Key.SetValue("Mail Root", MailRoot)
+                ' No global address list entries: they go through the native directory library.
+                Key.SetValue("Create Emails for All Domains", 0, RegistryValueKind.DWord)
+            End Using
+
+            ServiceList.Load(0, Nothing, "CylaTia")
+            Dim Provisioner = ServiceList.GetServiceProvisionerByCode("CylaTia")
+            Assert.NotNull(Provisioner)
+
+            Dim Options As New ProvisionParameterManager
+            Options.SetItem("Domains", "example.test")
+            Options.SetItem("Postoffice", "example.test")
+            Assert.Equal(1L, Provisioner.Provision(Options))
+
+            Assert.True(Postoffice.PostofficeExists("example.test"))
+            Assert.Equal({"example.test"}, GetAccountDomains("example.test"))
+            Assert.True(IO.Directory.Exists(Path.Combine(ConfigurationDirectory, "postoffices", "example.test", "groups")))
+            Assert.True(IO.Directory.Exists(Path.Combine(MailRoot, "example.test", "mailroot", "Postmaster", "Inbox")))
+            ' The reply address comes from the address map made for the mailbox.
+            Assert.Equal("Postmaster@example.test", SystemOption.GetSystemOption("2", "example.test/Postmaster", "ReplyAddress"))
+            Assert.Equal(1L, Provisioner.GetState(Options))
+
+            ServiceList.Remove("example.test")
+
+            Assert.False(Postoffice.PostofficeExists("example.test"))
+            Assert.False(IO.Directory.Exists(Path.Combine(MailRoot, "example.test")))
+            Assert.False(IO.Directory.Exists(Path.Combine(ConfigurationDirectory, "postoffices", "example.test")))
+        Finally
+            RestoreValues(Saved)
+            IO.Directory.Delete(Root, True)
+        End Try
+    End Sub
+
+    Private Shared Function SaveValues(ParamArray Values As String()()) As List(Of Tuple(Of String, String, Object))
+        Return Values.Select(Function(V) Tuple.Create(V(0), V(1), Registry.LocalMachine.OpenSubKey(V(0))?.GetValue(V(1)))).ToList()
+    End Function
+
+    Private Shared Sub RestoreValues(ByVal Saved As List(Of Tuple(Of String, String, Object)))
+        For Each Value In Saved
+            Using Key = Registry.LocalMachine.CreateSubKey(Value.Item1)
+                If Value.Item3 Is Nothing Then
+                    Key.DeleteValue(Value.Item2, False)
+                Else
+                    Key.SetValue(Value.Item2, Value.Item3)
+                End If
+            End Using
+        Next
+    End Sub
+
+End Class

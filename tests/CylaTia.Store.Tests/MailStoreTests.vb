@@ -1,0 +1,62 @@
+Imports Xunit
+Imports CylaTia.Administration
+Imports CylaTia.Messages
+
+''' <summary>
+''' A message file put in a mailbox's Inbox under a temporary mail root is listed by MailMessages
+''' and read back by MailMessage.
+''' </summary>
+Public Class MailStoreTests
+    Implements IDisposable
+
+    Private Const RootKey As String = "SOFTWARE\CylaTia\CylaTia"
+    Private ReadOnly sDirectory As String = IO.Path.Combine(IO.Path.GetTempPath(), "cylatia-store-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly sOldMailRoot As String = RegistryAccess.GetRegistryString(RootKey, "Mail Root", "", "")
+    Private ReadOnly lOldUseMIME As Long = RegistryAccess.GetRegistryLong(RootKey, "Use MIME Library", 0, "")
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(sDirectory)
+        RegistryAccess.SetRegistryString(RootKey, "Mail Root", sDirectory)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If String.IsNullOrEmpty(sOldMailRoot) Then
+            RegistryAccess.DeleteRegistryValue(RootKey, "Mail Root")
+        Else
+            RegistryAccess.SetRegistryString(RootKey, "Mail Root", sOldMailRoot)
+        End If
+        RegistryAccess.SetRegistryLong(RootKey, "Use MIME Library", lOldUseMIME)
+        IO.Directory.Delete(sDirectory, True)
+    End Sub
+
+    ''' <summary>Read back by the legacy reader (the default) and by the MIME library ("Use MIME Library" 1).</summary>
+    <Theory>
+    <InlineData(0)>
+    <InlineData(1)>
+    Public Sub MessageInInboxIsListedAndReadBack(ByVal UseMIMELibrary As Integer)
+        RegistryAccess.SetRegistryLong(RootKey, "Use MIME Library", UseMIMELibrary)
+        Dim sInbox As String = IO.Path.Combine(sDirectory, "example", "MAILROOT", "bob", "Inbox")
+        IO.Directory.CreateDirectory(sInbox)
+        IO.File.WriteAllText(IO.Path.Combine(sInbox, "A1B2.MAI"),
+            "From: Alice <alice@example.com>" & vbCrLf &
+            "To: bob@example.com" & vbCrLf &
+            "Subject: Quarterly figures" & vbCrLf &
+            "Date: Tue, 1 Dec 2026 10:00:00 +0000" & vbCrLf &
+            "Content-Type: text/plain; charset=us-ascii" & vbCrLf &
+            vbCrLf &
+            "The figures are attached in spirit." & vbCrLf)
+
+        Dim oMessages As New MailMessages With {.Postoffice = "example", .UserName = "bob", .RelativeFolderPath = "\Inbox"}
+        Dim oList As DataView = oMessages.ListMessages()
+        Assert.Equal(1, oList.Count)
+        Assert.Equal("A1B2.MAI", CStr(oList(0)("MessageID")))
+        Assert.Contains("Quarterly figures", CStr(oList(0)("Subject")))
+
+        Dim oMessage As New MailMessage With {.Postoffice = "example", .UserName = "bob", .RelativeFolderPath = "\Inbox", .MessageID = "A1B2.MAI"}
+        Assert.True(oMessage.GetMessage())
+        Assert.Equal("Quarterly figures", oMessage.Subject)
+        Assert.Contains("alice@example.com", oMessage.FromRecipientsEmail)
+        Assert.Contains("The figures are attached in spirit.", oMessage.Body)
+    End Sub
+
+End Class
