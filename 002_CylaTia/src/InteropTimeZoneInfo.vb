@@ -15,7 +15,7 @@ Public Class InteropTimeZoneInfo
     End Sub
 
     Public Shared Function FromId(ByVal Id As String) As InteropTimeZoneInfo
-        Return New InteropTimeZoneInfo(TimeZoneInfo.FindSystemTimeZoneById(Id))
+        Return New InteropTimeZoneInfo(TimeZoneConverter.TZConvert.GetTimeZoneInfo(Id))
     End Function
 
     ''' <summary>Nothing when no system zone has this display name.</summary>

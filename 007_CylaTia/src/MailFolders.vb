@@ -72,4 +72,67 @@ Public Class MailFolders
         Return 1
     End Function
 
+    ''' <summary>
+    ''' The folders below RelativePath of the mailbox (of PUBROOT for \PUBLIC...), all levels when
+    ''' Recursive, whose name contains Filter. Table 0 has one row per folder: FolderName,
+    ''' FolderRelativePath (from the tree's root, names decoded), ServerRelativeFolder (as on disk),
+    ''' FolderParentRelativePath(Encoded), FolderType (the folder class, "" when unknown), NumMessages,
+    ''' NumUnReadMessages, NumChildren, LastChangedKey and FolderParentLastChangeKey (MS-DOS date and
+    ''' time of the last change), MODIFIEDDATE.
+    ''' </summary>
+    Public Function GetFolders(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Filter As String, ByVal RelativePath As String, ByVal Recursive As Boolean) As DataSet
+        Dim ds As New DataSet("Folders")
+        Dim dt As DataTable = ds.Tables.Add("Folders")
+        For Each sColumn In New String() {"FolderName", "FolderRelativePath", "ServerRelativeFolder", "FolderParentRelativePath", "FolderParentRelativePathEncoded", "FolderType", "LastChangedKey", "FolderParentLastChangeKey"}
+            dt.Columns.Add(sColumn, GetType(String))
+        Next
+        For Each sColumn In New String() {"NumMessages", "NumUnReadMessages", "NumChildren"}
+            dt.Columns.Add(sColumn, GetType(Integer))
+        Next
+        dt.Columns.Add("MODIFIEDDATE", GetType(Date))
+
+        Dim sFolder As String = If(RelativePath, "").Replace("/", "\").TrimEnd("\"c)
+        If sFolder.Contains("..") OrElse If(Mailbox, "").Contains("..") Then Return ds
+        Dim sRoot As String
+        Dim sStart As String
+        If FolderRootMatches(sFolder, "PUBLIC") Then
+            sRoot = Common.GetPostofficeRoot(Postoffice) & "\PUBROOT"
+            sStart = sFolder.TrimStart("\"c).Substring(6)
+        Else
+            sRoot = Common.GetPostofficeRoot(Postoffice) & "\MAILROOT\" & Mailbox
+            sStart = sFolder
+        End If
+        AddFolderRows(dt, Postoffice, Mailbox, If(FolderRootMatches(sFolder, "PUBLIC"), "\PUBLIC", ""), Common.LocalPath(sRoot), sStart, Filter, Recursive)
+        Return ds
+    End Function
+
+    Private Sub AddFolderRows(ByVal dt As DataTable, ByVal Postoffice As String, ByVal Mailbox As String, ByVal sStatusPrefix As String, ByVal sRoot As String, ByVal sParent As String, ByVal Filter As String, ByVal Recursive As Boolean)
+        Dim sParentDir As String = sRoot & Common.LocalPath(sParent)
+        If Not System.IO.Directory.Exists(sParentDir) Then Return
+        Dim sParentKey As String = CStr(Store.LibraryAPI.StoreLibrary.DateTimeToDosDateTime(System.IO.Directory.GetLastWriteTimeUtc(sParentDir)))
+        For Each sDir In System.IO.Directory.GetDirectories(sParentDir).OrderBy(Function(d) d, StringComparer.OrdinalIgnoreCase)
+            Dim sName As String = Path.GetFileName(sDir)
+            Dim sServerPath As String = sParent & "\" & sName
+            If String.IsNullOrEmpty(Filter) OrElse sName.IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0 Then
+                Dim oStatus As IFOLDERSTATUSTYPE
+                GetCachedStatus(Postoffice, Mailbox, sStatusPrefix & sServerPath, oStatus)
+                Dim r As DataRow = dt.NewRow()
+                r("FolderName") = Global.CylaTia.Mailbox.RFC3501_DecodeMailbox(sName)
+                r("FolderRelativePath") = Global.CylaTia.Mailbox.RFC3501_DecodeMailbox(sServerPath)
+                r("ServerRelativeFolder") = sServerPath
+                r("FolderParentRelativePath") = Global.CylaTia.Mailbox.RFC3501_DecodeMailbox(If(sParent = "", "\", sParent))
+                r("FolderParentRelativePathEncoded") = If(sParent = "", "\", sParent)
+                r("FolderType") = ""
+                r("NumMessages") = oStatus.NumMessages
+                r("NumUnReadMessages") = Math.Max(0, oStatus.NumMessages - oStatus.NumSeen)
+                r("NumChildren") = System.IO.Directory.GetDirectories(sDir).Length
+                r("LastChangedKey") = CStr(Store.LibraryAPI.StoreLibrary.DateTimeToDosDateTime(System.IO.Directory.GetLastWriteTimeUtc(sDir)))
+                r("FolderParentLastChangeKey") = sParentKey
+                r("MODIFIEDDATE") = System.IO.Directory.GetLastWriteTimeUtc(sDir)
+                dt.Rows.Add(r)
+            End If
+            If Recursive Then AddFolderRows(dt, Postoffice, Mailbox, sStatusPrefix, sRoot, sServerPath, Filter, Recursive)
+        Next
+    End Sub
+
 End Class

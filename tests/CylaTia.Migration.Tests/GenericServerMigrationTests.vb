@@ -8,7 +8,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The generic-server source over a temporary tab-file configuration: the postoffice list the
-''' scope page loads, and the model the progress page builds for one postoffice.
+''' scope page loads, and the model the progress page builds for one postoffice and queues.
 ''' </summary>
 Public Class GenericServerMigrationTests
 
@@ -41,6 +41,12 @@ Public Class GenericServerMigrationTests
             Dim Mailbox = Assert.Single(Postoffice.Mailboxes)
             Assert.Equal({"ann", "ann@beta.test", "secret"}, {Mailbox.Name, Mailbox.Username, Mailbox.Password})
             Assert.Equal(2, Registry.LocalMachine.OpenSubKey(AuthenticationKey).GetValue("Migration Mode"))
+
+            ' As the progress page does next: the model's mailboxes are queued for migration.
+            Dim Queue As New CylaTia.Migration.MigrationQueue()
+            Dim Worker As New CylaTia.Migration.ApplyMigrationModelWorker(Model, Queue)
+            RunJob(Worker, AddressOf Worker.RunWorkerAsync)
+            Assert.Same(Mailbox, Assert.Single(Queue.Mailboxes))
         Finally
             RestoreValues(Saved)
             IO.Directory.Delete(ConfigurationDirectory, True)

@@ -894,9 +894,9 @@ Public Class FileCache : Inherits Dictionary(Of String, TabFileData)
             End If
 
             If (bRet = False) Then
-                ' The table is named by the lower-cased path.
-                Data = New TabFileData(sFilePath, sLockFilePath)
-                bRet = TabFileData.LoadTableFromDisk(sFilePath, Data)
+                ' The cache is keyed by the lower-cased path; the file keeps its own case.
+                Data = New TabFileData(sPath, sLockFilePath)
+                bRet = TabFileData.LoadTableFromDisk(sPath, Data)
                 ' A failed load is not cached, so the next call tries the disk again.
                 If (bRet) Then
                     bRet = Me.AddTableFileData(sFilePath, Data.GetClone)
