@@ -77,9 +77,9 @@ Public Class CopyFolderRequestProcessor
             '
             '   Create our target subfolders
             '
-            For Each newPath As String In Directory.GetDirectories(SourcePath, "*", SearchOption.AllDirectories)
+            For Each newPath As String In System.IO.Directory.GetDirectories(SourcePath, "*", SearchOption.AllDirectories)
                 Try
-                    Directory.CreateDirectory(newPath.Replace(SourcePath, DestinationPath))
+                    System.IO.Directory.CreateDirectory(newPath.Replace(SourcePath, DestinationPath))
                 Catch ex As Exception
 
                 End Try
@@ -88,7 +88,7 @@ Public Class CopyFolderRequestProcessor
             '
             '   Copy all the files & Replaces any files with the same name
             '
-            For Each newPath As String In Directory.GetFiles(SourcePath, "*.*", SearchOption.AllDirectories)
+            For Each newPath As String In System.IO.Directory.GetFiles(SourcePath, "*.*", SearchOption.AllDirectories)
                 Try
                     File.Copy(newPath, newPath.Replace(SourcePath, DestinationPath), True)
                 Catch ex As Exception

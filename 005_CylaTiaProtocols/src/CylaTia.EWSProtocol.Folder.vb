@@ -285,7 +285,7 @@ Public Class EWSFolder
             Select Case PropertyItem.FieldURI
                 Case EWS.UnindexedFieldURIType.folderDisplayName
                     '' Rename -> Use same code as from MovecopyFolder request
-                    Dim sNewName As String = Protocols.Mailbox.RFC3501_EncodeMailbox(PropertyValue.DisplayName, True)
+                    Dim sNewName As String = CylaTia.Mailbox.RFC3501_EncodeMailbox(PropertyValue.DisplayName, True)
                     Dim sParent As String = ItemPathDetailsType.GetParentRelativePath(Details.RelativePath)
                     Dim sNewPath As String = ItemPathDetailsType.AppendFolderPath(sParent, sNewName)
 

@@ -79,7 +79,7 @@ Public Class DeleteItemRequestProcessor
             If access.HasAccess("F") Then
                 Dim folderKey As String = oFolder.Key
 
-                Dim oStoreItemFolder As New Store.StoreItem
+                Dim oStoreItemFolder As New StoreItem
                 oStoreItemFolder.Postoffice = oFolder.Value.PathDetails.Postoffice
                 oStoreItemFolder.Mailbox = oFolder.Value.PathDetails.Mailbox
                 oStoreItemFolder.Folder = CylaTia.Folders.MailFolder.NormaliseSpecialPath(oFolder.Value.PathDetails.GetStoreRelativeFolderPath, False)

@@ -43,7 +43,7 @@ Imports System.Web
 
     Try
       sPath = sPath & "\_sessions"
-      Directory.CreateDirectory(sPath)
+      System.IO.Directory.CreateDirectory(sPath)
     Catch ex As Exception
 
     End Try
@@ -246,7 +246,7 @@ Public Class EWSFolderMap
       SyncLock mut
         ' Gives <config root>\ActiveSync\<postoffice>\<mailbox>\FolderMap.txt.
         Me.FileName = String.Concat(Common.GetConfigRoot(sPostoffice), "\ActiveSync\", sPostoffice, "\", sMailbox)
-        Directory.CreateDirectory(Me.FileName)
+        System.IO.Directory.CreateDirectory(Me.FileName)
         Me.FileName = Me.FileName & "\FolderMap.txt"
 
         If File.Exists(Me.FileName) Then
@@ -300,7 +300,7 @@ Public Class EWSFolderMap
       If Not sRelativePath.Contains(":") And Not sRelativePath.StartsWith("$") Then
         sFullPath = String.Concat(Common.GetMailRoot(), "\", sPostoffice, "\MAILROOT\", sMailbox)
         sFullPath &= "\" & sRelativePath
-        Return Directory.Exists(sFullPath)
+        Return System.IO.Directory.Exists(sFullPath)
       Else
         Return True
       End If

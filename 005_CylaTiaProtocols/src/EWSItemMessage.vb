@@ -1037,7 +1037,7 @@ Public Class EWSItemMessage
         Dim sMessageFilePath As String = PathDetails.GetStoreFolderPath()
 
         ' we need to write this message to disk ourselves
-        Directory.CreateDirectory(sMessageFilePath)
+        System.IO.Directory.CreateDirectory(sMessageFilePath)
 
         sMessageFilePath = sMessageFilePath & "\" & sSourceMessageId
         File.WriteAllText(sMessageFilePath, SerializeMessage(messageItem, bAddReceived, True))
@@ -1085,7 +1085,7 @@ Public Class EWSItemMessage
         If Not oUser Is Nothing And Not messageItem Is Nothing Then
             Dim sMessageFilePath As String = ItemPathDetailsType.GetStoreFolderPath(oUser.GetPostoffice, PathDetails.Mailbox, PathDetails.RelativePath, False)
             ' we need to write this message to disk ourselves
-            Directory.CreateDirectory(sMessageFilePath)
+            System.IO.Directory.CreateDirectory(sMessageFilePath)
 
             sMessageFilePath = sMessageFilePath & "\" & SentStatus.SourceMessageId
             If bQueueMessage Or bSaveToFolder Then

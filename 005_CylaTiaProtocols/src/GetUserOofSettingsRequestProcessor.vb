@@ -68,7 +68,7 @@ Public Class GetUserOofSettingsRequestProcessor
 
         Using oMailbox As New Mailbox
             oMailbox.Postoffice = oRequest.User.Account
-            oMailbox.Mailbox = oRequest.User.GetMailboxName
+            oMailbox.MailboxName = oRequest.User.GetMailboxName
             oMailbox.Status = -1 ' Module Resource
 
             ' Only a return value of 1 loads the settings. Any other value skips everything

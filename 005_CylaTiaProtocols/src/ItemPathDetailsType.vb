@@ -373,9 +373,10 @@ Public Class ItemPathDetailsType
     ''' throws UnauthorizedAccessException.
     ''' </summary>
     Private Shared Function EnsurePathWithinRoot(RootFolder As String, CombinedPath As String) As String
-        Dim FullRoot As String = IO.Path.GetFullPath(RootFolder).TrimEnd("\"c)
-        Dim FullPath As String = IO.Path.GetFullPath(CombinedPath).TrimEnd("\"c)
-        If Not FullPath.Equals(FullRoot, StringComparison.OrdinalIgnoreCase) AndAlso Not FullPath.StartsWith(FullRoot + "\", StringComparison.OrdinalIgnoreCase) Then
+        ' GetFullPath gives "/" where the paths hold "\" when MONO_IOMAP maps them on Mono.
+        Dim FullRoot As String = IO.Path.GetFullPath(RootFolder).TrimEnd("\"c, IO.Path.DirectorySeparatorChar)
+        Dim FullPath As String = IO.Path.GetFullPath(CombinedPath).TrimEnd("\"c, IO.Path.DirectorySeparatorChar)
+        If Not FullPath.Equals(FullRoot, StringComparison.OrdinalIgnoreCase) AndAlso Not FullPath.StartsWith(FullRoot + "\", StringComparison.OrdinalIgnoreCase) AndAlso Not FullPath.StartsWith(FullRoot + IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
             Throw New UnauthorizedAccessException("Path is outside the mail store folder.")
         End If
         Return CombinedPath
@@ -555,7 +556,7 @@ Public Class ItemPathDetailsType
     Public Function ApplyFolderMappingScheme() As Boolean
         ApplyFolderMappingScheme = False
         Select Case Me.FolderMappingScheme
-            Case FolderMappingSchemeType.EmbeddedFolderId
+            Case FolderMappingSchemeType.Embedded
                 ' If we are in Embedded ID mode, the folder id has been extracted and by this stage we know the mailbox
                 Dim oMailbox As EWSMailbox = EWSOrganizationCollection.GetMailbox(EWSData.Organizations, Me.Postoffice, Me.Mailbox, True)
                 If oMailbox IsNot Nothing Then
@@ -581,7 +582,7 @@ Public Class ItemPathDetailsType
                     ApplyFolderMappingScheme = False
                 End If
                 ' In PathName mode we keep the relative path specified in the call
-            Case FolderMappingSchemeType.PathName
+            Case FolderMappingSchemeType.Persistent
                 ' Any scheme other than these two returns False.
                 ApplyFolderMappingScheme = True
                 Context = RelativePathContext.Server

@@ -347,7 +347,7 @@ Public Class ResolveNamesRequestProcessor
         ResolveDirectoryContacts = False
         Try
             EWSSOAPRequest.LogDebug("Resolve Directory Contacts: Postoffice = " & Postoffice & ", Mailbox = " & Mailbox & ", Query = " & sQuery, Me.oRequest.User, Me.oRequest.RequestId, Nothing)
-            Using directory As New Directory() 'this ensures that the connection does not drop out of scope and get disposed of because it is an MDG
+            Using directory As New CylaTia.Administration.Directory() 'this ensures that the connection does not drop out of scope and get disposed of because it is an MDG
                 ' An empty postoffice does nothing and returns False.
                 If Not String.IsNullOrEmpty(Postoffice) Then
                     ' The comparer makes keys case-insensitive, so addresses differing only in
@@ -401,7 +401,7 @@ Public Class ResolveNamesRequestProcessor
         If contactlist IsNot Nothing Then
             Using mailbox As New Mailbox()
                 mailbox.Postoffice = Postoffice
-                mailbox.Mailbox = sQuery
+                mailbox.MailboxName = sQuery
                 mailbox.Status = -1 ' don't pull Status
                 mailbox.Size = -1 ' don't calculate or pull Size field
                 mailbox.RedirectStatus = -1
@@ -410,7 +410,7 @@ Public Class ResolveNamesRequestProcessor
                 ' GetMailbox returns non-zero when the mailbox exists.
                 ResolveMailbox = mailbox.GetMailbox <> 0
                 If ResolveMailbox Then
-                    contactlist.Add(ResolveContactFromEMailAddress(Mailbox.GetDefaultSender(Postoffice, mailbox.Mailbox, 0), mailbox.GetDisplayName, EWS.ContactSourceType.Store))
+                    contactlist.Add(ResolveContactFromEMailAddress(Mailbox.GetDefaultSender(Postoffice, mailbox.MailboxName, 0), mailbox.GetDisplayName, EWS.ContactSourceType.Store))
                 End If
             End Using
         End If

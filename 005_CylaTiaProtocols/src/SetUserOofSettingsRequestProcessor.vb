@@ -171,7 +171,7 @@ Public Class SetUserOofSettingsRequestProcessor
         Try
             Using mb As New Mailbox
                 mb.Postoffice = oRequest.User.Account
-                mb.Mailbox = oRequest.User.GetMailboxName
+                mb.MailboxName = oRequest.User.GetMailboxName
                 mb.Status = -1
                 ' Only when the mailbox loads is anything written; otherwise nothing changes, yet
                 ' success is still returned.
@@ -192,9 +192,9 @@ Public Class SetUserOofSettingsRequestProcessor
 
 
                     Dim sSubject As String = "Out of Office"
-                    Dim sFromDefault As String = Mailbox.GetDefaultSender(mb.Postoffice, mb.Mailbox, 0)
+                    Dim sFromDefault As String = Mailbox.GetDefaultSender(mb.Postoffice, mb.MailboxName, 0)
 
-                    Dim sDisplayName As String = SystemOption.GetSystemOption(CStr(2), mb.Postoffice & "/" & mb.Mailbox, "DisplayName", "", "", Nothing)
+                    Dim sDisplayName As String = SystemOption.GetSystemOption(CStr(2), mb.Postoffice & "/" & mb.MailboxName, "DisplayName", "", "", Nothing)
                     Dim sFrom As String = String.Empty
                     If (String.IsNullOrEmpty(sDisplayName)) Then
                         sFrom = "From: " & sFromDefault

@@ -185,7 +185,19 @@ Public Class StoreIndexUtility
 
     End Class
 
-    Public Declare Function DosDateTimeToFileTime Lib "kernel32" (ByVal wFatDate As Int32, ByVal wFatTime As Int32, ByRef lpFileTime As System.Runtime.InteropServices.ComTypes.FILETIME) As Int32
+    ''' <summary>
+    ''' A DOS date (day 0-4, month 5-8, year since 1980 9-15) and time (seconds/2 0-4, minutes
+    ''' 5-10, hours 11-15) as a FILETIME, unconverted as the Windows call of this name gives it.
+    ''' </summary>
+    Public Shared Function DosDateTimeToFileTime(ByVal wFatDate As Int32, ByVal wFatTime As Int32, ByRef lpFileTime As System.Runtime.InteropServices.ComTypes.FILETIME) As Int32
+        Dim iDate As Integer = wFatDate And &HFFFF
+        Dim iTime As Integer = wFatTime And &HFFFF
+        Dim dt As New DateTime(1980 + (iDate >> 9), (iDate >> 5) And &HF, iDate And &H1F, iTime >> 11, (iTime >> 5) And &H3F, (iTime And &H1F) * 2, DateTimeKind.Utc)
+        Dim ft As Byte() = BitConverter.GetBytes(dt.ToFileTimeUtc())
+        lpFileTime.dwLowDateTime = BitConverter.ToInt32(ft, 0)
+        lpFileTime.dwHighDateTime = BitConverter.ToInt32(ft, 4)
+        Return 1
+    End Function
 
     Public Shared Function GetRowString(ByRef oRow As DataRow, ByVal sFieldName As String) As String
         ' A missing column, DBNull or failed conversion all yield "".

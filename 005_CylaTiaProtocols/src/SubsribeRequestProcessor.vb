@@ -32,10 +32,68 @@ Public Class SubsribeRequestProcessor
         [Ids] = 9
     End Enum
 
-    Public Declare Function RegisterSubscriber Lib "HTTPMailLib.DLL" (ByVal sMailbox As String, ByVal sPostoffice As String, ByVal InstanceName As String, ByVal Flags As Integer) As Integer
-    Public Declare Function DeregisterSubscriber Lib "HTTPMailLib.DLL" (ByVal sMailbox As String, ByVal sPostoffice As String, ByVal InstanceName As String, ByVal Flags As Integer) As Integer
+#Region "Store notifications"
 
-    Public Declare Function InitializeSubscriptions Lib "HTTPMailLib.DLL" (ByVal Handler As EventResponseHandlerDelegate) As Integer
+    ' The store notifications that HTTPMailLib.DLL delivered, made in process: a registered
+    ' mailbox's store directory is watched, and each change of a message file or folder is handed
+    ' to the handler given to InitializeSubscriptions as a tab-separated notice (index 3
+    ' operation add/mod/del, 4 msg or fld, 5 postoffice, 6 mailbox, 7 folder, 8 old folder,
+    ' 9 file name). Index files, whose names start with "_", are not reported.
+    Private Shared NotificationHandler As EventResponseHandlerDelegate = Nothing
+    Private Shared ReadOnly MailboxWatchers As New Dictionary(Of String, IO.FileSystemWatcher)
+
+    Public Shared Function InitializeSubscriptions(ByVal Handler As EventResponseHandlerDelegate) As Integer
+        NotificationHandler = Handler
+        Return 1
+    End Function
+
+    Public Shared Function RegisterSubscriber(ByVal sMailbox As String, ByVal sPostoffice As String, ByVal InstanceName As String, ByVal Flags As Integer) As Integer
+        Dim sKey As String = (sPostoffice & "/" & sMailbox).ToLowerInvariant()
+        Dim sRoot As String = IO.Path.Combine(CylaTia.Administration.modConfig.GetMailRoot(), sPostoffice, "MAILROOT", sMailbox)
+        SyncLock MailboxWatchers
+            If MailboxWatchers.ContainsKey(sKey) Then Return 1
+            If Not IO.Directory.Exists(sRoot) Then Return 0
+            Dim oWatcher As New IO.FileSystemWatcher(sRoot) With {.IncludeSubdirectories = True}
+            AddHandler oWatcher.Created, Sub(s, e) PostStoreNotice("add", sPostoffice, sMailbox, sRoot, e.FullPath, Nothing)
+            AddHandler oWatcher.Changed, Sub(s, e) PostStoreNotice("mod", sPostoffice, sMailbox, sRoot, e.FullPath, Nothing)
+            AddHandler oWatcher.Deleted, Sub(s, e) PostStoreNotice("del", sPostoffice, sMailbox, sRoot, e.FullPath, Nothing)
+            AddHandler oWatcher.Renamed, Sub(s, e) PostStoreNotice("mod", sPostoffice, sMailbox, sRoot, e.FullPath, e.OldFullPath)
+            oWatcher.EnableRaisingEvents = True
+            MailboxWatchers.Add(sKey, oWatcher)
+        End SyncLock
+        Return 1
+    End Function
+
+    Public Shared Function DeregisterSubscriber(ByVal sMailbox As String, ByVal sPostoffice As String, ByVal InstanceName As String, ByVal Flags As Integer) As Integer
+        Dim sKey As String = (sPostoffice & "/" & sMailbox).ToLowerInvariant()
+        Dim oWatcher As IO.FileSystemWatcher = Nothing
+        SyncLock MailboxWatchers
+            If Not MailboxWatchers.TryGetValue(sKey, oWatcher) Then Return 0
+            MailboxWatchers.Remove(sKey)
+        End SyncLock
+        oWatcher.Dispose()
+        Return 1
+    End Function
+
+    Private Shared Sub PostStoreNotice(ByVal sOperation As String, ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sRoot As String, ByVal sPath As String, ByVal sOldPath As String)
+        If NotificationHandler Is Nothing OrElse IO.Path.GetFileName(sPath).StartsWith("_") Then Exit Sub
+        Dim bFolder As Boolean = IO.Directory.Exists(sPath) OrElse (sOperation = "del" AndAlso IO.Path.GetExtension(sPath) = "")
+        Dim sRelative As String = "\" & sPath.Substring(sRoot.Length).Trim(IO.Path.DirectorySeparatorChar).Replace(IO.Path.DirectorySeparatorChar, "\"c)
+        Dim sOldRelative As String = ""
+        If sOldPath IsNot Nothing Then sOldRelative = "\" & sOldPath.Substring(sRoot.Length).Trim(IO.Path.DirectorySeparatorChar).Replace(IO.Path.DirectorySeparatorChar, "\"c)
+
+        Dim sFolder As String = sRelative
+        Dim sFile As String = ""
+        If Not bFolder Then
+            sFolder = sRelative.Substring(0, Math.Max(0, sRelative.LastIndexOf("\"c)))
+            sFile = sRelative.Substring(sRelative.LastIndexOf("\"c) + 1)
+            If sOldRelative <> "" Then sOldRelative = sOldRelative.Substring(0, Math.Max(0, sOldRelative.LastIndexOf("\"c)))
+        End If
+
+        NotificationHandler(String.Join(vbTab, New String() {"EVENTID", "", "", sOperation, If(bFolder, "fld", "msg"), sPostoffice, sMailbox, sFolder, sOldRelative, sFile}))
+    End Sub
+
+#End Region
     Delegate Function EventResponseHandlerDelegate(ByVal Id As String) As Integer
 
     ''' <summary>

@@ -185,7 +185,7 @@ Public Class SyncFolderHierarchyRequestProcessor
                 If (bCheckIfExists) Then
                     Dim PathDetails As New ItemPathDetailsType(sRelativePath, sMailbox, sPostoffice)
                     Dim sPath As String = PathDetails.GetStoreFolderPath(sRelativePath)
-                    If Directory.Exists(sPath) = False Then
+                    If System.IO.Directory.Exists(sPath) = False Then
                         ' The encoded path is still returned on False. Callers must test the
                         ' result, not the path.
                         GetRelativePathFromRow = False
@@ -286,7 +286,7 @@ Public Class SyncFolderHierarchyRequestProcessor
                 ' logged, and the folder is still reported to the client.
                 Try
                     Dim PathDetails As New ItemPathDetailsType("\Contacts", oSyncState.PathDetails.Mailbox, GetPostoffice)
-                    Directory.CreateDirectory(PathDetails.GetStoreFolderPath)
+                    System.IO.Directory.CreateDirectory(PathDetails.GetStoreFolderPath)
                     CylaTia.Folders.MailFolder.AddToIndexFolder(ItemPathDetailsType.GetStoreUserRootPath(oSyncState.PathDetails.Mailbox, GetPostoffice), "Contacts")
                 Catch ex As Exception
                     EWSSOAPRequest.LogDebug("Error: Unable to create Contacts folder: " & ex.Message, oRequest.User, oRequest.RequestId, Nothing)
@@ -304,7 +304,7 @@ Public Class SyncFolderHierarchyRequestProcessor
 
                 Try
                     Dim PathDetails As New ItemPathDetailsType("\Calendar", oSyncState.PathDetails.Mailbox, GetPostoffice)
-                    Directory.CreateDirectory(PathDetails.GetStoreFolderPath)
+                    System.IO.Directory.CreateDirectory(PathDetails.GetStoreFolderPath)
                     CylaTia.Folders.MailFolder.AddToIndexFolder(ItemPathDetailsType.GetStoreUserRootPath(oSyncState.PathDetails.Mailbox, GetPostoffice), "Calendar")
                 Catch ex As Exception
                     EWSSOAPRequest.LogDebug("Error: Unable to create Calendar folder: " & ex.Message, oRequest.User, oRequest.RequestId, Nothing)
@@ -324,7 +324,7 @@ Public Class SyncFolderHierarchyRequestProcessor
 
                 Try
                     Dim PathDetails As New ItemPathDetailsType("\Tasks", oSyncState.PathDetails.Mailbox, GetPostoffice)
-                    Directory.CreateDirectory(PathDetails.GetStoreFolderPath)
+                    System.IO.Directory.CreateDirectory(PathDetails.GetStoreFolderPath)
                     CylaTia.Folders.MailFolder.AddToIndexFolder(ItemPathDetailsType.GetStoreUserRootPath(oSyncState.PathDetails.Mailbox, GetPostoffice), "Tasks")
                 Catch ex As Exception
                     EWSSOAPRequest.LogDebug("Error: Unable to create Tasks folder: " & ex.Message, oRequest.User, oRequest.RequestId, Nothing)
@@ -395,7 +395,7 @@ Public Class SyncFolderHierarchyRequestProcessor
 
                 Dim PathDetails As New ItemPathDetailsType()
                 PathDetails.Parse(syncedItem.Id, ItemPathDetailsType.PathObjectType.Folder)
-                If Directory.Exists(PathDetails.GetStoreFolderPath) = False Then
+                If System.IO.Directory.Exists(PathDetails.GetStoreFolderPath) = False Then
                     EWSSOAPRequest.LogDebug("ItemsToDelete (NoStoreFolder): " & PathDetails.RelativePath & ", FolderId=" & syncedItem.Id, oRequest.User, oRequest.RequestId, Nothing)
                     Try
 
@@ -568,7 +568,7 @@ Public Class SyncFolderHierarchyRequestProcessor
         GetOrphanPath = EWSSyncState.GetSyncRoot(PathDetails.Mailbox, PathDetails.Postoffice, True)
         Try
             GetOrphanPath = GetOrphanPath + "\_orphans"
-            Directory.CreateDirectory(GetOrphanPath)
+            System.IO.Directory.CreateDirectory(GetOrphanPath)
         Catch ex As Exception
 
         End Try

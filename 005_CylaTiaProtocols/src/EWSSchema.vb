@@ -1,0 +1,14 @@
+''' <summary>
+''' XML namespaces of the EWS schema, written on the elements of every reply.
+''' </summary>
+Public Class EWSSchema
+    Public Const Types As String = "http://schemas.microsoft.com/exchange/services/2006/types"
+    Public Const Messages As String = "http://schemas.microsoft.com/exchange/services/2006/messages"
+End Class
+
+Public Class EWSConst
+    Public Class Namespaces
+        Public Const Types As String = EWSSchema.Types
+        Public Const Messages As String = EWSSchema.Messages
+    End Class
+End Class
