@@ -94,15 +94,6 @@ L0:
         Return ("C:\Program Files\CylaTia\Postoffices")
     End Function
 
-    ''' <summary>
-    ''' The path with each "\" turned into this system's directory separator: the store builds its
-    ''' paths with "\", which is a plain file name character on Linux.
-    ''' </summary>
-    Public Function LocalPath(ByVal sPath As String) As String
-        If sPath Is Nothing Then Return Nothing
-        Return sPath.Replace("\"c, Path.DirectorySeparatorChar)
-    End Function
-
     Public Function GetDataDirectory() As String
         On Error GoTo L0
         Dim sValue As String = RegistryAccess.GetRegistryString("SOFTWARE\CylaTia\CylaTia", "Data Directory", "", "")

@@ -161,7 +161,7 @@ Public Class ResourceSharing
         Dim bResult As Boolean = True
         If sec Is Nothing Then Return bResult
         Try
-            Dim sPath As String = sec.GetStorePathFromResource(sResource, sec.CurrentUser) & "\_Access.xml"
+            Dim sPath As String = sec.GetStorePathFromResource(sResource, sec.CurrentUser) & "\_Access.XML"
             Dim aclfile As New XmlDocument
             ' With no resolver, the loader does not fetch external resources referenced by the
             ' file.

@@ -46,7 +46,6 @@ Public Class MailFolders
         Else
             sIndex = Common.GetPostofficeRoot(Postoffice) & "\MAILROOT\" & Mailbox & sFolder & "\_index.xml"
         End If
-        sIndex = sIndex.Replace("\"c, Path.DirectorySeparatorChar)
         If Not File.Exists(sIndex) Then Return 0
         Dim oDoc As New XmlDocument
         Try
@@ -102,12 +101,12 @@ Public Class MailFolders
             sRoot = Common.GetPostofficeRoot(Postoffice) & "\MAILROOT\" & Mailbox
             sStart = sFolder
         End If
-        AddFolderRows(dt, Postoffice, Mailbox, If(FolderRootMatches(sFolder, "PUBLIC"), "\PUBLIC", ""), Common.LocalPath(sRoot), sStart, Filter, Recursive)
+        AddFolderRows(dt, Postoffice, Mailbox, If(FolderRootMatches(sFolder, "PUBLIC"), "\PUBLIC", ""), sRoot, sStart, Filter, Recursive)
         Return ds
     End Function
 
     Private Sub AddFolderRows(ByVal dt As DataTable, ByVal Postoffice As String, ByVal Mailbox As String, ByVal sStatusPrefix As String, ByVal sRoot As String, ByVal sParent As String, ByVal Filter As String, ByVal Recursive As Boolean)
-        Dim sParentDir As String = sRoot & Common.LocalPath(sParent)
+        Dim sParentDir As String = sRoot & sParent
         If Not System.IO.Directory.Exists(sParentDir) Then Return
         Dim sParentKey As String = CStr(Store.LibraryAPI.StoreLibrary.DateTimeToDosDateTime(System.IO.Directory.GetLastWriteTimeUtc(sParentDir)))
         For Each sDir In System.IO.Directory.GetDirectories(sParentDir).OrderBy(Function(d) d, StringComparer.OrdinalIgnoreCase)

@@ -555,7 +555,7 @@ Public Class Security
     Private Shared Function EnsureInsideFolder(ByVal BaseFolder As String, ByVal CandidatePath As String) As String
         Dim sBase As String = Path.GetFullPath(BaseFolder).TrimEnd("\"c)
         Dim sFull As String = Path.GetFullPath(CandidatePath).TrimEnd("\"c)
-        If sFull.Equals(sBase, StringComparison.OrdinalIgnoreCase) OrElse sFull.StartsWith(sBase & "\", StringComparison.OrdinalIgnoreCase) Then
+        If sFull.Equals(sBase, StringComparison.OrdinalIgnoreCase) OrElse sFull.StartsWith(sBase & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
             Return CandidatePath
         End If
         Throw New ArgumentException("The path is outside the store folder.")
@@ -903,7 +903,7 @@ Public Class Security
         Dim dv As DataView = Nothing
         Dim oDataSet1 As New DataSet
         Try
-            MyAccessFile = GetStorePathFromResource(Resource, Me.CurrentUser) & "\_Access.xml"
+            MyAccessFile = GetStorePathFromResource(Resource, Me.CurrentUser) & "\_Access.XML"
             oDataSet1.ReadXml(MyAccessFile, XmlReadMode.InferSchema)
             If oDataSet1.Tables.Count > 0 Then
                 dv = New DataView(oDataSet1.Tables(0))
@@ -1170,7 +1170,7 @@ Public Class Security
         Dim sFilePath As String
         sFilePath = ""
 
-        sFilePath = GetStorePathFromResource(Resource, Me.CurrentUser) & "\_Access.xml"
+        sFilePath = GetStorePathFromResource(Resource, Me.CurrentUser) & "\_Access.XML"
         xmlDoc = New XmlDocument
         Dim xmlDocAclToRemove As XmlDocument
 

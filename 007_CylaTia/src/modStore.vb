@@ -178,7 +178,7 @@ Public Module modStore
         If IndexFilesEnabled() Then
 
             ' A folder without _INDEX.XML counts as dirty.
-            If Len(Dir(GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & UserName & RelativeFolderPath & "\" & "_INDEX.XML")) <= 0 Then
+            If Len(Dir(GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & UserName & RelativeFolderPath & "\" & "_index.xml")) <= 0 Then
                 lRetVal = 1
             Else
                 sChangeFlagFile = GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & UserName & RelativeFolderPath & "\" & "_CHANGE.DTY"
@@ -262,7 +262,7 @@ Public Module modStore
         Dim sFileName As String
         Dim myDateLastWrite As System.DateTime
 
-        sFileName = GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & UserName & RelativeFolderPath & "\" & "_INDEX.XML"
+        sFileName = GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & UserName & RelativeFolderPath & "\" & "_index.xml"
 
         Try
             myDateLastWrite = System.IO.File.GetLastWriteTimeUtc(sFileName)
@@ -437,7 +437,7 @@ ErrorHandler:
         Try
             Dim sMailRoot As String = System.IO.Path.GetFullPath(GetPostofficeRootPath(Postoffice) & "\MAILROOT\")
             ' The trailing backslash stops mailbox "USER" from matching a sibling such as "USER2".
-            Dim sMailbox As String = System.IO.Path.GetFullPath(GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & UserName).TrimEnd("\"c) & "\"
+            Dim sMailbox As String = System.IO.Path.GetFullPath(GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & UserName).TrimEnd("\"c) & System.IO.Path.DirectorySeparatorChar
             Dim sFile As String = System.IO.Path.GetFullPath(FilePath)
             ' The length test rejects an empty user name, where the mailbox would resolve to
             ' MAILROOT itself.

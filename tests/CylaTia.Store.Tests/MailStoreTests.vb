@@ -25,7 +25,11 @@ Public Class MailStoreTests
         Else
             RegistryAccess.SetRegistryString(RootKey, "Mail Root", sOldMailRoot)
         End If
-        RegistryAccess.SetRegistryLong(RootKey, "Use MIME Library", lOldUseMIME)
+        If lOldUseMIME = 0 Then
+            RegistryAccess.DeleteRegistryValue(RootKey, "Use MIME Library")
+        Else
+            RegistryAccess.SetRegistryLong(RootKey, "Use MIME Library", lOldUseMIME)
+        End If
         IO.Directory.Delete(sDirectory, True)
     End Sub
 

@@ -102,8 +102,12 @@ Public Class Licensing
 
     ''' <summary>
     ''' Native licence check by service id; every caller here treats only a return of 1 as granted.
+    ''' The native module and its licence data are not part of this program: with no licence data,
+    ''' no service is granted.
     ''' </summary>
-    Private Declare Function LicenseGranted Lib "MEAISO.DLL" (ByVal dwService As Integer) As Integer
+    Private Shared Function LicenseGranted(ByVal dwService As Integer) As Integer
+        Return 0
+    End Function
 
     ''' <summary>
     ''' The version is the last two decimal digits of the installed product code, for example 12 for

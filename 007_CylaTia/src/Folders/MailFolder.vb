@@ -140,8 +140,8 @@ Namespace Folders
 
         Private Shared Function IsPathWithinFolder(ByVal sBaseFolder As String, ByVal sPath As String) As Boolean
             Try
-                Dim sFullBase As String = IO.Path.GetFullPath(sBaseFolder).TrimEnd("\"c, "/"c) + "\"
-                Dim sFullPath As String = IO.Path.GetFullPath(sPath).TrimEnd("\"c, "/"c) + "\"
+                Dim sFullBase As String = IO.Path.GetFullPath(sBaseFolder).TrimEnd("\"c, "/"c) + IO.Path.DirectorySeparatorChar
+                Dim sFullPath As String = IO.Path.GetFullPath(sPath).TrimEnd("\"c, "/"c) + IO.Path.DirectorySeparatorChar
                 Return sFullPath.StartsWith(sFullBase, StringComparison.OrdinalIgnoreCase)
             Catch ex As Exception
                 Return False

@@ -4,13 +4,24 @@ Imports MimeKit
 
 Namespace MIME
 
-    ''' <summary>Header helpers.</summary>
+    ''' <summary>One header (name and raw value), and header helpers.</summary>
     Public Class HeaderItem
         Public Enum EncodingType
             None = 0
             QuotedPrintable = 1
             Base64 = 2
         End Enum
+
+        Public HeaderName As String = ""
+        Public HeaderValue As String = ""
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal Name As String, ByVal Value As String)
+            HeaderName = Name
+            HeaderValue = If(Value, "")
+        End Sub
 
         ''' <summary>The value of attribute Name in a header value such as "text/calendar; method=REQUEST; charset=utf-8", or "".</summary>
         Public Shared Function GetHeaderAttribute(ByVal HeaderValue As String, ByVal Name As String) As String
@@ -31,6 +42,34 @@ Namespace MIME
         End Function
     End Class
 
+    ''' <summary>The headers of a message, in order.</summary>
+    Public Class HeaderItemCollection
+        Implements IEnumerable(Of HeaderItem)
+
+        Private ReadOnly Headers As HeaderList
+
+        Friend Sub New(ByVal oHeaders As HeaderList)
+            Headers = oHeaders
+        End Sub
+
+        Public Sub Insert(ByVal Index As Integer, ByVal Item As HeaderItem)
+            Headers.Insert(Math.Min(Math.Max(Index, 0), Headers.Count), New Header(Item.HeaderName, Item.HeaderValue))
+        End Sub
+
+        ''' <summary>Removes every header named Name.</summary>
+        Public Sub Delete(ByVal Name As String)
+            Headers.RemoveAll(Name)
+        End Sub
+
+        Public Function GetEnumerator() As IEnumerator(Of HeaderItem) Implements IEnumerable(Of HeaderItem).GetEnumerator
+            Return Headers.Select(Function(h) New HeaderItem(h.Field, HeaderItem.RawText(h))).ToList().GetEnumerator()
+        End Function
+
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
     Public Class Recipient
         Public Enum RecipientAddressFormat
             AddressOnly
@@ -47,9 +86,19 @@ Namespace MIME
             Mailbox = oMailbox
         End Sub
 
-        Public Sub New(ByVal Address As String)
+        Public Sub New()
             Mailbox = New MailboxAddress("", "")
+        End Sub
+
+        Public Sub New(ByVal Address As String)
+            Me.New()
             Resolve(Address)
+        End Sub
+
+        Public Sub New(ByVal Address As String, ByVal DisplayName As String)
+            Me.New()
+            Mailbox.Address = If(Address, "")
+            Mailbox.Name = DisplayName
         End Sub
 
         ''' <summary>Takes name and address from text such as "Name &lt;user@host&gt;"; False when it holds no address.</summary>
@@ -74,10 +123,13 @@ Namespace MIME
             End Set
         End Property
 
-        Public ReadOnly Property EMailAddress As String
+        Public Property EMailAddress As String
             Get
                 Return If(Mailbox.Address, "")
             End Get
+            Set(ByVal value As String)
+                Mailbox.Address = If(value, "")
+            End Set
         End Property
 
         Public Function Render(ByVal Format As RecipientAddressFormat, Optional ByVal Decode As Boolean = False, Optional ByVal CharSet As String = "") As String
@@ -92,24 +144,63 @@ Namespace MIME
                     Return Mailbox.ToString(True)
             End Select
         End Function
+
+        ''' <summary>A display name with its surrounding quotes and backslash escapes removed.</summary>
+        Public Shared Function UnEscapeAlias(ByVal DisplayName As String) As String
+            If String.IsNullOrEmpty(DisplayName) Then Return ""
+            Dim s As String = DisplayName.Trim()
+            If s.Length >= 2 AndAlso s.StartsWith("""") AndAlso s.EndsWith("""") Then s = s.Substring(1, s.Length - 2)
+            Return s.Replace("\""", """").Replace("\\", "\")
+        End Function
     End Class
 
-    ''' <summary>A To, CC or BCC list of the message.</summary>
+    ''' <summary>A To, CC or BCC list.</summary>
     Public Class MIMERecipients
-        Friend List As InternetAddressList
+        Private ReadOnly _Items As New List(Of Recipient)
+
+        Public Sub New()
+        End Sub
+
+        ''' <summary>The recipients of an address list such as "Ann &lt;ann@host&gt;, bob@host".</summary>
+        Public Sub New(ByVal Addresses As String)
+            AddRecipient(Addresses)
+        End Sub
 
         Friend Sub New(ByVal oList As InternetAddressList)
-            List = oList
+            _Items.AddRange(oList.Mailboxes.Select(Function(m) New Recipient(New MailboxAddress(m.Name, m.Address))))
         End Sub
 
         Public Function Items() As List(Of Recipient)
-            Return List.Mailboxes.Select(Function(m) New Recipient(m)).ToList()
+            Return _Items
         End Function
+
+        ''' <summary>Adds the recipients of an address list (separated by "," or ";").</summary>
+        Public Sub AddRecipient(ByVal Addresses As String)
+            Dim oList As InternetAddressList = Nothing
+            If String.IsNullOrEmpty(Addresses) Then Return
+            If InternetAddressList.TryParse(Addresses.Replace(";", ","), oList) AndAlso oList.Mailboxes.Any() Then
+                _Items.AddRange(oList.Mailboxes.Select(Function(m) New Recipient(New MailboxAddress(m.Name, m.Address))))
+            Else
+                Dim r As New Recipient(Addresses)
+                If r.EMailAddress.Length > 0 Then _Items.Add(r)
+            End If
+        End Sub
+
+        Public Sub Clear()
+            _Items.Clear()
+        End Sub
+
+        Friend Sub WriteTo(ByVal oList As InternetAddressList)
+            oList.Clear()
+            For Each r In _Items
+                If r.EMailAddress.Length > 0 Then oList.Add(New MailboxAddress(r.DisplayName, r.EMailAddress))
+            Next
+        End Sub
 
         ''' <summary>The recipients joined by ", " (the first MaxRecipients when above 0).</summary>
         Public Function Render(ByVal Format As Recipient.RecipientAddressFormat, Optional ByVal MaxRecipients As Integer = -1, Optional ByVal Decode As Boolean = False, Optional ByVal CharSet As String = "") As String
-            Dim l = Items()
-            If MaxRecipients > 0 AndAlso l.Count > MaxRecipients Then l = l.Take(MaxRecipients).ToList()
+            Dim l As IEnumerable(Of Recipient) = _Items
+            If MaxRecipients > 0 Then l = l.Take(MaxRecipients)
             Return String.Join(", ", l.Select(Function(r) r.Render(Format, Decode, CharSet)))
         End Function
 
@@ -134,14 +225,24 @@ Namespace MIME
 
     ''' <summary>One part (boundary) of a MIME message.</summary>
     Public Class MIMEBoundary
-        Friend Entity As MimeEntity
+        Private _Entity As MimeEntity
 
         Public Sub New()
         End Sub
 
         Friend Sub New(ByVal oEntity As MimeEntity)
-            Entity = oEntity
+            _Entity = oEntity
         End Sub
+
+        ''' <summary>The MIME entity of this part (the message's body for a message).</summary>
+        Friend Overridable Property Entity As MimeEntity
+            Get
+                Return _Entity
+            End Get
+            Set(ByVal value As MimeEntity)
+                _Entity = value
+            End Set
+        End Property
 
         Public Property ContentId As String
             Get
@@ -154,6 +255,62 @@ Namespace MIME
             End Set
         End Property
         Private _ContentId As String = ""
+
+        ''' <summary>The media type ("text/plain"); setting it keeps the other Content-Type parameters.</summary>
+        Public Overridable Property ContentType As String
+            Get
+                If Entity Is Nothing Then Return "text/plain"
+                Return Entity.ContentType.MimeType
+            End Get
+            Set(ByVal value As String)
+                Dim oType As MimeKit.ContentType = Nothing
+                If Entity Is Nothing OrElse Not MimeKit.ContentType.TryParse(If(value, ""), oType) Then Return
+                Entity.ContentType.MediaType = oType.MediaType
+                Entity.ContentType.MediaSubtype = oType.MediaSubtype
+            End Set
+        End Property
+
+        Public Overridable Property CharSet As String
+            Get
+                If Entity Is Nothing Then Return ""
+                Return If(Entity.ContentType.Charset, "")
+            End Get
+            Set(ByVal value As String)
+                If Entity IsNot Nothing Then Entity.ContentType.Charset = value
+            End Set
+        End Property
+
+        ''' <summary>The name parameter of the Content-Type, or "".</summary>
+        Public ReadOnly Property ContentTypeName As String
+            Get
+                If Entity Is Nothing Then Return ""
+                Return If(Entity.ContentType.Name, "")
+            End Get
+        End Property
+
+        ''' <summary>The disposition ("attachment", "inline") or "".</summary>
+        Public Property ContentDisposition As String
+            Get
+                If Entity Is Nothing OrElse Entity.ContentDisposition Is Nothing Then Return ""
+                Return Entity.ContentDisposition.Disposition
+            End Get
+            Set(ByVal value As String)
+                If Entity Is Nothing Then Return
+                If Entity.ContentDisposition Is Nothing Then
+                    Entity.ContentDisposition = New MimeKit.ContentDisposition(value)
+                Else
+                    Entity.ContentDisposition.Disposition = value
+                End If
+            End Set
+        End Property
+
+        ''' <summary>The filename parameter of the Content-Disposition, or "".</summary>
+        Public ReadOnly Property ContentDispositionName As String
+            Get
+                If Entity Is Nothing OrElse Entity.ContentDisposition Is Nothing Then Return ""
+                Return If(Entity.ContentDisposition.FileName, "")
+            End Get
+        End Property
 
         ''' <summary>Makes this boundary a part of type ContentType holding Data, sent with TransferEncoding (base64, quoted-printable, 7bit).</summary>
         Public Function SetDetails(ByVal ContentType As String, ByVal Data() As Byte, ByVal TransferEncoding As String, ByVal CharSet As String, ByVal FileName As String, ByVal Description As String) As Boolean
@@ -169,13 +326,13 @@ Namespace MIME
             If Not String.IsNullOrEmpty(Description) Then oPart.ContentDescription = Description
             If Not String.IsNullOrEmpty(_ContentId) Then
                 oPart.ContentId = _ContentId
-                oPart.ContentDisposition = New ContentDisposition(ContentDisposition.Inline)
+                oPart.ContentDisposition = New MimeKit.ContentDisposition(MimeKit.ContentDisposition.Inline)
             End If
             Entity = oPart
             Return True
         End Function
 
-        Public Function GetHeaderValue(ByVal Name As String, Optional ByVal Encoding As HeaderItem.EncodingType = HeaderItem.EncodingType.None, Optional ByVal Decode As Boolean = False) As String
+        Public Overridable Function GetHeaderValue(ByVal Name As String, Optional ByVal Encoding As HeaderItem.EncodingType = HeaderItem.EncodingType.None, Optional ByVal Decode As Boolean = False) As String
             If Entity Is Nothing Then Return ""
             Dim i As Integer = Entity.Headers.IndexOf(Name)
             If i < 0 Then Return ""
@@ -183,8 +340,20 @@ Namespace MIME
             Return If(Decode, PriraTo.TransferEncoding.DecodeMIMEHeader(s), s)
         End Function
 
+        ''' <summary>
+        ''' True for a part marked as an attachment; with TreatComplexTypesAsAttachments also for any part
+        ''' that is not text or multipart; with IncludeInlineContent also for inline parts with a Content-ID.
+        ''' </summary>
+        Public Function IsAttachment(Optional ByVal TreatComplexTypesAsAttachments As Boolean = True, Optional ByVal IncludeInlineContent As Boolean = False) As Boolean
+            If Entity Is Nothing OrElse TypeOf Entity Is Multipart Then Return False
+            If Entity.IsAttachment Then Return True
+            If Not String.IsNullOrEmpty(Entity.ContentId) Then Return IncludeInlineContent
+            If TreatComplexTypesAsAttachments AndAlso Not Entity.ContentType.IsMimeType("text", "*") Then Return True
+            Return False
+        End Function
+
         ''' <summary>The decoded content of a leaf part.</summary>
-        Friend Function GetContent() As Byte()
+        Public Function DecodeContent() As Byte()
             Dim oPart = TryCast(Entity, MimePart)
             If oPart Is Nothing OrElse oPart.Content Is Nothing Then Return New Byte() {}
             Using ms As New MemoryStream
@@ -192,44 +361,96 @@ Namespace MIME
                 Return ms.ToArray()
             End Using
         End Function
+
+        ''' <summary>The decoded content as text, in the part's charset.</summary>
+        Public Function DecodeContentAsString() As String
+            Dim oText = TryCast(Entity, TextPart)
+            If oText IsNot Nothing Then Return oText.Text
+            Return System.Text.Encoding.UTF8.GetString(DecodeContent())
+        End Function
+
+        Public Function GetContentLength() As Long
+            Return DecodeContent().LongLength
+        End Function
+
+        ''' <summary>The part's content as text; setting it replaces the content (a text part of the same type).</summary>
+        Public Property BoundaryContent As String
+            Get
+                Return DecodeContentAsString()
+            End Get
+            Set(ByVal value As String)
+                Dim oText = TryCast(Entity, TextPart)
+                If oText Is Nothing Then
+                    oText = New TextPart("plain")
+                    If Entity IsNot Nothing AndAlso Not TypeOf Entity Is Multipart Then
+                        oText.ContentType.MediaType = Entity.ContentType.MediaType
+                        oText.ContentType.MediaSubtype = Entity.ContentType.MediaSubtype
+                    End If
+                    If Entity IsNot Nothing AndAlso Entity.ContentDisposition IsNot Nothing Then oText.ContentDisposition = Entity.ContentDisposition
+                    Entity = oText
+                End If
+                oText.SetText(If(String.IsNullOrEmpty(oText.ContentType.Charset), "utf-8", oText.ContentType.Charset), If(value, ""))
+            End Set
+        End Property
     End Class
 
     ''' <summary>
-    ''' A MIME message read from and written to a message file; MimeKit does the parsing and writing.
+    ''' A MIME message read from and written to a message file; MimeKit does the parsing and writing. The
+    ''' message is itself a boundary (its body); BoundaryList holds the parts of a multipart body.
     ''' </summary>
     Public Class MIMEMessage
+        Inherits MIMEBoundary
         Implements IDisposable
 
         Private _Message As MimeKit.MimeMessage
         Private _Loaded As Boolean
         Private _BoundaryList As New List(Of MIMEBoundary)
+        Private _FilePath As String
+        Private _To As New MIMERecipients
+        Private _Cc As New MIMERecipients
+        Private _Bcc As New MIMERecipients
+        Private _From As Recipient
 
         Public AttachmentExtension As String = ".eml"
+        Public EndOfLineDelimiter As String = vbCrLf
 
         Public Sub New()
             _Message = New MimeKit.MimeMessage()
         End Sub
+
+        Friend Overrides Property Entity As MimeEntity
+            Get
+                Return _Message.Body
+            End Get
+            Set(ByVal value As MimeEntity)
+                _Message.Body = value
+                ReadParts()
+            End Set
+        End Property
 
         Public Function IsLoaded() As Boolean
             Return _Loaded
         End Function
 
         Public Function Load(ByVal MIMEContent As String) As Boolean
+            If MIMEContent Is Nothing Then Return False
             Using ms As New MemoryStream(If(MIMEContent.Any(Function(c) AscW(c) > 255), Encoding.UTF8.GetBytes(MIMEContent), PriraTo.modStrings.ConvertStringToByteArrayEx(MIMEContent)))
                 Return Load(ms)
             End Using
         End Function
 
         ''' <summary>Loads the message file named by InputFile (a file path in a DirectoryInfo).</summary>
-        Public Function Load(ByVal InputFile As DirectoryInfo, ByVal bNormalise As Boolean, ByVal bHeadersOnly As Boolean, Optional ByVal ReadBufferSize As Integer = 0) As Boolean
+        Public Function Load(ByVal InputFile As DirectoryInfo, ByVal bNormalise As Boolean, Optional ByVal bHeadersOnly As Boolean = False, Optional ByVal ReadBufferSize As Integer = 0) As Boolean
             _Loaded = False
             If InputFile Is Nothing Then Return False
             Dim sFile As String = LocalFile(InputFile)
             If Not File.Exists(sFile) Then Return False
             Try
                 Using fs As New FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                    Return Load(fs)
+                    If Not Load(fs) Then Return False
                 End Using
+                _FilePath = sFile
+                Return True
             Catch ex As IOException
                 Return False
             End Try
@@ -242,10 +463,40 @@ Namespace MIME
                 _Loaded = False
                 Return False
             End Try
-            _BoundaryList = _Message.BodyParts.Select(Function(e) New MIMEBoundary(e)).ToList()
+            ReadParts()
+            _To = New MIMERecipients(_Message.To)
+            _Cc = New MIMERecipients(_Message.Cc)
+            _Bcc = New MIMERecipients(_Message.Bcc)
+            Dim m = _Message.From.Mailboxes.FirstOrDefault()
+            _From = If(m Is Nothing, Nothing, New Recipient(New MailboxAddress(m.Name, m.Address)))
             _Loaded = True
             Return True
         End Function
+
+        ''' <summary>Loads the message from MIME text (SetContent(SerialiseMessage()) re-reads a built message).</summary>
+        Public Function SetContent(ByVal MIMEContent As String) As Boolean
+            Return Load(MIMEContent)
+        End Function
+
+        ''' <summary>Forgets the message.</summary>
+        Public Sub Clear()
+            _Message = New MimeKit.MimeMessage()
+            _BoundaryList = New List(Of MIMEBoundary)
+            _To = New MIMERecipients
+            _Cc = New MIMERecipients
+            _Bcc = New MIMERecipients
+            _From = Nothing
+            _Loaded = False
+            _FilePath = Nothing
+        End Sub
+
+        Private Sub ReadParts()
+            If TypeOf _Message.Body Is Multipart Then
+                _BoundaryList = _Message.BodyParts.Select(Function(e) New MIMEBoundary(e)).ToList()
+            Else
+                _BoundaryList = New List(Of MIMEBoundary)
+            End If
+        End Sub
 
         ''' <summary>Writes the message to the file path in OutputFile; with bHeadersOnly, the file's body is kept and only its headers replaced.</summary>
         Public Function Save(ByVal OutputFile As DirectoryInfo, Optional ByVal bHeadersOnly As Boolean = False, Optional ByVal MIMEFormat As Long = 0) As Boolean
@@ -255,16 +506,20 @@ Namespace MIME
                 If bHeadersOnly AndAlso File.Exists(sFile) Then
                     Dim bytes() As Byte = File.ReadAllBytes(sFile)
                     Dim iBody As Integer = FindBodyStart(bytes)
-                    Using fs As New FileStream(sFile, FileMode.Create, FileAccess.Write)
-                        _Message.Headers.WriteTo(fs)
-                        fs.Write(New Byte() {13, 10}, 0, 2)
-                        If iBody < bytes.Length Then fs.Write(bytes, iBody, bytes.Length - iBody)
+                    Using ms As New MemoryStream
+                        _Message.WriteTo(FormatOptions.Default, ms)
+                        Dim newBytes() As Byte = ms.ToArray()
+                        Using fs As New FileStream(sFile, FileMode.Create, FileAccess.Write)
+                            fs.Write(newBytes, 0, FindBodyStart(newBytes))
+                            If iBody < bytes.Length Then fs.Write(bytes, iBody, bytes.Length - iBody)
+                        End Using
                     End Using
                 Else
                     Using fs As New FileStream(sFile, FileMode.Create, FileAccess.Write)
                         _Message.WriteTo(FormatOptions.Default, fs)
                     End Using
                 End If
+                _FilePath = sFile
                 _Loaded = True
                 Return True
             Catch ex As IOException
@@ -272,11 +527,12 @@ Namespace MIME
             End Try
         End Function
 
-        ''' <summary>The file a DirectoryInfo names, with the store's "\" separators made local.</summary>
+        ''' <summary>The full path of the file a DirectoryInfo names.</summary>
         Private Shared Function LocalFile(ByVal oFile As DirectoryInfo) As String
-            Return Path.GetFullPath(CylaTia.Common.LocalPath(oFile.ToString()))
+            Return Path.GetFullPath(oFile.ToString())
         End Function
 
+        ''' <summary>Where the body starts: after the first empty line.</summary>
         Private Shared Function FindBodyStart(ByVal bytes() As Byte) As Integer
             For i As Integer = 0 To bytes.Length - 2
                 If bytes(i) = 10 AndAlso bytes(i + 1) = 10 Then Return i + 2
@@ -294,12 +550,29 @@ Namespace MIME
             End Using
         End Function
 
+        Public Function SerialiseMessage(Optional ByVal HeadersOnly As Boolean = False, Optional ByVal MIMEFormat As Long = 0) As String
+            Dim s As String = Serialise()
+            If HeadersOnly Then Return HeadersContent
+            Return s
+        End Function
+
+        ''' <summary>The message source: the file it was read from, else the message as written.</summary>
+        Public Function GetSourceMIME() As String
+            If _FilePath IsNot Nothing AndAlso File.Exists(_FilePath) Then Return Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(_FilePath))
+            Return Serialise()
+        End Function
+
+        Public Function GetLastWriteTimeUtc() As Date
+            If _FilePath Is Nothing OrElse Not File.Exists(_FilePath) Then Return Date.UtcNow
+            Return File.GetLastWriteTimeUtc(_FilePath)
+        End Function
+
         ''' <summary>The whole message as a boundary.</summary>
         Public Function GetInstance() As MIMEBoundary
             Return New MIMEBoundary(_Message.Body)
         End Function
 
-        ''' <summary>The message's leaf parts; an added part with a Content-ID is written as inline content.</summary>
+        ''' <summary>The parts of a multipart body (empty for a single part); an added part with a Content-ID is written as inline content.</summary>
         Public ReadOnly Property BoundaryList As List(Of MIMEBoundary)
             Get
                 Return _BoundaryList
@@ -308,16 +581,21 @@ Namespace MIME
 
         Public ReadOnly Property HeadersContent As String
             Get
-                Using ms As New MemoryStream
-                    _Message.Headers.WriteTo(ms)
-                    Return Encoding.GetEncoding(28591).GetString(ms.ToArray())
-                End Using
+                Dim s As String = Serialise()
+                Dim i As Integer = s.IndexOf(vbCrLf & vbCrLf, StringComparison.Ordinal)
+                Return If(i < 0, s, s.Substring(0, i + 2))
             End Get
         End Property
 
-        Public Function GetHeaderValue(ByVal Name As String, Optional ByVal Encoding As HeaderItem.EncodingType = HeaderItem.EncodingType.None, Optional ByVal Decode As Boolean = False) As String
+        Public ReadOnly Property HeaderValues As HeaderItemCollection
+            Get
+                Return New HeaderItemCollection(_Message.Headers)
+            End Get
+        End Property
+
+        Public Overrides Function GetHeaderValue(ByVal Name As String, Optional ByVal Encoding As HeaderItem.EncodingType = HeaderItem.EncodingType.None, Optional ByVal Decode As Boolean = False) As String
             Dim i As Integer = _Message.Headers.IndexOf(Name)
-            If i < 0 Then Return ""
+            If i < 0 Then Return MyBase.GetHeaderValue(Name, Encoding, Decode)
             Dim s As String = HeaderItem.RawText(_Message.Headers(i))
             Return If(Decode, PriraTo.TransferEncoding.DecodeMIMEHeader(s), s)
         End Function
@@ -336,6 +614,31 @@ Namespace MIME
             _Message.Headers.Replace(HeaderId.Subject, GetEncoding(CharSet), If(Subject, ""))
         End Sub
 
+        Public Property Subject As String
+            Get
+                Return If(_Message.Subject, "")
+            End Get
+            Set(ByVal value As String)
+                SetSubject(value)
+            End Set
+        End Property
+
+        ''' <summary>The message's unique id; setting it writes the Message-ID header.</summary>
+        Public Property UID As Guid
+            Get
+                Dim g As Guid
+                Guid.TryParse(If(_Message.MessageId, "").Split("@"c)(0), g)
+                Return g
+            End Get
+            Set(ByVal value As Guid)
+                _Message.MessageId = value.ToString("N").ToUpperInvariant() & "@" & CylaTia.Common.GetLocalDomainName("")
+            End Set
+        End Property
+
+        Public Sub SetDate(ByVal Value As Date)
+            _Message.Date = New DateTimeOffset(Value)
+        End Sub
+
         Private Shared Function GetEncoding(ByVal CharSet As String) As System.Text.Encoding
             Try
                 Return System.Text.Encoding.GetEncoding(If(String.IsNullOrEmpty(CharSet), "utf-8", CharSet))
@@ -344,7 +647,8 @@ Namespace MIME
             End Try
         End Function
 
-        Public Property CharSet As String
+        ''' <summary>The charset of the message's (first) text part.</summary>
+        Public Overrides Property CharSet As String
             Get
                 Dim oPart As TextPart = If(TryCast(_Message.Body, TextPart), _Message.BodyParts.OfType(Of TextPart).FirstOrDefault())
                 If oPart Is Nothing Then Return ""
@@ -357,71 +661,86 @@ Namespace MIME
             End Set
         End Property
 
-        Public ReadOnly Property ContentType As String
+        Public Overrides Property ContentType As String
             Get
                 If _Message.Body Is Nothing Then Return "text/plain"
                 Return _Message.Body.ContentType.MimeType
             End Get
+            Set(ByVal value As String)
+                If _Message.Body Is Nothing Then _Message.Body = New TextPart("plain")
+                MyBase.ContentType = value
+            End Set
         End Property
 
-        Public ReadOnly Property ToRecipients As MIMERecipients
+        Public Property ToRecipients As MIMERecipients
             Get
-                Return New MIMERecipients(_Message.To)
+                Return _To
             End Get
+            Set(ByVal value As MIMERecipients)
+                _To = If(value, New MIMERecipients)
+            End Set
         End Property
 
-        Public ReadOnly Property CCRecipients As MIMERecipients
+        Public Property CCRecipients As MIMERecipients
             Get
-                Return New MIMERecipients(_Message.Cc)
+                Return _Cc
             End Get
+            Set(ByVal value As MIMERecipients)
+                _Cc = If(value, New MIMERecipients)
+            End Set
         End Property
 
-        Public ReadOnly Property BCCRecipients As MIMERecipients
+        Public Property BCCRecipients As MIMERecipients
             Get
-                Return New MIMERecipients(_Message.Bcc)
+                Return _Bcc
             End Get
+            Set(ByVal value As MIMERecipients)
+                _Bcc = If(value, New MIMERecipients)
+            End Set
         End Property
 
         Public Property FromRecipient As Recipient
             Get
-                Dim m = _Message.From.Mailboxes.FirstOrDefault()
-                Return If(m Is Nothing, Nothing, New Recipient(m))
+                Return _From
             End Get
             Set(ByVal value As Recipient)
-                _Message.From.Clear()
-                If value IsNot Nothing Then _Message.From.Add(value.Mailbox)
+                _From = value
             End Set
         End Property
 
         Public Sub ClearRecipients()
-            _Message.To.Clear()
-            _Message.Cc.Clear()
-            _Message.Bcc.Clear()
+            _To.Clear()
+            _Cc.Clear()
+            _Bcc.Clear()
         End Sub
 
         Public Sub SetRecipients(ByVal ToList As String, ByVal CCList As String, ByVal BCCList As String)
-            AddAddresses(_Message.To, ToList)
-            AddAddresses(_Message.Cc, CCList)
-            AddAddresses(_Message.Bcc, BCCList)
+            _To.AddRecipient(ToList)
+            _Cc.AddRecipient(CCList)
+            _Bcc.AddRecipient(BCCList)
         End Sub
 
-        Private Shared Sub AddAddresses(ByVal oList As InternetAddressList, ByVal Addresses As String)
-            Dim oParsed As InternetAddressList = Nothing
-            If Not String.IsNullOrEmpty(Addresses) AndAlso InternetAddressList.TryParse(Addresses.Replace(";", ","), oParsed) Then oList.AddRange(oParsed)
+        ''' <summary>Writes From, To, CC and BCC into the message headers.</summary>
+        Public Sub UpdateRecipients()
+            _To.WriteTo(_Message.To)
+            _Cc.WriteTo(_Message.Cc)
+            _Bcc.WriteTo(_Message.Bcc)
+            _Message.From.Clear()
+            If _From IsNot Nothing AndAlso _From.EMailAddress.Length > 0 Then _Message.From.Add(New MailboxAddress(_From.DisplayName, _From.EMailAddress))
         End Sub
 
         Private _HTMLBody As String
         Private _TextBody As String
         Private _BodyCharSet As String
 
-        Public Sub SetBodyHTML(ByVal Body As String, ByVal Replace As Boolean, Optional ByVal CharSet As String = "utf-8")
+        Public Sub SetBodyHTML(ByVal Body As String, Optional ByVal Replace As Boolean = True, Optional ByVal CharSet As String = "utf-8")
             _HTMLBody = If(Body, "")
             _TextBody = Nothing
             _BodyCharSet = CharSet
             PrepareBody()
         End Sub
 
-        Public Sub SetBodyText(ByVal Body As String, ByVal Replace As Boolean, Optional ByVal CharSet As String = "utf-8")
+        Public Sub SetBodyText(ByVal Body As String, Optional ByVal Replace As Boolean = True, Optional ByVal CharSet As String = "utf-8")
             _TextBody = If(Body, "")
             _HTMLBody = Nothing
             _BodyCharSet = CharSet
@@ -431,17 +750,20 @@ Namespace MIME
         Public Function AddAttachment(ByVal Data() As Byte, ByVal FileName As String, Optional ByVal DisplayName As String = Nothing, Optional ByVal ContentType As String = "application/octet-stream") As Boolean
             Dim b As New MIMEBoundary()
             b.SetDetails(ContentType, Data, "base64", Nothing, If(String.IsNullOrEmpty(DisplayName), Path.GetFileName(If(FileName, "")), DisplayName), "")
-            DirectCast(b.Entity, MimePart).ContentDisposition = New ContentDisposition(ContentDisposition.Attachment) With {.FileName = DirectCast(b.Entity, MimePart).FileName}
+            DirectCast(b.Entity, MimePart).ContentDisposition = New MimeKit.ContentDisposition(MimeKit.ContentDisposition.Attachment) With {.FileName = DirectCast(b.Entity, MimePart).FileName}
+            If _BoundaryList.Count = 0 AndAlso _Message.Body IsNot Nothing Then _BoundaryList.Add(New MIMEBoundary(_Message.Body))
             _BoundaryList.Add(b)
             PrepareBody()
             Return True
         End Function
 
         ''' <summary>
-        ''' Rebuilds the body when a body text was set or parts were added to BoundaryList: the text or
-        ''' HTML body, inline parts (with a Content-ID) beside it, attachments after it.
+        ''' Writes the recipients into the headers, and rebuilds the body when a body text was set or parts
+        ''' were added to BoundaryList: the text or HTML body, inline parts (with a Content-ID) beside it,
+        ''' attachments after it.
         ''' </summary>
         Private Sub PrepareBody()
+            UpdateRecipients()
             Dim oParts = _Message.BodyParts.ToList()
             Dim bAdded As Boolean = _BoundaryList.Any(Function(b) b.Entity IsNot Nothing AndAlso Not oParts.Contains(b.Entity))
             If _HTMLBody Is Nothing AndAlso _TextBody Is Nothing AndAlso Not bAdded Then Return
@@ -453,7 +775,7 @@ Namespace MIME
                 _HTMLBody = Nothing
                 _TextBody = Nothing
             Else
-                oBody = If(TryCast(_Message.Body, Multipart) Is Nothing, _Message.Body, _Message.BodyParts.FirstOrDefault(Function(e) TypeOf e Is TextPart AndAlso Not e.IsAttachment))
+                oBody = If(TryCast(_Message.Body, Multipart) Is Nothing, _Message.Body, _Message.BodyParts.FirstOrDefault(Function(e) TypeOf e Is TextPart AndAlso Not e.IsAttachment AndAlso String.IsNullOrEmpty(e.ContentId)))
             End If
             Dim oInline = _BoundaryList.Where(Function(b) b.Entity IsNot Nothing AndAlso b.Entity IsNot oBody AndAlso Not b.Entity.IsAttachment AndAlso Not String.IsNullOrEmpty(b.Entity.ContentId)).Select(Function(b) b.Entity).ToList()
             Dim oAttached = _BoundaryList.Where(Function(b) b.Entity IsNot Nothing AndAlso b.Entity IsNot oBody AndAlso b.Entity.IsAttachment).Select(Function(b) b.Entity).ToList()
@@ -470,7 +792,7 @@ Namespace MIME
                 oBody = oMixed
             End If
             _Message.Body = oBody
-            _BoundaryList = _Message.BodyParts.Select(Function(e) New MIMEBoundary(e)).ToList()
+            ReadParts()
         End Sub
 
         ''' <summary>The HTML body ("" when there is none).</summary>
@@ -485,6 +807,14 @@ Namespace MIME
             Return If(s, "")
         End Function
 
+        ''' <summary>The first MaxLength characters of the body text; with WriteBreaks, line ends become &lt;br&gt;, else spaces.</summary>
+        Public Function GetPreviewText(ByVal WriteBreaks As Boolean, ByVal MaxLength As Integer) As String
+            Dim s As String = GetTextBody(True).Trim()
+            If MaxLength > 0 AndAlso s.Length > MaxLength Then s = s.Substring(0, MaxLength)
+            s = s.Replace(vbCrLf, vbLf)
+            Return If(WriteBreaks, s.Replace(vbLf, "<br>"), s.Replace(vbLf, " "))
+        End Function
+
         Public ReadOnly Property HasAttachments As Boolean
             Get
                 Return _Message.Attachments.Any()
@@ -492,9 +822,9 @@ Namespace MIME
         End Property
 
         ''' <summary>
-        ''' One row per part other than the text and HTML bodies: ContentCount is its 1-based place in
-        ''' BoundaryList. Contents holds the bytes of attachments, and of inline parts too when
-        ''' IncludeInlineContent.
+        ''' One row per part other than the text and HTML bodies (for a single-part message, the message
+        ''' itself when it is not text): ContentCount is its 1-based place in BoundaryList. Contents holds
+        ''' the decoded bytes.
         ''' </summary>
         Public Function ListAttachments(Optional ByVal IncludeComplexContent As Boolean = True, Optional ByVal IncludeInlineContent As Boolean = False) As DataTable
             Dim dt As New DataTable("Attachments")
@@ -505,10 +835,10 @@ Namespace MIME
             dt.Columns.Add("ContentID", GetType(String))
             dt.Columns.Add("ContentSize", GetType(Long))
             dt.Columns.Add("Contents", GetType(Byte()))
-            Dim oHtml = _Message.HtmlBody
-            For i As Integer = 0 To _BoundaryList.Count - 1
-                Dim e As MimeEntity = _BoundaryList(i).Entity
-                If e Is Nothing Then Continue For
+            Dim oParts As List(Of MIMEBoundary) = If(_BoundaryList.Count > 0, _BoundaryList, New List(Of MIMEBoundary) From {GetInstance()})
+            For i As Integer = 0 To oParts.Count - 1
+                Dim e As MimeEntity = oParts(i).Entity
+                If e Is Nothing OrElse TypeOf e Is Multipart Then Continue For
                 Dim bBody As Boolean = TypeOf e Is TextPart AndAlso Not e.IsAttachment AndAlso String.IsNullOrEmpty(e.ContentId) AndAlso
                     (DirectCast(e, TextPart).IsPlain OrElse DirectCast(e, TextPart).IsHtml)
                 If bBody Then Continue For
@@ -518,9 +848,9 @@ Namespace MIME
                 r("ContentTypeName") = If(e.ContentType.Name, If(TryCast(e, MimePart)?.FileName, ""))
                 r("ContentDepositionFileName") = If(e.ContentDisposition?.FileName, If(e.ContentType.Name, ""))
                 r("ContentID") = If(e.ContentId, "")
-                Dim bytes() As Byte = _BoundaryList(i).GetContent()
+                Dim bytes() As Byte = oParts(i).DecodeContent()
                 r("ContentSize") = bytes.Length
-                If e.IsAttachment OrElse IncludeInlineContent OrElse IncludeComplexContent Then r("Contents") = bytes
+                r("Contents") = bytes
                 dt.Rows.Add(r)
             Next
             Return dt

@@ -621,7 +621,7 @@ ErrorHandler:
                 ' The trailing "\" stops a sibling such as "bob2" from passing as inside "bob".
                 ' The mailbox folder itself also fails this test.
                 Return Path.GetFullPath(TargetPath).StartsWith( _
-                        MailboxPath.TrimEnd("\"c) & "\", StringComparison.OrdinalIgnoreCase)
+                        MailboxPath.TrimEnd("\"c) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
             Catch ex As Exception
                 Return False
             End Try

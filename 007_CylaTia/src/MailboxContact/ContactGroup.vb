@@ -22,7 +22,7 @@ Namespace MailboxContact
             If String.IsNullOrEmpty(Postoffice) OrElse String.IsNullOrEmpty(UserName) OrElse (Postoffice & UserName & RelativeFolderPath).Contains("..") Then Return Nothing
             Dim sFolder As String = If(String.IsNullOrEmpty(RelativeFolderPath), "\Contacts", RelativeFolderPath.Replace("/", "\"))
             If Not sFolder.StartsWith("\") Then sFolder = "\" & sFolder
-            Return Common.LocalPath(Common.GetPostofficeRoot(Postoffice) & "\MAILROOT\" & UserName & sFolder)
+            Return Common.GetPostofficeRoot(Postoffice) & "\MAILROOT\" & UserName & sFolder
         End Function
 
         Friend Shared Function GroupFiles(ByVal sFolder As String) As List(Of String)

@@ -755,7 +755,7 @@ Namespace Messages
                 File.Delete(GetPostofficeRootPath() & "\MAILROOT\" & sUserName & "\_DIRSIZE.TMP")
 
                 If InStr(1, sRelativeFolderPathEncoded, "inbox", CompareMethod.Text) <> 0 Then
-                    File.Delete(GetPostofficeRootPath & "\MAILROOT\" & sUserName & "\INBOX\_DIRSIZE.TMP")
+                    File.Delete(GetPostofficeRootPath & "\MAILROOT\" & sUserName & "\Inbox\_DIRSIZE.TMP")
                 End If
             End If
 

@@ -308,7 +308,7 @@ SaveMessageDetailError:
     ''' </summary>
     Private Shared Function IsPathWithinBaseFolder(ByVal CandidatePath As String, ByVal BaseFolder As String) As Boolean
         Try
-            Dim sBase As String = Path.GetFullPath(BaseFolder).TrimEnd("\"c, "/"c) & "\"
+            Dim sBase As String = Path.GetFullPath(BaseFolder).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar
             Dim sFull As String = Path.GetFullPath(CandidatePath)
             Return sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
         Catch

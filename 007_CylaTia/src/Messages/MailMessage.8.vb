@@ -178,16 +178,16 @@ Partial Public Class MailMessage
         Dim sLanguageBase As String
         Dim sLanguage As String
 
-        If IO.File.Exists(Common.LocalPath(MessageFileName)) Then
+        If IO.File.Exists(MessageFileName) Then
 
             On Error GoTo ErrorHandler
 
-            Dim FileInfo As IO.FileInfo = New IO.FileInfo(Common.LocalPath(MessageFileName))
+            Dim FileInfo As IO.FileInfo = New IO.FileInfo(MessageFileName)
 
             Size = FileInfo.Length
 
             'get the message as a file..
-            MsgFile = New System.IO.StreamReader(New System.IO.FileStream(Common.LocalPath(MessageFileName), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite), Common.GetDefaultFileReadEncoding)
+            MsgFile = New System.IO.StreamReader(New System.IO.FileStream(MessageFileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite), Common.GetDefaultFileReadEncoding)
 
             sBuffer = MsgFile.ReadLine()
             ' From here on a failing statement is skipped and execution continues. ErrorHandler is
@@ -1191,8 +1191,8 @@ ErrorHandler:
     ''' matters: with base "C:\M\bob", "C:\M\bobby\x" does not match, but "C:\M\bob\x" does.
     ''' </summary>
     Private Shared Function IsPathWithinBase(ByVal BasePath As String, ByVal CandidatePath As String) As Boolean
-        Dim sBase As String = IO.Path.GetFullPath(Common.LocalPath(BasePath)).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
-        Dim sCandidate As String = IO.Path.GetFullPath(Common.LocalPath(CandidatePath)).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
+        Dim sBase As String = IO.Path.GetFullPath(BasePath).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
+        Dim sCandidate As String = IO.Path.GetFullPath(CandidatePath).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
         Return String.Equals(sCandidate, sBase, StringComparison.OrdinalIgnoreCase) OrElse _
             sCandidate.StartsWith(sBase & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
     End Function

@@ -19,7 +19,7 @@ Namespace Messages
         ''' </summary>
         Private Function IsPathWithinFolder(ByVal FolderPath As String, ByVal FileName As String) As Boolean
             Try
-                Dim sBase As String = Path.GetFullPath(FolderPath).TrimEnd("\"c, "/"c) & "\"
+                Dim sBase As String = Path.GetFullPath(FolderPath).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar
                 Dim sFull As String = Path.GetFullPath(FolderPath & "\" & FileName)
                 ' The base gets a trailing backslash so a sibling such as "INBOX2" does not pass
                 ' as inside "INBOX". The length test rejects a name that resolves to the folder
@@ -339,7 +339,7 @@ Namespace Messages
 
             If Load(dirInfo, True, True) Then
                 Try
-                    Dim FileInfo As New FileInfo(Common.LocalPath(MessageFileName))
+                    Dim FileInfo As New FileInfo(MessageFileName)
 
                     ' FileInfo.Length is a Long. A size that does not fit Size throws and is
                     ' recorded as 0, as is any file error.
@@ -563,7 +563,7 @@ Namespace Messages
 
                     ' Moved files always go to this user's Deleted Items under MAILROOT, even when
                     ' the source is a public folder.
-                    sDeletedMessagePath = GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\DELETED ITEMS"
+                    sDeletedMessagePath = GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\Deleted Items"
 
                     Dim sMessageID As String
                     For Each sMessageID In System.IO.Directory.GetFiles(sRootPath)
@@ -585,7 +585,7 @@ Namespace Messages
 
                     If bUseDeleteItemsFolder Then
                         ' Indicates that the deleted items folder has changed
-                        MakeFolderDirty(Postoffice, UserName, "", "\DELETED ITEMS")
+                        MakeFolderDirty(Postoffice, UserName, "", "\Deleted Items")
                     Else
                         ' Indicates that a complete scan of the folder needs to occur
                         ' to identify all missing files. The index cache will be rebuilt
@@ -619,7 +619,7 @@ Namespace Messages
                     ' InStr gives a position, so any path containing "inbox", in any case,
                     ' matches.
                     If InStr(1, RelativeFolderPathEncoded, "inbox", vbTextCompare) Then
-                        File.Delete(GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\INBOX\_DIRSIZE.TMP")
+                        File.Delete(GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\Inbox\_DIRSIZE.TMP")
                     End If
                 Else
                     Call UpdateMailboxMetrics(Postoffice, UserName, "")

@@ -2119,9 +2119,9 @@ End Function
 
         FilesList = Nothing
 
-        oDirInfo = New DirectoryInfo(Common.LocalPath(sFolderPath))
+        oDirInfo = New DirectoryInfo(sFolderPath)
 
-        If System.IO.Directory.Exists(Common.LocalPath(sFolderPath)) Then
+        If System.IO.Directory.Exists(sFolderPath) Then
 
             FilesList = oDirInfo.GetFiles()
 

@@ -53,6 +53,16 @@ Namespace Global.PriraTo
             Return "<![CDATA[" & Text.Replace("]]>", "]]]]><![CDATA[>") & "]]>"
         End Function
 
+        ''' <summary>The bytes of base64 text (line breaks and spaces allowed); empty for text that is not base64.</summary>
+        Public Function ConvertFromBase64String(ByVal Data As String) As Byte()
+            If String.IsNullOrEmpty(Data) Then Return New Byte() {}
+            Try
+                Return Convert.FromBase64String(Data.Replace(vbCr, "").Replace(vbLf, "").Replace(" ", ""))
+            Catch ex As FormatException
+                Return New Byte() {}
+            End Try
+        End Function
+
         ''' <summary>Text escaped for a JavaScript string literal.</summary>
         Public Function EncodeJSSafeString(ByVal Text As String) As String
             If String.IsNullOrEmpty(Text) Then Return ""

@@ -626,6 +626,8 @@ Namespace Global.PriraTo.DAVLIB
             Public lMonthOfYear As Integer
             ''' <summary>Day mask of BYDAY: SU=1, MO=2 ... SA=64.</summary>
             Public lDOWMask As Integer
+            Public lInterval As Integer = 1
+            Public lDayOfMonth As Integer
 
             ''' <summary>The day in Year the yearly BYMONTH/BYDAY (e.g. -1SU, 2SU) or BYMONTHDAY rule falls on, at TimeOfDay.</summary>
             Public Function GetYearlyOccurrence(ByVal Year As Integer, ByVal TimeOfDay As TimeSpan) As Date
@@ -674,6 +676,8 @@ Namespace Global.PriraTo.DAVLIB
             If sFirstDay.Length > 2 Then Integer.TryParse(sFirstDay.Substring(0, sFirstDay.Length - 2), Info.lNth)
             If d.TryGetValue("BYSETPOS", s) Then Info.lNth = CInt(Val(s))
             Info.lInstance = Info.lNth
+            Info.lInterval = Info.Interval
+            Info.lDayOfMonth = Info.ByMonthDay
             Dim bRelative As Boolean = Info.lDOWMask <> 0 AndAlso Info.ByMonthDay = 0
             Select Case UCase(Info.Frequency)
                 Case "DAILY" : Info.lRecurType = If(Info.lDOWMask = 62, RecurrenceType.Weekday, RecurrenceType.Daily)

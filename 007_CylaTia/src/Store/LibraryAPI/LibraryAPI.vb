@@ -87,10 +87,6 @@ Partial Public Class Store
 
 #Region " Paths and index "
 
-            Private Shared Function LocalPath(ByVal sPath As String) As String
-                Return sPath.Replace("\"c, Path.DirectorySeparatorChar)
-            End Function
-
             ''' <summary>The directory of a folder: PUBLIC\... is PUBROOT, $FILEROOT\... is FILEROOT\mailbox, others MAILROOT\mailbox\folder.</summary>
             Private Shared Function GetFolderPath(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String) As String
                 Dim sRoot As String = CylaTia.Common.GetMailRoot() & "\" & sPostoffice
@@ -104,7 +100,7 @@ Partial Public Class Store
                 Else
                     sPath = sRoot & "\MAILROOT\" & sMailbox & f
                 End If
-                Return LocalPath(sPath.TrimEnd("\"c))
+                Return sPath.TrimEnd("\"c)
             End Function
 
             Private Shared Function OpenState(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String, ByVal iMessageClass As Integer) As FolderState
@@ -637,7 +633,7 @@ Partial Public Class Store
                 Dim d As DirectoryState = Dir()
                 If sPostoffice Is Nothing Then d.Filter.TryGetValue("POSTOFFICE", sPostoffice)
                 If String.IsNullOrEmpty(sPostoffice) OrElse sPostoffice.Contains("..") Then Return Nothing
-                d.File = LocalPath(CylaTia.Common.GetMailRoot() & "\" & sPostoffice & "\_directory.xml")
+                d.File = CylaTia.Common.GetMailRoot() & "\" & sPostoffice & "\_directory.xml"
                 d.Doc = New XmlDocument
                 If File.Exists(d.File) Then
                     d.Doc.Load(d.File)
