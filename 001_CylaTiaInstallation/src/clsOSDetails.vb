@@ -216,7 +216,10 @@ Public Class clsOSDetails
         ' dwOSVersionInfoSize to decide whether to fill the basic or the extended layout.
         osviEx.dwOSVersionInfoSize = Runtime.InteropServices.Marshal.SizeOf(GetType(OSVERSIONINFOEX))
         'Get the first traditional OS Version information
-        ret = GetOSVersion(osvi)
+        With Environment.OSVersion
+            osvi.dwPlatformId = .Platform : osvi.dwMajorVersion = .Version.Major : osvi.dwMinorVersion = .Version.Minor
+            osvi.dwBuildNumber = .Version.Build : osvi.szCSDVersion = .ServicePack.ToCharArray() : ret = 1
+        End With
         ' Are we on NT 5 or above? (second digit determines the product)
         If osvi.dwPlatformId = VER_PLATFORM_WIN32_NT And osvi.dwMajorVersion >= 5 Then
             ' We are on XP or later, so get the extended info

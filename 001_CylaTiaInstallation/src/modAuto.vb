@@ -142,7 +142,7 @@ Module modAuto
     Public Function SetRegistryAccess(ByRef Account As String, ByRef ComputerName As String, ByRef RegistryPath As String, Optional ByVal sAccess As String = "/read") As Integer
 
         Dim iError As Integer = 0
-        Dim acl As System.Security.AccessControl.RegistrySecurity
+        Dim acl As AccessControlList
         Dim RegistryAccessRule As System.Security.AccessControl.RegistryAccessRule
         Dim rAccess As System.Security.AccessControl.RegistryRights
 
@@ -157,9 +157,9 @@ Module modAuto
                     ' AddAccessRule merges it into the existing ACL rather than replacing that
                     ' ACL.
                     RegistryAccessRule = New System.Security.AccessControl.RegistryAccessRule(Account, rAccess, System.Security.AccessControl.InheritanceFlags.ContainerInherit Or System.Security.AccessControl.InheritanceFlags.ObjectInherit, System.Security.AccessControl.PropagationFlags.None, System.Security.AccessControl.AccessControlType.Allow)
-                    acl = rk.GetAccessControl()
+                    acl = AccessControlList.GetAccessControl(rk.Name)
                     acl.AddAccessRule(RegistryAccessRule)
-                    rk.SetAccessControl(acl)
+                    acl.SetAccessControl()
 
                     iError = 1
 

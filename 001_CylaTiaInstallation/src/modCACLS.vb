@@ -13,7 +13,7 @@ Module modCACLS
                AddFileSecurity(FileName, Account, Rights, ControlType)
            Else
                Dim dInfo As New DirectoryInfo(FileName)
-               Dim dSecurity As DirectorySecurity = dInfo.GetAccessControl()
+               Dim dSecurity As AccessControlList = AccessControlList.GetAccessControl(dInfo.FullName)
         Dim inheritFlags As InheritanceFlags
         Dim propagationFlags As PropagationFlags
 
@@ -33,7 +33,7 @@ Module modCACLS
                End If
 
                ' No rule takes effect until the security is written back here.
-               dInfo.SetAccessControl(dSecurity)
+               dSecurity.SetAccessControl()
            End If
 	End Sub
 	
@@ -44,7 +44,7 @@ Module modCACLS
                AddDirectorySecurity(FileName, Account, Rights, ControlType, Recursive)
            Else
                Dim Info As New FileInfo(FileName)
-               Dim security As FileSecurity = info.GetAccessControl()
+               Dim security As AccessControlList = AccessControlList.GetAccessControl(info.FullName)
                Dim inheritFlags As InheritanceFlags
                Dim propagationFlags As PropagationFlags
 
@@ -58,7 +58,7 @@ Module modCACLS
                End If
 
                security.AddAccessRule(New FileSystemAccessRule(Account, Rights, inheritFlags, propagationFlags, ControlType))
-               info.SetAccessControl(security)
+               security.SetAccessControl()
            End If
 	End Sub
 	

@@ -9,14 +9,14 @@ Public Module modFSPermissions
     ''' entry; without it any Allow entry for Owner counts.
     ''' </summary>
     Public Function HasAccessToDirectory(ByVal Owner As String, ByVal Path As String, ByVal Rights As FileSystemRights, ByVal bCheckMask As Boolean) As Boolean
-        Return HasAccess(IO.Directory.GetAccessControl(Path), Owner, Rights, bCheckMask)
+        Return HasAccess(AccessControlList.GetAccessControl(Path), Owner, Rights, bCheckMask)
     End Function
 
     Public Function HasAccessToFile(ByVal Owner As String, ByVal Path As String, ByVal Rights As FileSystemRights, ByVal bCheckMask As Boolean) As Boolean
-        Return HasAccess(IO.File.GetAccessControl(Path), Owner, Rights, bCheckMask)
+        Return HasAccess(AccessControlList.GetAccessControl(Path), Owner, Rights, bCheckMask)
     End Function
 
-    Private Function HasAccess(ByVal Security As FileSystemSecurity, ByVal Owner As String, ByVal Rights As FileSystemRights, ByVal bCheckMask As Boolean) As Boolean
+    Private Function HasAccess(ByVal Security As AccessControlList, ByVal Owner As String, ByVal Rights As FileSystemRights, ByVal bCheckMask As Boolean) As Boolean
         For Each Rule As FileSystemAccessRule In Security.GetAccessRules(True, True, GetType(NTAccount))
             Dim sName As String = Rule.IdentityReference.Value
             If Rule.AccessControlType = AccessControlType.Allow AndAlso (String.Compare(sName, Owner, True) = 0 OrElse sName.EndsWith("\" & Owner, StringComparison.OrdinalIgnoreCase)) Then

@@ -689,18 +689,17 @@ GenNTEventLogError:
         'this waits for process to finish.
         'It then returns its exit code, presumably which represents the success/failure status of the called app.
         Dim ExitCode As Integer = 0
-        Dim ProcessHandle As Integer
+        Dim ProcessHandle As Process
         ' JobToDo is run directly, not through comspec, so shell built-ins and redirection are not
         ' available here.
-        ProcessHandle = OpenProcess(PROCESS_QUERY_INFORMATION, 0, Shell(JobToDo, vbHide))
-        ' This polls every 100 ms. While GetExitCodeProcess reports 259 (STILL_ACTIVE), the
-        ' process is treated as still running.
+        ProcessHandle = Process.GetProcessById(Shell(JobToDo, vbHide))
+        ' This polls every 100 ms. While the process has not exited, ExitCode holds 259 (STILL_ACTIVE).
         Do
-            GetExitCodeProcess(ProcessHandle, ExitCode)
+            ExitCode = If(ProcessHandle.HasExited, ProcessHandle.ExitCode, STILL_ACTIVE)
             System.Windows.Forms.Application.DoEvents() 'allow other events to process, otherwise UI is unresponsive.
-            Call Sleep(100) 'interval between checks
+            Call Threading.Thread.Sleep(100) 'interval between checks
         Loop While ExitCode = STILL_ACTIVE
-        Call CloseHandle(ProcessHandle)
+        Call ProcessHandle.Close()
         'Take note of returned exit code and 'resolve' to 0 (success)
         If ExitCode = 1 Then ExitCode = 0
 

@@ -505,7 +505,7 @@ Public Module modServices
 
         sNoChange = CString("")
 
-        lhSCM = OpenSCManager(vbNullString, vbNullString, SC_MANAGER_CONNECT)
+        lhSCM = ServiceControlManager.OpenSCManager(vbNullString, vbNullString, SC_MANAGER_CONNECT)
 
         If lhSCM = 0 Then
             ChangeUsernameOfService = False
@@ -513,14 +513,14 @@ Public Module modServices
         End If
 
         ' The handle must grant the right to change configuration, or ChangeServiceConfig fails.
-        lhService = OpenService(lhSCM, sService, &H40000000)
+        lhService = ServiceControlManager.OpenService(lhSCM, sService, &H40000000)
         If lhService = 0 Then
             ChangeUsernameOfService = False
         Else
             ' SERVICE_NO_CHANGE for type, start type and error control leaves those settings
             ' alone. Null strings do the same for path, group, dependencies and display name. A
             ' zero tag pointer asks for no tag back.
-            lret = ChangeServiceConfig(lhService, SERVICE_NO_CHANGE, SERVICE_NO_CHANGE, _
+            lret = ServiceControlManager.ChangeServiceConfig(lhService, SERVICE_NO_CHANGE, SERVICE_NO_CHANGE, _
                 SERVICE_NO_CHANGE, vbNullString, vbNullString, 0, vbNullString, _
                 CString(sUser), CString(sPassword), vbNullString)
 
@@ -529,8 +529,8 @@ Public Module modServices
             End If
         End If
 
-        Call CloseServiceHandle(lhService)
-        Call CloseServiceHandle(lhSCM)
+        Call ServiceControlManager.CloseServiceHandle(lhService)
+        Call ServiceControlManager.CloseServiceHandle(lhSCM)
 
     End Function
 

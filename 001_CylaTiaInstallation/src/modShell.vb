@@ -118,7 +118,7 @@ Public Module modShell
         ' GetSystemDirectory returns the length without the terminator, or the size it needs when
         ' the buffer is too small.
         lpszSystemDirectory = New String(Chr(0), MAX_LENGTH)
-        lRet = GetSystemDirectoryB(lpszSystemDirectory, MAX_LENGTH)
+        lpszSystemDirectory = Environment.GetFolderPath(Environment.SpecialFolder.System) : lRet = Len(lpszSystemDirectory)
         If lRet > 0 Then
             If lRet > Len(lpszSystemDirectory) Then
                 lpszSystemDirectory = Space(lRet + 1)
