@@ -6,8 +6,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The provisioning engine over a temporary tab-file configuration: the service list loads the
-''' core provisioner, which creates a postoffice with one domain and its Postmaster mailbox, and
-''' the list's Remove takes them away again.
+''' core provisioner, which creates a postoffice with one domain, its Postmaster and one user
+''' mailbox, and the list's Remove takes them away again.
 ''' </summary>
 Public Class ProvisioningTests
 
@@ -36,12 +36,14 @@ Public Class ProvisioningTests
             Dim Options As New ProvisionParameterManager
             Options.SetItem("Domains", "example.test")
             Options.SetItem("Postoffice", "example.test")
+            Options.SetItem("Users", "jo")
             Assert.Equal(1L, Provisioner.Provision(Options))
 
             Assert.True(Postoffice.PostofficeExists("example.test"))
             Assert.Equal({"example.test"}, GetAccountDomains("example.test"))
             Assert.True(IO.Directory.Exists(Path.Combine(ConfigurationDirectory, "postoffices", "example.test", "groups")))
             Assert.True(IO.Directory.Exists(Path.Combine(MailRoot, "example.test", "mailroot", "Postmaster", "Inbox")))
+            Assert.True(IO.Directory.Exists(Path.Combine(MailRoot, "example.test", "mailroot", "jo", "Inbox")))
             ' The reply address comes from the address map made for the mailbox.
             Assert.Equal("Postmaster@example.test", SystemOption.GetSystemOption("2", "example.test/Postmaster", "ReplyAddress"))
             Assert.Equal(1L, Provisioner.GetState(Options))

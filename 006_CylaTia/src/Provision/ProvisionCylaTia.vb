@@ -166,8 +166,9 @@ Partial Public Class ProvisionCylaTia
     ''' MailboxQuota is not among the per-request overrides.
     ''' </summary>
     Private Sub Postoffice_SetOverridableProperties(Options As ProvisionParameterManager)
-        OverrideProperty(_admins, Options, "Admins", False, Nothing, True)
-        OverrideProperty(_users, Options, "Users", False, Nothing, True)
+        ' Mailbox lists are list parameters (one item per name, as Domains), not single strings.
+        If Options.GetItemsArrayByName("Admins") IsNot Nothing Then _admins = Options.GetItemsArrayByName("Admins")
+        If Options.GetItemsArrayByName("Users") IsNot Nothing Then _users = Options.GetItemsArrayByName("Users")
         OverrideProperty(_AdminPassword, Options, "AdminPassword", False, Nothing, True)
         OverrideProperty(_UserPassword, Options, "UserPassword", False, Nothing, True)
     End Sub
