@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' The provisioning engine over a temporary tab-file configuration: the service list loads the
 ''' core provisioner, which creates a postoffice with one domain, its Postmaster and one user
-''' mailbox, and the list's Remove takes them away again.
+''' mailbox, each with an address book entry; RemoveMailbox deletes the user's entry, and the list's
+''' Remove takes the rest away again.
 ''' </summary>
 Public Class ProvisioningTests
 
@@ -20,13 +21,11 @@ Public Class ProvisioningTests
         Dim ConfigurationDirectory = Path.Combine(Root, "config")
         Dim MailRoot = Path.Combine(Root, "mail")
         IO.Directory.CreateDirectory(ConfigurationDirectory)
-        Dim Saved = SaveValues({ProductKey, "Configuration Directory"}, {ProductKey, "Mail Root"}, {ProductKey, "Create Emails for All Domains"})
+        Dim Saved = SaveValues({ProductKey, "Configuration Directory"}, {ProductKey, "Mail Root"})
         Try
             Using Key = Registry.LocalMachine.CreateSubKey(ProductKey)
                 Key.SetValue("Configuration Directory", ConfigurationDirectory)
                 Key.SetValue("Mail Root", MailRoot)
-                ' No global address list entries: they go through the native directory library.
-                Key.SetValue("Create Emails for All Domains", 0, RegistryValueKind.DWord)
             End Using
 
             ServiceList.Load(0, Nothing, "CylaTia")
@@ -47,6 +46,21 @@ Public Class ProvisioningTests
             ' The reply address comes from the address map made for the mailbox.
             Assert.Equal("Postmaster@example.test", SystemOption.GetSystemOption("2", "example.test/Postmaster", "ReplyAddress"))
             Assert.Equal(1L, Provisioner.GetState(Options))
+
+            ' The address book is the postoffice's VCFROOT folder.
+            Assert.True(File.Exists(Path.Combine(MailRoot, "example.test", "VCFROOT", "_index.xml")))
+            Administration.Directory.Directory_ClearFilter()
+            Administration.Directory.Directory_SetFilterProperty("POSTOFFICE", "example.test")
+            Assert.Equal(2, Administration.Directory.Directory_GetEntry())
+            Administration.Directory.Directory_SetFilterProperty("DLID", Mailbox.GetMailboxDLI("example.test", "jo"))
+            Assert.Equal(1, Administration.Directory.Directory_GetEntry())
+            Assert.Equal("[SMTP:jo@example.test]", Administration.Directory.VB_DirectoryEntry_GetProperty("", "EMAIL"))
+
+            Assert.Equal(1L, ProvisionCylaTia.RemoveMailbox("jo", "example.test"))
+            Administration.Directory.Directory_ClearFilter()
+            Administration.Directory.Directory_SetFilterProperty("POSTOFFICE", "example.test")
+            Assert.Equal(1, Administration.Directory.Directory_GetEntry())
+            Assert.Equal("Postmaster", Administration.Directory.VB_DirectoryEntry_GetProperty("", "MAILBOX"))
 
             ServiceList.Remove("example.test")
 

@@ -139,52 +139,188 @@ Namespace Administration
 
 
     'Function to clear the current row in memory without comiting
-    Public Declare Function DirectoryEntry_Clear Lib "MEAIDP.DLL" Alias "DirectoryEntry_Clear" () As Integer
+    Public Shared Function DirectoryEntry_Clear() As Integer
+        DirState().Current = New System.Xml.XmlDocument().CreateElement("ELEMENT")
+        Return 1
+    End Function
 
     'Funtion to start a new directory entry
-    Public Declare Function Directory_CreateEntry Lib "MEAIDP.DLL" Alias "Directory_CreateEntry" () As Integer
+    ''' <summary>
+    ''' Adds the pending entry (the properties set since DirectoryEntry_Clear) to the directory of
+    ''' its POSTOFFICE as item DIRECTORYID, in place of an entry with that id, and selects it.
+    ''' </summary>
+    Public Shared Function Directory_CreateEntry() As Integer
+        Dim d As DirectoryState = DirState()
+        If d.Current Is Nothing Then Return 0
+        Dim sPostoffice As String = If(d.Current("POSTOFFICE")?.InnerText, "")
+        If sPostoffice = "" Then d.Filter.TryGetValue("POSTOFFICE", sPostoffice)
+        If Not LoadDirectoryIndex(d, sPostoffice) Then Return 0
+        Dim e As System.Xml.XmlElement = CType(d.Doc.ImportNode(d.Current, True), System.Xml.XmlElement)
+        If e("DIRECTORYID") Is Nothing Then SetEntryValue(e, "DIRECTORYID", "{" & Guid.NewGuid().ToString().ToUpper() & "}")
+        If e("DLID") Is Nothing AndAlso e("MAILBOX") IsNot Nothing Then SetEntryValue(e, "DLID", Mailbox.GetMailboxDLI(sPostoffice, e("MAILBOX").InnerText))
+        e.SetAttribute("ID", e("DIRECTORYID").InnerText)
+        Dim root As System.Xml.XmlElement = d.Doc.DocumentElement
+        Dim old As System.Xml.XmlElement = root.SelectNodes("ELEMENT").Cast(Of System.Xml.XmlElement).FirstOrDefault(Function(x) String.Equals(x.GetAttribute("ID"), e.GetAttribute("ID"), StringComparison.OrdinalIgnoreCase))
+        If old Is Nothing Then
+            Dim sLast As String = root.GetAttribute("LASTUID")
+            Dim iLast As Integer = If(sLast.Length > 1, Convert.ToInt32(sLast.Substring(1), 16), 0) + 1
+            root.SetAttribute("LASTUID", "x" & Hex(iLast))
+            e.SetAttribute("UID", CStr(iLast))
+            root.AppendChild(e)
+        Else
+            e.SetAttribute("UID", old.GetAttribute("UID"))
+            root.ReplaceChild(e, old)
+        End If
+        d.Current = e
+        Return SaveDirectoryIndex(d)
+    End Function
 
     'Directory_OpenEntry
-    Public Declare Function Directory_OpenEntry Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal XMLParams As String) As Integer
+    ''' <summary>
+    ''' Selects the entry whose DIRECTORYID or DLID is ItemKey, or whose locator (DLID then
+    ''' DIRECTORYID) is; the postoffice is the POSTOFFICE filter, else the one a VCF:// key names.
+    ''' </summary>
+    Public Shared Function Directory_OpenEntry(ByVal ItemKey As String, ByVal XMLParams As String) As Integer
+        Dim d As DirectoryState = DirState()
+        Dim sPostoffice As String = Nothing
+        If Not d.Filter.TryGetValue("POSTOFFICE", sPostoffice) AndAlso If(ItemKey, "").StartsWith("VCF://", StringComparison.OrdinalIgnoreCase) Then
+            sPostoffice = ItemKey.Substring(6).Split("/"c)(0)
+        End If
+        d.Current = Nothing
+        If String.IsNullOrEmpty(ItemKey) OrElse Not LoadDirectoryIndex(d, sPostoffice) Then Return 0
+        For Each e As System.Xml.XmlElement In d.Doc.DocumentElement.SelectNodes("ELEMENT")
+            Dim sID As String = If(e("DIRECTORYID")?.InnerText, "")
+            Dim sDLID As String = If(e("DLID")?.InnerText, "")
+            If ItemKey.Equals(sID, StringComparison.OrdinalIgnoreCase) OrElse ItemKey.Equals(sDLID, StringComparison.OrdinalIgnoreCase) OrElse ItemKey.Equals(sDLID & sID, StringComparison.OrdinalIgnoreCase) Then
+                d.Current = e
+                Return 1
+            End If
+        Next
+        Return 0
+    End Function
 
     'Function to set property
-    Public Declare Function DirectoryEntry_SetProperty Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As String) As Integer
+    Public Shared Function DirectoryEntry_SetProperty(ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As String) As Integer
+        Dim d As DirectoryState = DirState()
+        If Not String.IsNullOrEmpty(ItemKey) Then Directory_OpenEntry(ItemKey, "")
+        If d.Current Is Nothing OrElse String.IsNullOrEmpty(PropName) Then Return 0
+        SetEntryValue(d.Current, PropName, PropValue)
+        Return 1
+    End Function
     ''' <summary>
     ''' All five aliases bind the same export and differ only in the parameter type. The Int, Dbl
     ''' and FT versions pass the value by reference, while String and Bool pass it by value.
     ''' VB_DirectoryEntry_SetProperty picks one from the property's type code.
     ''' </summary>
-    Public Declare Function DirectoryEntry_SetProperty_String Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As String) As Integer
+    Public Shared Function DirectoryEntry_SetProperty_String(ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As String) As Integer
+        Return DirectoryEntry_SetProperty(ItemKey, PropName, PropValue)
+    End Function
     Public Declare Function DirectoryEntry_SetProperty_FT Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByRef PropValue As System.Runtime.InteropServices.ComTypes.FILETIME) As Integer
     Public Declare Function DirectoryEntry_SetProperty_Bool Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As Boolean) As Integer
     Public Declare Function DirectoryEntry_SetProperty_Int Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByRef PropValue As Integer) As Integer
     Public Declare Function DirectoryEntry_SetProperty_Dbl Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByRef PropValue As Double) As Integer
 
     'Function to get property
-    Public Declare Function DirectoryEntry_GetProperty Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal PropName As String, ByRef Result As Long, ByRef ResultSize As Integer) As Integer
+    ''' <summary>
+    ''' Hands the value out in unmanaged memory (Result) as a null-terminated string; ResultSize
+    ''' counts the null. DirectoryEntry_FreeProperty releases it.
+    ''' </summary>
+    Public Shared Function DirectoryEntry_GetProperty(ByVal ItemKey As String, ByVal PropName As String, ByRef Result As Long, ByRef ResultSize As Integer) As Integer
+        Dim d As DirectoryState = DirState()
+        Result = 0
+        ResultSize = 0
+        If Not String.IsNullOrEmpty(ItemKey) Then Directory_OpenEntry(ItemKey, "")
+        If d.Current Is Nothing OrElse String.IsNullOrEmpty(PropName) OrElse d.Current(PropName) Is Nothing Then Return 0
+        Dim bData() As Byte = System.Text.Encoding.Default.GetBytes(d.Current(PropName).InnerText & vbNullChar)
+        Dim pData As IntPtr = Marshal.AllocHGlobal(bData.Length)
+        Marshal.Copy(bData, 0, pData, bData.Length)
+        Result = pData.ToInt64()
+        ResultSize = bData.Length
+        Return 1
+    End Function
 
     'Function to clear a property value that has been obtained with GetProperty
-    Public Declare Function DirectoryEntry_FreeProperty Lib "MEAIDP.DLL" (ByVal lpResult As Long) As Integer
+    Public Shared Function DirectoryEntry_FreeProperty(ByVal lpResult As Long) As Integer
+        If lpResult <> 0 Then Marshal.FreeHGlobal(New IntPtr(lpResult))
+        Return 1
+    End Function
 
     'Function to get the value type of a given property name
-    Public Declare Function DirectoryEntry_GetPropertyType Lib "MEAIDP.DLL" Alias "GetPropertyType" (ByVal PropName As String) As Integer
+    Public Shared Function DirectoryEntry_GetPropertyType(ByVal PropName As String) As Integer
+        ' Entries keep every property as text.
+        Return ME_PROPTYPE_STRING
+    End Function
 
     'Function to generate directory locator id
     Public Declare Function Generate_DirectoryLocatorID Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal XMLParams As String) As Integer
 
     'Function to commit the current directory entry and add it as new entry in the directory table
-    Public Declare Function DirectoryEntry_Commit Lib "MEAIDP.DLL" () As Integer
+    Public Shared Function DirectoryEntry_Commit() As Integer
+        Dim d As DirectoryState = DirState()
+        If d.Current Is Nothing Then Return 0
+        If d.Current.OwnerDocument IsNot d.Doc OrElse d.Current.ParentNode Is Nothing Then Return Directory_CreateEntry()
+        Return SaveDirectoryIndex(d)
+    End Function
 
     'Function to Select an entry for reading, editing, deleting
-    Public Declare Function Directory_SelectEntry Lib "MEAIDP.DLL" (ByVal URI As String, ByVal XMLParams As String) As Integer
+    Public Shared Function Directory_SelectEntry(ByVal URI As String, ByVal XMLParams As String) As Integer
+        If Not String.IsNullOrEmpty(URI) Then Return Directory_OpenEntry(URI, XMLParams)
+        Return Directory_GetEntry()
+    End Function
 
-    Public Declare Function Directory_ClearFilter Lib "MEAIDP.DLL" () As Integer
-    Public Declare Function Directory_GetEntry Lib "MEAIDP.DLL" () As Integer
-    Public Declare Function Directory_SetFilterProperty Lib "MEAIDP.DLL" (ByVal PropName As String, ByVal PropValue As String) As Integer
-    Public Declare Function Directory_FindFirstEntry Lib "MEAIDP.DLL" () As Integer
-    Public Declare Function Directory_FindNextEntry Lib "MEAIDP.DLL" () As Integer
-    Public Declare Function Directory_DeleteEntry Lib "MEAIDP.DLL" () As Integer
-    Public Declare Function Directory_FindClose Lib "MEAIDP.DLL" () As Integer
+    Public Shared Function Directory_ClearFilter() As Integer
+        DirState().Filter.Clear()
+        Return 1
+    End Function
+
+    ''' <summary>
+    ''' Selects the first entry matching the filter and returns how many match.
+    ''' </summary>
+    Public Shared Function Directory_GetEntry() As Integer
+        Dim d As DirectoryState = DirState()
+        Dim Matches As List(Of System.Xml.XmlElement) = FindEntries(d)
+        d.Current = Matches?.FirstOrDefault()
+        Return If(Matches Is Nothing, 0, Matches.Count)
+    End Function
+
+    ''' <summary>
+    ''' POSTOFFICE names the directory; any other filter property must equal the entry's (letter
+    ''' case ignored).
+    ''' </summary>
+    Public Shared Function Directory_SetFilterProperty(ByVal PropName As String, ByVal PropValue As String) As Integer
+        DirState().Filter(PropName) = If(PropValue, "")
+        Return 1
+    End Function
+
+    Public Shared Function Directory_FindFirstEntry() As Integer
+        Dim d As DirectoryState = DirState()
+        d.Items = FindEntries(d)
+        d.Position = -1
+        Return Directory_FindNextEntry()
+    End Function
+
+    Public Shared Function Directory_FindNextEntry() As Integer
+        Dim d As DirectoryState = DirState()
+        d.Current = Nothing
+        If d.Items Is Nothing Then Return 0
+        d.Position += 1
+        If d.Position >= d.Items.Count Then Return 0
+        d.Current = d.Items(d.Position)
+        Return 1
+    End Function
+
+    Public Shared Function Directory_DeleteEntry() As Integer
+        Dim d As DirectoryState = DirState()
+        If d.Current Is Nothing OrElse d.Current.ParentNode Is Nothing OrElse d.Current.OwnerDocument IsNot d.Doc Then Return 0
+        d.Current.ParentNode.RemoveChild(d.Current)
+        d.Current = Nothing
+        Return SaveDirectoryIndex(d)
+    End Function
+
+    Public Shared Function Directory_FindClose() As Integer
+        DirState().Items = Nothing
+        Return 1
+    End Function
 
     'Directory SINK functions
     'Used by Exchange 2000 Sink - to list all users by iterating through the proxy addresses
@@ -212,6 +348,68 @@ Namespace Administration
     Public Declare Function DirectoryFindClose Lib "MEAIDP.DLL" (ByRef lpDirectory As IDIRECTORYENTRYTYPE) As Integer
     Public Declare Function SetPosition Lib "MEAIDP.DLL" (ByVal CurrentHost As Integer) As Integer
     Public Declare Function GetLength Lib "MEAIDP.DLL" (ByRef lpDirectory As IDIRECTORYENTRYTYPE) As Integer
+
+#End Region
+
+#Region "Directory entries: the postoffice's VCFROOT folder"
+
+    ''' <summary>
+    ''' The address book of a postoffice is its $VCFROOT folder, MAILROOT\postoffice\VCFROOT:
+    ''' _index.xml in the store's folder index format, &lt;BASEELEMENT LASTUID="xN"&gt; with one
+    ''' &lt;ELEMENT ID="DIRECTORYID" UID="n"&gt; per entry and a child element per property
+    ''' (POSTOFFICE, MAILBOX, DIRECTORYID, DLID, DISPLAYNAME, PR_EMAIL_ADDRESS, ...). Every change
+    ''' rewrites _index.mod beside it, the stamp ConfigurationManager.Organization watches. The
+    ''' filter, the find list and the selected (or pending) entry are kept per thread.
+    ''' </summary>
+    Private Class DirectoryState
+        Public Folder As String
+        Public Doc As System.Xml.XmlDocument
+        Public Filter As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Public Items As List(Of System.Xml.XmlElement)
+        Public Position As Integer
+        Public Current As System.Xml.XmlElement
+    End Class
+
+    <ThreadStatic> Private Shared _DirState As DirectoryState
+
+    Private Shared Function DirState() As DirectoryState
+        If _DirState Is Nothing Then _DirState = New DirectoryState
+        Return _DirState
+    End Function
+
+    Private Shared Function LoadDirectoryIndex(ByVal d As DirectoryState, ByVal sPostoffice As String) As Boolean
+        If String.IsNullOrEmpty(sPostoffice) OrElse sPostoffice.Contains("..") Then Return False
+        d.Folder = modConfig.GetMailRoot() & "\" & sPostoffice & "\VCFROOT"
+        d.Doc = New System.Xml.XmlDocument
+        If IO.File.Exists(d.Folder & "\_index.xml") Then
+            d.Doc.Load(d.Folder & "\_index.xml")
+        Else
+            d.Doc.AppendChild(d.Doc.CreateElement("BASEELEMENT"))
+            d.Doc.DocumentElement.SetAttribute("LASTUID", "x0")
+        End If
+        Return True
+    End Function
+
+    Private Shared Function SaveDirectoryIndex(ByVal d As DirectoryState) As Integer
+        IO.Directory.CreateDirectory(d.Folder)
+        d.Doc.Save(d.Folder & "\_index.xml")
+        IO.File.WriteAllText(d.Folder & "\_index.mod", DateTime.UtcNow.ToString("o"))
+        Return 1
+    End Function
+
+    Private Shared Function FindEntries(ByVal d As DirectoryState) As List(Of System.Xml.XmlElement)
+        Dim sPostoffice As String = Nothing
+        d.Filter.TryGetValue("POSTOFFICE", sPostoffice)
+        If Not LoadDirectoryIndex(d, sPostoffice) Then Return Nothing
+        Return d.Doc.DocumentElement.SelectNodes("ELEMENT").Cast(Of System.Xml.XmlElement).Where(
+            Function(e) d.Filter.All(Function(f) f.Key.Equals("POSTOFFICE", StringComparison.OrdinalIgnoreCase) OrElse
+                                         String.Equals(If(e(f.Key)?.InnerText, ""), f.Value, StringComparison.OrdinalIgnoreCase))).ToList()
+    End Function
+
+    Private Shared Sub SetEntryValue(ByVal e As System.Xml.XmlElement, ByVal PropName As String, ByVal PropValue As String)
+        If e(PropName) Is Nothing Then e.AppendChild(e.OwnerDocument.CreateElement(PropName))
+        e(PropName).InnerText = If(PropValue, "")
+    End Sub
 
 #End Region
 

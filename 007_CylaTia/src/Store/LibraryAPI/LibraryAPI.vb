@@ -12,7 +12,7 @@ Partial Public Class Store
     ''' the format StoreIndex.XMLIndex reads, and each item's properties are the child elements of
     ''' its ELEMENT. Property values are handed out in unmanaged memory, as the callers read them
     ''' with Marshal, and are released with the *_FreeProperty calls. The post office directory
-    ''' (address book) entries are kept the same way in the post office's _directory.xml.
+    ''' (address book) calls hand on to CylaTia.Administration.Directory.
     ''' </summary>
     Public NotInheritable Class LibraryAPI
         Private Sub New()
@@ -314,7 +314,7 @@ Partial Public Class Store
             End Function
 
             Public Shared Function DirectoryEntry_FreeProperty(ByVal Ptr As Long) As Integer
-                Return StoreItem_FreeProperty(Ptr)
+                Return Global.CylaTia.Administration.Directory.DirectoryEntry_FreeProperty(Ptr)
             End Function
 
             Private Shared ReadOnly UnixEpochFileTime As Long = New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToFileTimeUtc()
@@ -610,164 +610,66 @@ Partial Public Class Store
 
 #End Region
 
-#Region " Directory: the post office address book in _directory.xml "
-
-            Private Class DirectoryState
-                Public File As String
-                Public Doc As XmlDocument
-                Public Filter As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                Public Items As List(Of XmlElement)
-                Public Position As Integer
-                Public Current As XmlElement
-            End Class
-
-            <ThreadStatic> Private Shared _Directory As DirectoryState
-
-            Private Shared Function Dir() As DirectoryState
-                If _Directory Is Nothing Then _Directory = New DirectoryState
-                Return _Directory
-            End Function
-
-            ''' <summary>Loads the directory of the post office named by the POSTOFFICE filter (or given).</summary>
-            Private Shared Function LoadDirectory(Optional ByVal sPostoffice As String = Nothing) As DirectoryState
-                Dim d As DirectoryState = Dir()
-                If sPostoffice Is Nothing Then d.Filter.TryGetValue("POSTOFFICE", sPostoffice)
-                If String.IsNullOrEmpty(sPostoffice) OrElse sPostoffice.Contains("..") Then Return Nothing
-                d.File = CylaTia.Common.GetMailRoot() & "\" & sPostoffice & "\_directory.xml"
-                d.Doc = New XmlDocument
-                If File.Exists(d.File) Then
-                    d.Doc.Load(d.File)
-                Else
-                    d.Doc.AppendChild(d.Doc.CreateElement("DIRECTORY"))
-                End If
-                Return d
-            End Function
+#Region " Directory: handed on to the post office address book of Administration.Directory "
 
             Public Shared Function Directory_ClearFilter() As Integer
-                Dir().Filter.Clear()
-                Return 1
+                Return Global.CylaTia.Administration.Directory.Directory_ClearFilter()
             End Function
 
             Public Shared Function Directory_SetFilterProperty(ByVal PropName As String, ByVal PropValue As String) As Integer
-                Dir().Filter(PropName) = If(PropValue, "")
-                Return 1
-            End Function
-
-            Private Shared Function EntryMatches(ByVal d As DirectoryState, ByVal e As XmlElement) As Boolean
-                For Each kv In d.Filter
-                    If kv.Key.Equals("POSTOFFICE", StringComparison.OrdinalIgnoreCase) Then Continue For
-                    If Not String.Equals(If(e(kv.Key)?.InnerText, ""), kv.Value, StringComparison.OrdinalIgnoreCase) Then Return False
-                Next
-                Return True
+                Return Global.CylaTia.Administration.Directory.Directory_SetFilterProperty(PropName, PropValue)
             End Function
 
             Public Shared Function Directory_FindFirstEntry() As Integer
-                Dim d As DirectoryState = LoadDirectory()
-                If d Is Nothing Then Return 0
-                d.Items = d.Doc.DocumentElement.SelectNodes("ENTRY").Cast(Of XmlElement).Where(Function(e) EntryMatches(d, e)).ToList()
-                d.Position = -1
-                Return Directory_FindNextEntry()
+                Return Global.CylaTia.Administration.Directory.Directory_FindFirstEntry()
             End Function
 
             Public Shared Function Directory_FindNextEntry() As Integer
-                Dim d As DirectoryState = Dir()
-                If d.Items Is Nothing Then Return 0
-                d.Position += 1
-                If d.Position >= d.Items.Count Then
-                    d.Current = Nothing
-                    Return 0
-                End If
-                d.Current = d.Items(d.Position)
-                Return 1
+                Return Global.CylaTia.Administration.Directory.Directory_FindNextEntry()
             End Function
 
             Public Shared Function Directory_FindClose() As Integer
-                Dir().Items = Nothing
-                Return 1
+                Return Global.CylaTia.Administration.Directory.Directory_FindClose()
             End Function
 
-            ''' <summary>Selects entry ItemKey (its DIRECTORYID) of the filtered post office.</summary>
             Public Shared Function Directory_OpenEntry(ByVal ItemKey As String, ByVal XMLParams As String) As Integer
-                Dim d As DirectoryState = LoadDirectory()
-                If d Is Nothing Then Return 0
-                d.Current = d.Doc.DocumentElement.SelectNodes("ENTRY").Cast(Of XmlElement).FirstOrDefault(Function(e) String.Equals(If(e("DIRECTORYID")?.InnerText, ""), ItemKey, StringComparison.OrdinalIgnoreCase))
-                Return If(d.Current Is Nothing, 0, 1)
+                Return Global.CylaTia.Administration.Directory.Directory_OpenEntry(ItemKey, XMLParams)
             End Function
 
-            ''' <summary>Selects the first entry matching the filter (URI is its DIRECTORYID when given).</summary>
             Public Shared Function Directory_SelectEntry(ByVal URI As String, ByVal XMLParams As String) As Integer
-                If Not String.IsNullOrEmpty(URI) Then Return Directory_OpenEntry(URI, XMLParams)
-                Return Directory_FindFirstEntry()
+                Return Global.CylaTia.Administration.Directory.Directory_SelectEntry(URI, XMLParams)
             End Function
 
-            ''' <summary>Selects the first entry matching the filter; 0 when there is none.</summary>
             Public Shared Function Directory_GetEntry() As Integer
-                Dim d As DirectoryState = LoadDirectory()
-                If d Is Nothing Then Return 0
-                d.Current = d.Doc.DocumentElement.SelectNodes("ENTRY").Cast(Of XmlElement).FirstOrDefault(Function(e) EntryMatches(d, e))
-                Return If(d.Current Is Nothing, 0, 1)
+                Return Global.CylaTia.Administration.Directory.Directory_GetEntry()
             End Function
 
-            ''' <summary>Starts a new entry (with a new DIRECTORYID) in the filtered post office's directory; DirectoryEntry_Commit stores it.</summary>
             Public Shared Function Directory_CreateEntry() As Integer
-                Dim d As DirectoryState = LoadDirectory()
-                If d Is Nothing Then Return 0
-                d.Current = d.Doc.CreateElement("ENTRY")
-                Dim id As XmlElement = d.Doc.CreateElement("DIRECTORYID")
-                id.InnerText = getGUID()
-                d.Current.AppendChild(id)
-                Return 1
+                Return Global.CylaTia.Administration.Directory.Directory_CreateEntry()
             End Function
 
             Public Shared Function DirectoryEntry_Clear() As Integer
-                Dim d As DirectoryState = Dir()
-                If d.Current Is Nothing Then Return 0
-                For Each n In d.Current.ChildNodes.Cast(Of XmlNode).ToList()
-                    If n.Name <> "DIRECTORYID" Then d.Current.RemoveChild(n)
-                Next
-                Return 1
+                Return Global.CylaTia.Administration.Directory.DirectoryEntry_Clear()
             End Function
 
             Public Shared Function DirectoryEntry_Commit() As Integer
-                Dim d As DirectoryState = Dir()
-                If d.Current Is Nothing OrElse d.Doc Is Nothing Then Return 0
-                If d.Current.ParentNode Is Nothing Then d.Doc.DocumentElement.AppendChild(d.Current)
-                d.Doc.Save(d.File)
-                Return 1
+                Return Global.CylaTia.Administration.Directory.DirectoryEntry_Commit()
             End Function
 
             Public Shared Function Directory_DeleteEntry() As Integer
-                Dim d As DirectoryState = Dir()
-                If d.Current Is Nothing OrElse d.Current.ParentNode Is Nothing Then Return 0
-                d.Current.ParentNode.RemoveChild(d.Current)
-                d.Current = Nothing
-                d.Doc.Save(d.File)
-                Return 1
+                Return Global.CylaTia.Administration.Directory.Directory_DeleteEntry()
             End Function
 
-            ''' <summary>Directory properties are text (DIRECTORYENTRY_PROPERTYVALUETYPE_STRING = 1).</summary>
             Public Shared Function DirectoryEntry_GetPropertyType(ByVal PropName As String) As Integer
-                Return 1
+                Return Global.CylaTia.Administration.Directory.DirectoryEntry_GetPropertyType(PropName)
             End Function
 
             Public Shared Function MEAIDP_DirectoryEntry_GetProperty(ByVal ItemKey As String, ByVal PropName As String, ByRef Ptr As Long, ByRef Size As Integer) As Integer
-                Dim d As DirectoryState = Dir()
-                If Not String.IsNullOrEmpty(ItemKey) Then Directory_OpenEntry(ItemKey, "")
-                If d.Current Is Nothing Then Return 0
-                Return ToMemory(d.Current(PropName)?.InnerText, StoreItemPropertyType.PropType_STRING, Ptr, Size)
+                Return Global.CylaTia.Administration.Directory.DirectoryEntry_GetProperty(ItemKey, PropName, Ptr, Size)
             End Function
 
             Public Shared Function MEAIDP_DirectoryEntry_SetProperty(ByVal ItemKey As String, ByVal PropName As String, ByVal Value As String) As Integer
-                Dim d As DirectoryState = Dir()
-                If Not String.IsNullOrEmpty(ItemKey) Then Directory_OpenEntry(ItemKey, "")
-                If d.Current Is Nothing OrElse String.IsNullOrEmpty(PropName) Then Return 0
-                Dim p As XmlElement = d.Current(PropName)
-                If p Is Nothing Then
-                    p = d.Doc.CreateElement(PropName)
-                    d.Current.AppendChild(p)
-                End If
-                p.InnerText = If(Value, "")
-                Return 1
+                Return Global.CylaTia.Administration.Directory.DirectoryEntry_SetProperty(ItemKey, PropName, Value)
             End Function
 
 #End Region
