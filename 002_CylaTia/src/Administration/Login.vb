@@ -358,6 +358,7 @@ Namespace Administration
                 Catch ex As Exception
                     oMailbox.SetMailboxStringValue("TwoFactorModel", "0")
                 End Try
+                SetTwoFactorAuthenticationModel = True
             End If
         End Using
     End Function
@@ -1200,6 +1201,15 @@ Namespace Administration
 
     Public Function Exists(sUsername As String) As Boolean
         Dim lpLogin As IAUTHENTRYTYPE
+
+        If (CylaTia.Administration.Providers.ProviderAdapterBase.ProviderPlatform.GetValue() <> CylaTia.Administration.Providers.ProviderAdapterBase.Platform.LegacyPlatform) Then
+            Dim oRules As New Configuration.AdapterBase.ColumnMatchingRules()
+            oRules.AddRule(Configuration.Providers.Login.LoginColumns.LoginName, Configuration.Providers.Login.GetQualifiedUserName(sUsername), False, True, False)
+            ProviderInit()
+            Exists = ProviderObject.GetFirst(oRules)
+            ProviderObject.QueryConnectionClose()
+            Exit Function
+        End If
 
         lpLogin.UserName = CString(sUsername)
         lpLogin.Password = CString("")

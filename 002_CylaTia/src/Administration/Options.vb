@@ -389,7 +389,7 @@ Namespace Administration
                     .Query = sQuery
                     .ValueName = sValueName
                     .Value = sValue
-                    .SetOption()
+                    SetOption = .SetOption()
                 End With
             End Using
         End Function

@@ -856,7 +856,7 @@ Public Class SMTPAccess
     Public Shared Function AddIPToGreylistExceptions(ByVal IPAddress As String) As Int16
         Try
             Dim ExceptionPath = Path.Combine(GetMailConfigDirectory(""), "Connections\Greylist\Exceptions")
-            Dim ExceptionFile = Path.Combine(ExceptionPath, IPAddress & ".tab")
+            Dim ExceptionFile = Path.Combine(ExceptionPath, IPAddress.Replace(":", "_") & ".tab")
             ' Same folder check as the remove method, applied before the folder is created.
             If Not IsInsideFolder(ExceptionPath, ExceptionFile) Then
                 Return Result_Failure

@@ -174,8 +174,9 @@ Public Class SystemOption
                     If ProviderObject Is Nothing Then
                         ProviderObject = New CylaTia.Configuration.Providers.Options(mappings, Host, Configuration.AdapterBase.AdapterAccess.ReadWrite, bUseCache)
                     Else
-                        ' The reused provider is pointed back at the Options table with this
-                        ' call's match rules.
+                        ' The reused provider drops the table it read and is pointed back at the
+                        ' Options table with this call's match rules.
+                        ProviderObject.CurrentAdapter.Close()
                         ProviderObject.CurrentAdapter.TableName = String.Empty
                         ProviderObject.CurrentAdapter.SetActiveTable(Configuration.Schemas.Tables.Options, mappings, Nothing)
                     End If

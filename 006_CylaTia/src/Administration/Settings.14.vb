@@ -381,8 +381,8 @@ Partial Public Class Settings
                     ' Look up the formfields
                     Dim v = Vals(sKeyName)
                     ' Dictionary.Add throws on a duplicate, so a caller-supplied dictionary must
-                    ' not already hold a dependent key or "Postoffice". Dependents with an empty
-                    ' form value are left out.
+                    ' not already hold a dependent key. Dependents with an empty form value are
+                    ' left out.
                     If Not String.IsNullOrEmpty(v) Then dicParams.Add(sKeyName, v)
                 Next
             End If
@@ -393,7 +393,7 @@ Partial Public Class Settings
 
                 If dicParams Is Nothing Then dicParams = New Dictionary(Of String, String)
 
-                dicParams.Add("Postoffice", sServerName)
+                dicParams("Postoffice") = sServerName
             End If
 
             ' Control names are lower-cased before matching, so "CheckList" and "checklist" are

@@ -413,14 +413,14 @@ Partial Public Class Settings
             Dim sRestriction As String = ""
             Dim sPostoffice As String = "GLOBAL"
 
-            If (Scope = SystemOptionScope.Mailbox) Then
+            If (Scope = SystemOptionScope.Postoffice) Then
                 dicParams.TryGetValue("Postoffice", sPostoffice)
             End If
 
             If Not String.IsNullOrEmpty(sPostoffice) Then
 
                 Try
-                    If (Scope = SystemOptionScope.Postoffice) Then
+                    If (Scope = SystemOptionScope.Global) Then
                         sRestrictionType = dicParams("sysGeo-Login-RestrictionType")
                     Else
                         sRestrictionType = dicParams("poGeo-Login-RestrictionType")
