@@ -62,7 +62,8 @@ Public Class EWSItemBase
     End Function
 
     ''' <summary>
-    ''' A new item object of the EWS type that the class names, with ItemClass set. With no class,
+    ''' A new item object of the EWS type that the class names, with ItemClass (and the subject, when
+    ''' given) set. With no class,
     ''' the kind of folder in pathDetails decides (calendar, contacts, tasks), else a message.
     ''' </summary>
     Public Shared Function CreateFolderItemObject(ByVal pathDetails As ItemPathDetailsType, ByVal sMessageClass As String, ByVal sSubject As String) As ItemType
@@ -94,13 +95,14 @@ Public Class EWSItemBase
         End If
 
         item.ItemClass = sClass
+        If Not String.IsNullOrEmpty(sSubject) Then item.Subject = sSubject
         Return item
     End Function
 
     ''' <summary>
     ''' Creates the item object for the store item selected in oStoreFolder. The store message
     ''' class decides: 2 calendar, 3 task, 54 distribution list, 1 and 55 contact; for any other
-    ''' class the item's stored class (PR_ME_CLASS) does.
+    ''' class the item's stored class (PR_ME_CLASS) does. The item gets its id and change key.
     ''' </summary>
     Public Shared Function CreateObjectFromStore(ByRef item As ItemType, ByVal oStoreFolder As StoreItem, ByVal pathDetails As ItemPathDetailsType, ByVal iMessageType As Integer, ByVal itemShape As ItemResponseShapeType) As Boolean
         Select Case iMessageType
@@ -115,6 +117,7 @@ Public Class EWSItemBase
                 If String.IsNullOrEmpty(sClass) Then sClass = "IPM.Note"
                 item = CreateFolderItemObject(pathDetails, sClass, sSubject)
         End Select
+        If item IsNot Nothing Then item.ItemId = New ItemIdType With {.Id = pathDetails.GetEncodedPath(True, ""), .ChangeKey = EWSUtility.GetStoreItemChangeKey(oStoreFolder, pathDetails)}
         Return item IsNot Nothing
     End Function
 

@@ -556,7 +556,7 @@ Public Class ItemPathDetailsType
     Public Function ApplyFolderMappingScheme() As Boolean
         ApplyFolderMappingScheme = False
         Select Case Me.FolderMappingScheme
-            Case FolderMappingSchemeType.Embedded
+            Case FolderMappingSchemeType.Persistent
                 ' If we are in Embedded ID mode, the folder id has been extracted and by this stage we know the mailbox
                 Dim oMailbox As EWSMailbox = EWSOrganizationCollection.GetMailbox(EWSData.Organizations, Me.Postoffice, Me.Mailbox, True)
                 If oMailbox IsNot Nothing Then
@@ -582,7 +582,7 @@ Public Class ItemPathDetailsType
                     ApplyFolderMappingScheme = False
                 End If
                 ' In PathName mode we keep the relative path specified in the call
-            Case FolderMappingSchemeType.Persistent
+            Case FolderMappingSchemeType.Embedded
                 ' Any scheme other than these two returns False.
                 ApplyFolderMappingScheme = True
                 Context = RelativePathContext.Server

@@ -9,13 +9,20 @@ Imports CylaTia.COLLABDATALib
 Module modDirectory
 
     ''' <summary>
-    ''' These entry calls take no entry argument, so the entry they act on is state held inside the
-    ''' native library between calls.
+    ''' These entry calls take no entry argument, so the entry they act on is state held between
+    ''' calls; they hand on to Administration.Directory, which keeps it per thread over the
+    ''' postoffice's VCFROOT index.
     ''' </summary>
-    Public Declare Function DirectoryEntry_Clear Lib "MEAIDP.DLL" Alias "DirectoryEntry_Clear" () As Integer
+    Public Function DirectoryEntry_Clear() As Integer
+        Return Global.CylaTia.Administration.Directory.DirectoryEntry_Clear()
+    End Function
 
-    Public Declare Function Directory_CreateEntry Lib "MEAIDP.DLL" Alias "Directory_CreateEntry" () As Integer
-    Public Declare Function Directory_OpenEntry Lib "MEAIDP.DLL" Alias "Directory_OpenEntry" (ByVal ItemKey As String, ByVal XMLParams As String) As Integer
+    Public Function Directory_CreateEntry() As Integer
+        Return Global.CylaTia.Administration.Directory.Directory_CreateEntry()
+    End Function
+    Public Function Directory_OpenEntry(ByVal ItemKey As String, ByVal XMLParams As String) As Integer
+        Return Global.CylaTia.Administration.Directory.Directory_OpenEntry(ItemKey, XMLParams)
+    End Function
     Public Declare Function Directory_CloseEntry Lib "MEAIDP.DLL" Alias "Directory_CloseEntry" () As Integer
 
     ''' <summary>
@@ -43,7 +50,9 @@ Module modDirectory
     ''' All five SetProperty declarations bind to the same native export. Strings and Booleans go by
     ''' value, while FILETIME, Integer and Double go ByRef, which passes a pointer to the value.
     ''' </summary>
-    Declare Function DirectoryEntry_SetProperty_String Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As String) As Integer
+    Function DirectoryEntry_SetProperty_String(ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As String) As Integer
+        Return Global.CylaTia.Administration.Directory.DirectoryEntry_SetProperty_String(ItemKey, PropName, PropValue)
+    End Function
     Declare Function DirectoryEntry_SetProperty_FT Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByRef PropValue As System.Runtime.InteropServices.ComTypes.FILETIME) As Integer
     Declare Function DirectoryEntry_SetProperty_Bool Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByVal PropValue As Boolean) As Integer
     Declare Function DirectoryEntry_SetProperty_Int Lib "MEAIDP.DLL" Alias "DirectoryEntry_SetProperty" (ByVal ItemKey As String, ByVal PropName As String, ByRef PropValue As Integer) As Integer
@@ -52,16 +61,30 @@ Module modDirectory
     ''' Result receives a pointer to a buffer owned by the native library, and ResultSize receives
     ''' its byte count. The caller must release that buffer through the matching free call.
     ''' </summary>
-    Public Declare Function DirectoryEntry_GetProperty Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal PropName As String, ByRef Result As Long, ByRef ResultSize As Integer) As Integer
+    Public Function DirectoryEntry_GetProperty(ByVal ItemKey As String, ByVal PropName As String, ByRef Result As Long, ByRef ResultSize As Integer) As Integer
+        Return Global.CylaTia.Administration.Directory.DirectoryEntry_GetProperty(ItemKey, PropName, Result, ResultSize)
+    End Function
 
     Public Declare Function Generate_DirectoryLocatorID Lib "MEAIDP.DLL" Alias "Generate_DirectoryLocatorID" (ByVal ItemKey As String, ByVal XMLParams As String) As Integer
 
-    Public Declare Function DirectoryEntry_Commit Lib "MEAIDP.DLL" Alias "DirectoryEntry_Commit" () As Integer
-    Public Declare Function Directory_SelectEntry Lib "MEAIDP.DLL" (ByVal URI As String, ByVal XMLParams As String) As Integer
-    Public Declare Function Directory_ClearFilter Lib "MEAIDP.DLL" () As Integer
-    Public Declare Function Directory_GetEntry Lib "MEAIDP.DLL" () As Integer
-    Public Declare Function Directory_SetFilterProperty Lib "MEAIDP.DLL" (ByVal PropName As String, ByVal PropValue As String) As Integer
-    Public Declare Function Directory_DeleteEntry Lib "MEAIDP.DLL" () As Integer
+    Public Function DirectoryEntry_Commit() As Integer
+        Return Global.CylaTia.Administration.Directory.DirectoryEntry_Commit()
+    End Function
+    Public Function Directory_SelectEntry(ByVal URI As String, ByVal XMLParams As String) As Integer
+        Return Global.CylaTia.Administration.Directory.Directory_SelectEntry(URI, XMLParams)
+    End Function
+    Public Function Directory_ClearFilter() As Integer
+        Return Global.CylaTia.Administration.Directory.Directory_ClearFilter()
+    End Function
+    Public Function Directory_GetEntry() As Integer
+        Return Global.CylaTia.Administration.Directory.Directory_GetEntry()
+    End Function
+    Public Function Directory_SetFilterProperty(ByVal PropName As String, ByVal PropValue As String) As Integer
+        Return Global.CylaTia.Administration.Directory.Directory_SetFilterProperty(PropName, PropValue)
+    End Function
+    Public Function Directory_DeleteEntry() As Integer
+        Return Global.CylaTia.Administration.Directory.Directory_DeleteEntry()
+    End Function
     Public Declare Function Directory_SinkFindFirstEntry Lib "MEAIDP.DLL" () As Integer
     Public Declare Function Directory_SinkFindNextEntry Lib "MEAIDP.DLL" () As Integer
     Public Declare Function Directory_SinkFindClose Lib "MEAIDP.DLL" () As Integer

@@ -147,16 +147,178 @@ Public Module modStore
 
 
     ''' <summary>
-    ''' A Declare without Auto or Unicode passes these strings as ANSI.
+    ''' Direct edits of a folder's _index.xml: Folder is relative to the mailbox (or \PUBLIC\...), MessageID
+    ''' one item file or a comma-separated list of them.
     ''' </summary>
-    Public Declare Function Direct_StoreIndex_UpdateItem Lib "MEAISP.DLL" (ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String, ByVal Data As String) As Integer
-    Public Declare Function Direct_StoreIndex_InsertItem Lib "MEAISP.DLL" (ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String) As Integer
-    Public Declare Function Direct_StoreIndex_InsertItemEx Lib "MEAISP.DLL" (ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String, ByVal Flags As String) As Integer
-    Public Declare Function Direct_StoreIndex_RemoveItem Lib "MEAISP.DLL" (ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String) As Integer
+    Public Function Direct_StoreIndex_UpdateItem(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String, ByVal Data As String) As Integer
+        Return EditFolderIndex(IndexFolderPath(Postoffice, Mailbox, Folder), MessageID, Data, 0)
+    End Function
+    Public Function Direct_StoreIndex_InsertItem(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String) As Integer
+        Return Direct_StoreIndex_InsertItemEx(Postoffice, Mailbox, Folder, MessageID, "")
+    End Function
+    Public Function Direct_StoreIndex_InsertItemEx(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String, ByVal Flags As String) As Integer
+        Return EditFolderIndex(IndexFolderPath(Postoffice, Mailbox, Folder), MessageID, Flags, 1)
+    End Function
+    Public Function Direct_StoreIndex_RemoveItem(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String) As Integer
+        Return EditFolderIndex(IndexFolderPath(Postoffice, Mailbox, Folder), MessageID, "", -1)
+    End Function
     Public Declare Function StoreFolder_CreateFolderIndex Lib "MEAISP.DLL" (ByVal PhysicalPath As String, ByVal bIsMailboxRoot As Boolean) As Integer
 
-    Public Declare Function WaitForAccessToIndexFileEx Lib "MEAISP.DLL" (ByVal BlockFileName As String, ByVal LockMode As Integer, ByRef hBlockFile As IntPtr) As Integer
-    Public Declare Function UnBlockIndexFileAccessEx Lib "MEAISP.DLL" (ByVal BlockFileName As String, ByVal LockMode As Integer, ByRef hBlockFile As IntPtr) As Integer
+    Private ReadOnly mIndexLocks As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+
+    ''' <summary>Takes the lock of a folder's index, named by its _index.blk file: one thread at a time (re-entrant). 1 once held.</summary>
+    Public Function WaitForAccessToIndexFileEx(ByVal BlockFileName As String, ByVal LockMode As Integer, ByRef hBlockFile As IntPtr) As Integer
+        Dim oLock As Object = Nothing
+        SyncLock mIndexLocks
+            If Not mIndexLocks.TryGetValue(BlockFileName, oLock) Then
+                oLock = New Object
+                mIndexLocks.Add(BlockFileName, oLock)
+            End If
+        End SyncLock
+        If Not Threading.Monitor.TryEnter(oLock, 10000) Then Return 0
+        hBlockFile = Runtime.InteropServices.GCHandle.ToIntPtr(Runtime.InteropServices.GCHandle.Alloc(oLock))
+        Return 1
+    End Function
+    Public Function UnBlockIndexFileAccessEx(ByVal BlockFileName As String, ByVal LockMode As Integer, ByRef hBlockFile As IntPtr) As Integer
+        If hBlockFile = IntPtr.Zero Then Return 0
+        Dim h As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.FromIntPtr(hBlockFile)
+        Threading.Monitor.Exit(h.Target)
+        h.Free()
+        hBlockFile = IntPtr.Zero
+        Return 1
+    End Function
+
+    ''' <summary>The directory of a mailbox folder (\PUBLIC\... under PUBROOT).</summary>
+    Private Function IndexFolderPath(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String) As String
+        Folder = Replace(Folder, "/", "\")
+        If InStr(1, Folder, "\PUBLIC", CompareMethod.Text) = 1 Then Return GetPostofficeRootPath(Postoffice) & "\PUBROOT" & Mid(Folder, 8)
+        Return GetPostofficeRootPath(Postoffice) & "\MAILROOT\" & Mailbox & Folder
+    End Function
+
+    ''' <summary>
+    ''' Adds (Mode 1, Data its flags), updates (Mode 0, Data "+FLAG,-FLAG" changes of FLAGSTATUS) or removes
+    ''' (Mode -1) the comma-separated MessageIDs in the folder's _index.xml. 1 when one was done.
+    ''' </summary>
+    Private Function EditFolderIndex(ByVal FolderPath As String, ByVal MessageIDs As String, ByVal Data As String, ByVal Mode As Integer) As Integer
+        Dim h As IntPtr
+        If Not System.IO.File.Exists(FolderPath & "\_index.xml") Then ScanFolders(FolderPath, False, False)
+        If WaitForAccessToIndexFileEx(FolderPath & "\_index.blk", ME_IDX_LOCKMODE_DISCRETE, h) <> 1 Then Return 0
+        Try
+            Dim doc As Xml.XmlDocument = LoadFolderIndex(FolderPath)
+            Dim iDone As Integer = 0
+            For Each sId As String In Split(MessageIDs, ",")
+                Dim e As Xml.XmlElement = FindIndexElement(doc, Trim(sId))
+                If Mode = -1 Then
+                    If e IsNot Nothing Then e.ParentNode.RemoveChild(e) : iDone += 1
+                ElseIf Mode = 1 Then
+                    If SetIndexElement(doc, FolderPath, Trim(sId), e) Then
+                        e.Item("FLAGSTATUS").InnerText = Trim(Data)
+                        iDone += 1
+                    End If
+                ElseIf e IsNot Nothing Then
+                    Dim lstFlags As New List(Of String)(Split(e.Item("FLAGSTATUS").InnerText, " "))
+                    lstFlags.RemoveAll(Function(x) x = "")
+                    For Each sChange As String In Split(Data, ",")
+                        sChange = Trim(sChange)
+                        If sChange.Length < 2 Then Continue For
+                        Dim sFlag As String = Mid(sChange, 2)
+                        If Left(sFlag, 1) <> "$" Then sFlag = "\" & StrConv(sFlag, VbStrConv.ProperCase)
+                        lstFlags.RemoveAll(Function(x) String.Equals(x, sFlag, StringComparison.OrdinalIgnoreCase))
+                        If Left(sChange, 1) = "+" Then lstFlags.Add(sFlag)
+                    Next
+                    e.Item("FLAGSTATUS").InnerText = String.Join(" ", lstFlags.ToArray())
+                    e.Item("READ").InnerText = If(lstFlags.Contains("\Seen"), "1", "0")
+                    iDone += 1
+                End If
+            Next
+            SaveFolderIndex(doc, FolderPath)
+            Return If(iDone > 0, 1, 0)
+        Catch ex As Exception
+            Return 0
+        Finally
+            UnBlockIndexFileAccessEx(FolderPath & "\_index.blk", ME_IDX_LOCKMODE_DISCRETE, h)
+        End Try
+    End Function
+
+    Private Function LoadFolderIndex(ByVal FolderPath As String) As Xml.XmlDocument
+        Dim doc As New Xml.XmlDocument
+        Try
+            doc.Load(FolderPath & "\_index.xml")
+        Catch ex As Exception
+            doc = New Xml.XmlDocument
+        End Try
+        If doc.DocumentElement Is Nothing Then doc.AppendChild(doc.CreateElement("BASEELEMENT"))
+        If doc.DocumentElement.GetAttribute("LASTUID").Length < 2 Then doc.DocumentElement.SetAttribute("LASTUID", "x00000000")
+        Return doc
+    End Function
+
+    ''' <summary>Adds the element of item ID with the next UID (LASTUID goes up by one).</summary>
+    Private Function NewIndexElement(ByVal doc As Xml.XmlDocument, ByVal ID As String) As Xml.XmlElement
+        Dim iLast As Integer = Convert.ToInt32(Mid(doc.DocumentElement.GetAttribute("LASTUID"), 2), 16) + 1
+        doc.DocumentElement.SetAttribute("LASTUID", "x" & iLast.ToString("X8"))
+        Dim e As Xml.XmlElement = doc.CreateElement("ELEMENT")
+        e.SetAttribute("ID", ID)
+        e.SetAttribute("UID", CStr(iLast))
+        Return doc.DocumentElement.AppendChild(e)
+    End Function
+
+    Private Function FindIndexElement(ByVal doc As Xml.XmlDocument, ByVal MessageID As String) As Xml.XmlElement
+        For Each e As Xml.XmlElement In doc.DocumentElement.SelectNodes("ELEMENT")
+            If String.Equals(e.GetAttribute("ID"), MessageID, StringComparison.OrdinalIgnoreCase) AndAlso Not e.GetAttribute("UID").StartsWith("-") Then Return e
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Writes the index as the store keeps it: no XML declaration, so that it begins &lt;BASEELEMENT LASTUID="x" and 8 hex digits.</summary>
+    Private Sub SaveFolderIndex(ByVal doc As Xml.XmlDocument, ByVal FolderPath As String)
+        Dim oSettings As New Xml.XmlWriterSettings With {.OmitXmlDeclaration = True, .Indent = True, .Encoding = New UTF8Encoding(False)}
+        Using w As Xml.XmlWriter = Xml.XmlWriter.Create(FolderPath & "\_index.xml", oSettings)
+            doc.Save(w)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Fills the index element of message file MessageID from the file's headers, adding it with the next
+    ''' UID when e is Nothing. False when there is no such file.
+    ''' </summary>
+    Private Function SetIndexElement(ByVal doc As Xml.XmlDocument, ByVal FolderPath As String, ByVal MessageID As String, ByRef e As Xml.XmlElement) As Boolean
+        If MessageID = "" OrElse MessageID.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 Then Return False
+        Dim fi As New System.IO.FileInfo(FolderPath & "\" & MessageID)
+        If Not fi.Exists Then Return False
+        Dim dHeaders As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim sName As String = ""
+        Using r As New System.IO.StreamReader(fi.FullName, Encoding.GetEncoding(28591))
+            Dim sLine As String = r.ReadLine()
+            Do While Not String.IsNullOrEmpty(sLine)
+                If (sLine.StartsWith(" ") OrElse sLine.StartsWith(vbTab)) AndAlso sName <> "" Then
+                    dHeaders(sName) &= " " & sLine.Trim()
+                ElseIf sLine.IndexOf(":"c) > 0 Then
+                    sName = sLine.Substring(0, sLine.IndexOf(":"c)).Trim()
+                    If dHeaders.ContainsKey(sName) Then sName = "" Else dHeaders(sName) = sLine.Substring(sLine.IndexOf(":"c) + 1).Trim()
+                End If
+                sLine = r.ReadLine()
+            Loop
+        End Using
+        Dim H As Func(Of String, String) = Function(n) If(dHeaders.ContainsKey(n), dHeaders(n), "")
+        If e Is Nothing Then e = NewIndexElement(doc, fi.Name)
+        ' The delivery date is the one after the ";" of the first Received header, else the Date header, else the file's.
+        Dim sReceived As String = ""
+        If InStr(H("Received"), ";") > 0 Then sReceived = ConvertMimeDateToUTDate(Trim(Mid(H("Received"), InStrRev(H("Received"), ";") + 1)))
+        If sReceived = "" Then sReceived = ConvertMimeDateToUTDate(H("Date"))
+        If sReceived = "" Then sReceived = fi.LastWriteTimeUtc.ToString("yyyy-MM-ddTHH:mm:ss")
+        Dim sImportance As String = Left(H("X-Priority"), 1)
+        If sImportance = "" Then sImportance = If(LCase(H("Importance")) = "high", "1", If(LCase(H("Importance")) = "low", "5", "3"))
+        Dim sValues(,) As String = {{"MODIFIEDDATE", fi.LastWriteTimeUtc.ToString("yyyy-MM-ddTHH:mm:ss")}, {"MESSAGEDATE", ConvertMimeDateToUTDate(H("Date"))},
+            {"IMPORTANCE", sImportance}, {"FLAGSTATUS", Nothing}, {"ATTACHMENTS", CStr(LCase(H("Content-Type")).StartsWith("multipart/mixed"))},
+            {"FROM", H("From")}, {"TO", H("To")}, {"CC", H("Cc")}, {"SUBJECT", H("Subject")}, {"RECEIVED", sReceived}, {"READ", If(H("X-Read") = "1", "1", "0")},
+            {"STATE", "0"}, {"SIZE", CStr(fi.Length)}, {"CLASS", H("Content-Class")}, {"SENSITIVITY", "0"}, {"CATEGORIES", H("Keywords")}}
+        For i As Integer = 0 To sValues.GetUpperBound(0)
+            Dim p As Xml.XmlElement = e.Item(sValues(i, 0))
+            If p Is Nothing Then p = e.AppendChild(doc.CreateElement(sValues(i, 0)))
+            If sValues(i, 1) IsNot Nothing Then p.InnerText = sValues(i, 1)
+        Next
+        Return True
+    End Function
 
 
     ''' <summary>
@@ -560,8 +722,93 @@ ErrorHandler:
     End Function
 
     Public Declare Function SetCurrentHost Lib "MEAISP.DLL" Alias "SetCurrentHost" (ByVal CurrentHost As String) As Integer
-    Public Declare Function ScanFolders Lib "MEAISP.DLL" Alias "ScanFolders" (ByVal FolderPath As String, ByVal ReScan As Boolean, ByVal ClearRecent As Boolean) As Integer
-    Public Declare Function ScanContacts Lib "MEAISP.DLL" Alias "ScanContacts" (ByVal FolderPath As String, ByVal ReScan As Boolean) As Integer
+    ''' <summary>
+    ''' Brings the _index.xml of the message folder FolderPath (a directory) in line with its .MAI files:
+    ''' new files are added with the next UID, entries of .MAI files that are gone are dropped, and with ReScan
+    ''' the headers of every file are read again. Flags stay; ClearRecent drops \Recent. 1 when written.
+    ''' </summary>
+    Public Function ScanFolders(ByVal FolderPath As String, ByVal ReScan As Boolean, ByVal ClearRecent As Boolean) As Integer
+        Dim h As IntPtr
+        FolderPath = FolderPath.TrimEnd(ChrW(0), "\"c)
+        If Not System.IO.Directory.Exists(FolderPath) Then Return 0
+        If WaitForAccessToIndexFileEx(FolderPath & "\_index.blk", ME_IDX_LOCKMODE_DISCRETE, h) <> 1 Then Return 0
+        Try
+            Dim doc As Xml.XmlDocument = LoadFolderIndex(FolderPath)
+            Dim lstFiles As New List(Of String)(From f In System.IO.Directory.GetFiles(FolderPath) Where f.EndsWith(".MAI", StringComparison.OrdinalIgnoreCase) Select System.IO.Path.GetFileName(f))
+            For Each e As Xml.XmlElement In doc.DocumentElement.SelectNodes("ELEMENT")
+                Dim sId As String = e.GetAttribute("ID")
+                If e.GetAttribute("UID").StartsWith("-") OrElse (sId.EndsWith(".MAI", StringComparison.OrdinalIgnoreCase) AndAlso Not lstFiles.Contains(sId)) Then
+                    doc.DocumentElement.RemoveChild(e)
+                ElseIf lstFiles.Remove(sId) Then
+                    If ReScan Then SetIndexElement(doc, FolderPath, sId, e)
+                    If ClearRecent Then e.Item("FLAGSTATUS").InnerText = Trim(Replace(e.Item("FLAGSTATUS").InnerText, "\Recent", "", , , CompareMethod.Text))
+                End If
+            Next
+            For Each sFile As String In lstFiles
+                Dim e As Xml.XmlElement = Nothing
+                If SetIndexElement(doc, FolderPath, sFile, e) Then e.Item("FLAGSTATUS").InnerText = ""
+            Next
+            SaveFolderIndex(doc, FolderPath)
+            Return 1
+        Catch ex As Exception
+            Return 0
+        Finally
+            UnBlockIndexFileAccessEx(FolderPath & "\_index.blk", ME_IDX_LOCKMODE_DISCRETE, h)
+        End Try
+    End Function
+    ''' <summary>
+    ''' Adds the .VCF cards of the contacts folder FolderPath (a directory) to its _index.xml, or with ReScan
+    ''' reads every card again, as the properties the contact lists read (PR_EMAIL_ADDRESS, PR_DISPLAY_NAME ...).
+    ''' Items without a card file are left as they are. 1 when written.
+    ''' </summary>
+    Public Function ScanContacts(ByVal FolderPath As String, ByVal ReScan As Boolean) As Integer
+        Dim h As IntPtr
+        FolderPath = FolderPath.TrimEnd(ChrW(0), "\"c)
+        If Not System.IO.Directory.Exists(FolderPath) Then Return 0
+        If WaitForAccessToIndexFileEx(FolderPath & "\_index.blk", ME_IDX_LOCKMODE_DISCRETE, h) <> 1 Then Return 0
+        Try
+            Dim doc As Xml.XmlDocument = LoadFolderIndex(FolderPath)
+            For Each sFile As String In System.IO.Directory.GetFiles(FolderPath)
+                If Not sFile.EndsWith(".VCF", StringComparison.OrdinalIgnoreCase) Then Continue For
+                Dim e As Xml.XmlElement = FindIndexElement(doc, System.IO.Path.GetFileName(sFile))
+                If e IsNot Nothing AndAlso Not ReScan Then Continue For
+                If e Is Nothing Then e = NewIndexElement(doc, System.IO.Path.GetFileName(sFile))
+                Dim dProps As New Dictionary(Of String, String) From {{"ME_ITEM_ID", e.GetAttribute("ID")},
+                    {"ME_ITEM_MODIFIEDDATE", CStr(DateDiff(DateInterval.Second, New Date(1970, 1, 1), System.IO.File.GetLastWriteTimeUtc(sFile)))}}
+                For Each sLine As String In System.IO.File.ReadAllLines(sFile)
+                    Dim iColon As Integer = sLine.IndexOf(":"c)
+                    If iColon <= 0 Then Continue For
+                    Dim sValue As String = sLine.Substring(iColon + 1)
+                    Dim sParts() As String = (sValue & ";;;;").Split(";"c)
+                    Select Case sLine.Substring(0, iColon).ToUpperInvariant()
+                        Case "FN" : dProps("PR_DISPLAY_NAME") = sValue
+                        Case "N" : dProps("PR_SURNAME") = sParts(0) : dProps("PR_GIVEN_NAME") = sParts(1) : dProps("PR_MIDDLE_NAME") = sParts(2) : dProps("PR_TITLE") = sParts(3)
+                        Case "NICKNAME" : dProps("PR_NICKNAME") = sValue
+                        Case "ORG" : dProps("PR_COMPANY_NAME") = sParts(0) : dProps("PR_DEPARTMENT_NAME") = sParts(1)
+                        Case "EMAIL;PREF;INTERNET", "EMAIL;INTERNET", "EMAIL" : If Not dProps.ContainsKey("PR_EMAIL_ADDRESS") Then dProps("PR_EMAIL_ADDRESS") = sValue
+                        Case "TEL;WORK;VOICE" : dProps("PR_OFFICE_TELEPHONE_NUMBER") = sValue
+                        Case "TEL;HOME;VOICE" : dProps("PR_HOME_TELEPHONE_NUMBER") = sValue
+                        Case "TEL;CELL;VOICE" : dProps("PR_CELLULAR_TELEPHONE_NUMBER") = sValue
+                        Case "TEL;PAGER;VOICE" : dProps("PR_PAGER_TELEPHONE_NUMBER") = sValue
+                        Case "TEL;WORK;FAX" : dProps("PR_BUSINESS_FAX_NUMBER") = sValue
+                        Case "URL;WORK" : dProps("PR_BUSINESS_HOME_PAGE") = sValue
+                        Case "X-GROUPS" : dProps("PR_CATEGORIES") = sValue
+                    End Select
+                Next
+                For Each kv In dProps
+                    Dim p As Xml.XmlElement = e.Item(kv.Key)
+                    If p Is Nothing Then p = e.AppendChild(doc.CreateElement(kv.Key))
+                    p.InnerText = kv.Value
+                Next
+            Next
+            SaveFolderIndex(doc, FolderPath)
+            Return 1
+        Catch ex As Exception
+            Return 0
+        Finally
+            UnBlockIndexFileAccessEx(FolderPath & "\_index.blk", ME_IDX_LOCKMODE_DISCRETE, h)
+        End Try
+    End Function
     Public Declare Function ScanTasks Lib "MEAISP.DLL" Alias "ScanTasks" (ByVal FolderPath As String, ByVal ReScan As Boolean) As Integer
 
     Public Declare Function FolderAdd Lib "MEAISP.DLL" Alias "FolderAdd" (ByRef lpFolder As IFOLDERTYPE) As Integer

@@ -40,10 +40,9 @@ Public Module modTime
     End Sub      ' SystemTimeToDate
 
     ''' <summary>
-    ''' Converts a local date to UTC through FILETIME and returns it as a string in the current
-    ''' culture's format. The ByRef argument is copied and never changed. The kernel32 conversion
-    ''' uses the machine's current time zone and daylight settings, whatever the date being
-    ''' converted.
+    ''' Converts a local date to UTC and returns it as a string in the current culture's format.
+    ''' The ByRef argument is copied and never changed. The conversion uses the machine's current
+    ''' time zone offset (daylight saving included), whatever the date being converted.
     ''' </summary>
     Public Function LocalToUTC(ByRef dLocalDate As Date) As String
         Dim local_ft As FILETIME
@@ -51,11 +50,7 @@ Public Module modTime
         Dim utc_st As SYSTEMTIME
         Dim dConverted As Date = dLocalDate
 
-        DateToSystemTime(dConverted, utc_st)
-        SystemTimeToFileTime(utc_st, local_ft)
-        LocalFileTimeToFileTime(local_ft, utc_ft)
-        FileTimeToSystemTime(utc_ft, utc_st)
-        SystemTimeToDate(utc_st, dConverted)
+        dConverted = dConverted - TimeZoneInfo.Local.GetUtcOffset(Date.Now)
 
         LocalToUTC = dConverted.ToString
 
@@ -71,11 +66,7 @@ Public Module modTime
         Dim local_st As SYSTEMTIME
         Dim dConverted As Date = dUTCDate
 
-        DateToSystemTime(dConverted, local_st)        ' Convert the date to system time.
-        SystemTimeToFileTime(local_st, utc_ft)        ' Convert to file time.
-        FileTimeToLocalFileTime(utc_ft, local_ft)     ' Convert to local file time.
-        FileTimeToSystemTime(local_ft, local_st)      ' Convert to system time.
-        SystemTimeToDate(local_st, dConverted)        ' Convert to a date.
+        dConverted = dConverted + TimeZoneInfo.Local.GetUtcOffset(Date.Now)
 
         UTCToLocal = dConverted.ToString
 

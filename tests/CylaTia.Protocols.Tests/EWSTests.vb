@@ -7,7 +7,7 @@ Imports CylaTia.Protocols
 ''' <summary>
 ''' The EWS service over a temporary configuration directory and mail root: a GetFolder request
 ''' for the inbox answered by the processor as the program runs it once the licence check has
-''' passed, and the endpoint's handler answering wrong credentials with 401 and right ones with
+''' passed, a FindFolder under the mailbox root listing the inbox, and the endpoint's handler answering wrong credentials with 401 and right ones with
 ''' what the licence check says when there is no licence.
 ''' </summary>
 Public Class EWSTests
@@ -23,6 +23,12 @@ Public Class EWSTests
         "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types"" xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages"">" &
         "<soap:Body><m:GetFolder><m:FolderShape><t:BaseShape>Default</t:BaseShape></m:FolderShape>" &
         "<m:FolderIds><t:DistinguishedFolderId Id=""inbox""/></m:FolderIds></m:GetFolder></soap:Body></soap:Envelope>"
+
+    Private Const FindFolderSoap As String =
+        "<?xml version=""1.0"" encoding=""utf-8""?>" &
+        "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types"" xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages"">" &
+        "<soap:Body><m:FindFolder Traversal=""Shallow""><m:FolderShape><t:BaseShape>Default</t:BaseShape></m:FolderShape>" &
+        "<m:ParentFolderIds><t:DistinguishedFolderId Id=""msgfolderroot""/></m:ParentFolderIds></m:FindFolder></soap:Body></soap:Envelope>"
 
     Public Sub New()
         IO.Directory.CreateDirectory(IO.Path.Combine(sDirectory, "mail", "example", "MAILROOT", "jo", "Inbox"))
@@ -78,6 +84,26 @@ Public Class EWSTests
         Assert.Equal("Success", xMessage.GetAttribute("ResponseClass"))
         Assert.Equal("Inbox", xMessage.SelectSingleNode("m:Folders/t:Folder/t:DisplayName", nm).InnerText)
         Assert.False(String.IsNullOrEmpty(DirectCast(xMessage.SelectSingleNode("m:Folders/t:Folder/t:FolderId", nm), XmlElement).GetAttribute("Id")))
+    End Sub
+
+    <Fact>
+    Public Sub FindFolderListsTheInboxUnderTheMailboxRoot()
+        ' Folder ids name a folder by its map id (the root's is "0"), which parsing maps back to a path.
+        Dim oRequest As New EWSSOAPRequest()
+        oRequest.User.Impersonator = "jo@example"
+        oRequest.User.UserName = "jo@example"
+        oRequest.User.Account = "example"
+        Assert.True(oRequest.TryParse(FindFolderSoap))
+
+        Dim oProcessor As New FindFolderRequestProcessor(oRequest)
+        oProcessor.ParseRequest()
+        oProcessor.Execute()
+
+        Dim xDoc As New XmlDocument()
+        xDoc.LoadXml(oProcessor.SerialiseResponse())
+        Dim nm As New XmlNamespaceManager(xDoc.NameTable)
+        nm.AddNamespace("t", EWSSchema.Types)
+        Assert.Equal("Inbox", xDoc.SelectSingleNode("//t:Folders/t:Folder/t:DisplayName", nm)?.InnerText)
     End Sub
 
     <Fact>

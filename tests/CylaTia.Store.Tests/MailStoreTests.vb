@@ -63,4 +63,32 @@ Public Class MailStoreTests
         Assert.Contains("The figures are attached in spirit.", oMessage.Body)
     End Sub
 
+    ''' <summary>A draft saved from the compose form is listed in Drafts and read back with its body.</summary>
+    <Fact>
+    Public Sub SavedDraftIsListedAndReadBack()
+        Dim oDraft As New MailMessage With {.Postoffice = "example", .UserName = "bob", .RelativeFolderPath = "\Drafts", .MessageID = "D1.MAI",
+            .Subject = "Draft subject", .ToRecipients = "carol@example.com", .Body = "Hello draft"}
+        Assert.Equal(1, oDraft.Compose_SaveMessageDetails(False, False))
+
+        Dim oList As DataView = New MailMessages With {.Postoffice = "example", .UserName = "bob", .RelativeFolderPath = "\Drafts"}.ListMessages()
+        Assert.Equal(1, oList.Count)
+        Dim oMessage As New MailMessage With {.Postoffice = "example", .UserName = "bob", .RelativeFolderPath = "\Drafts", .MessageID = "D1.MAI"}
+        Assert.True(oMessage.GetMessage())
+        Assert.Contains("Hello draft", oMessage.Body)
+    End Sub
+
+    ''' <summary>A folder created in the mailbox is renamed, listed under its new name, and deleted.</summary>
+    <Fact>
+    Public Sub FolderIsRenamedAndDeleted()
+        Dim sMailbox As String = IO.Path.Combine(sDirectory, "example", "MAILROOT", "bob")
+        IO.Directory.CreateDirectory(sMailbox)
+        Assert.True(CylaTia.Folders.MailFolder.CreateFolder("example", "bob", "", "\", "Projects"))
+        Assert.True(CylaTia.Folders.MailFolder.RenameFolder("example", "bob", "", "\Projects", "Work"))
+        Dim oFolders As New List(Of CylaTia.Folders.MailFolder.FolderProperties)
+        CylaTia.Folders.MailFolder.ListChildren(oFolders, sMailbox, "\")
+        Assert.Equal("\Work", Assert.Single(oFolders).RelativePath)
+        Assert.True(CylaTia.Folders.MailFolder.DeleteFolder("example", "bob", "", "\Work"))
+        Assert.False(IO.Directory.Exists(IO.Path.Combine(sMailbox, "Work")))
+    End Sub
+
 End Class

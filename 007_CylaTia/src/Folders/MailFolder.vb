@@ -135,8 +135,38 @@ Namespace Folders
         End Class
 
         Private Declare Auto Function StoreFolderAdd Lib "MEAISP.DLL" (ByRef lpStoreFolder As modStore.ISTOREFOLDERTYPE) As Integer
-        Private Declare Auto Function StoreFolderRemove Lib "MEAISP.DLL" (ByRef lpStoreFolder As modStore.ISTOREFOLDERTYPE) As Integer
-        Private Declare Auto Function StoreFolderEdit Lib "MEAISP.DLL" (ByRef lpSourceFolder As modStore.ISTOREFOLDERTYPE, ByRef lpTargetFolder As modStore.ISTOREFOLDERTYPE) As Integer
+
+        ''' <summary>Deletes a folder of the mailbox (never the mailbox itself) with its content and marks its parent's folder list dirty. 1 when done.</summary>
+        Private Shared Function StoreFolderRemove(ByRef lpStoreFolder As modStore.ISTOREFOLDERTYPE) As Integer
+            Dim sMailbox As String = FolderProperties.GetMailboxFolderPath(lpStoreFolder.Postoffice, lpStoreFolder.Mailbox, "")
+            Dim di As New IO.DirectoryInfo(FolderProperties.GetMailboxFolderPath(lpStoreFolder.Postoffice, lpStoreFolder.Mailbox, lpStoreFolder.RelativeFolderPath))
+            If Not di.Exists OrElse Not IsPathWithinFolder(sMailbox, di.FullName) OrElse IsPathWithinFolder(di.FullName, sMailbox) Then Return 0
+            If Not DeleteFileSystemInfo(di) Then Return 0
+            MarkParentFolderListDirty(lpStoreFolder)
+            Return 1
+        End Function
+
+        ''' <summary>Moves (or renames) a folder of the mailbox to the target path and marks both parents' folder lists dirty. 1 when done.</summary>
+        Private Shared Function StoreFolderEdit(ByRef lpSourceFolder As modStore.ISTOREFOLDERTYPE, ByRef lpTargetFolder As modStore.ISTOREFOLDERTYPE) As Integer
+            Dim sMailbox As String = FolderProperties.GetMailboxFolderPath(lpSourceFolder.Postoffice, lpSourceFolder.Mailbox, "")
+            Dim sSource As String = FolderProperties.GetMailboxFolderPath(lpSourceFolder.Postoffice, lpSourceFolder.Mailbox, lpSourceFolder.RelativeFolderPath)
+            Dim sTarget As String = FolderProperties.GetMailboxFolderPath(lpTargetFolder.Postoffice, lpTargetFolder.Mailbox, lpTargetFolder.RelativeFolderPath)
+            If Not IO.Directory.Exists(sSource) OrElse IO.Directory.Exists(sTarget) OrElse Not IsPathWithinFolder(sMailbox, sSource) OrElse
+                IsPathWithinFolder(sSource, sMailbox) OrElse Not IsPathWithinFolder(sMailbox, sTarget) OrElse IsPathWithinFolder(sSource, sTarget) Then Return 0
+            Try
+                IO.Directory.Move(sSource, sTarget)
+            Catch ex As IO.IOException
+                Return 0
+            End Try
+            MarkParentFolderListDirty(lpSourceFolder)
+            MarkParentFolderListDirty(lpTargetFolder)
+            Return 1
+        End Function
+
+        Private Shared Sub MarkParentFolderListDirty(ByVal sf As modStore.ISTOREFOLDERTYPE)
+            Dim sPath As String = sf.RelativeFolderPath.Replace("/", "\").TrimEnd("\"c)
+            IO.File.WriteAllText(FolderProperties.GetMailboxFolderPath(sf.Postoffice, sf.Mailbox, Left(sPath, InStrRev(sPath, "\"))) & "\_folder.dty", "")
+        End Sub
 
         Private Shared Function IsPathWithinFolder(ByVal sBaseFolder As String, ByVal sPath As String) As Boolean
             Try

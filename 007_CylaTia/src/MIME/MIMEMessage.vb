@@ -876,9 +876,9 @@ Namespace MIME
             Return vbCrLf & vbCrLf & String.Join(vbCrLf, lines) & vbCrLf & vbCrLf
         End Function
 
-        ''' <summary>A new unique message file name/ID.</summary>
+        ''' <summary>A new unique message file name/ID: a GUID with the .MAI extension of message files.</summary>
         Public Shared Function GetUniqueMessageID() As String
-            Return Guid.NewGuid().ToString("N").ToUpperInvariant()
+            Return Guid.NewGuid().ToString("N").ToUpperInvariant() & ".MAI"
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -111,7 +111,7 @@ Namespace Messages
                 ' lower case. Meeting methods are read from the unlowered sLineContent with a
                 ' case-insensitive search.
                 sBoundaryHeaderBlock = LCase(sLineContent) & vbCrLf
-                sContentType = modStrings.GetMimeSectionFieldFromBuffer(sBoundaryHeaderBlock, "Content-Type:")
+                sContentType = GetBaseHeaderItem(sBoundaryHeaderBlock, "Content-Type:")
 
                 'Determine if there is a sub-boundary definition required for this part.
                 If sContentType.ToLowerInvariant.Contains("multipart/") Then

@@ -205,6 +205,7 @@ Partial Public Class Store
                 If st Is Nothing OrElse String.IsNullOrEmpty(PropName) Then Return 0
                 Dim e As XmlElement = If(String.IsNullOrEmpty(ItemKey), st.Current, FindItem(st, ItemKey))
                 If e Is Nothing Then Return 0
+                PropName = IndexName(e, PropName)
                 Dim p As XmlElement = e(PropName)
                 If p Is Nothing Then
                     p = st.Index.CreateElement(PropName)
@@ -218,7 +219,25 @@ Partial Public Class Store
             Private Shared Function GetValue(ByVal st As FolderState, ByVal PropName As String) As String
                 If st Is Nothing OrElse st.Current Is Nothing OrElse String.IsNullOrEmpty(PropName) Then Return Nothing
                 If PropName = "ID" OrElse PropName = "UID" Then Return st.Current.GetAttribute(PropName)
-                Return st.Current(PropName)?.InnerText
+                Return st.Current(IndexName(st.Current, PropName))?.InnerText
+            End Function
+
+            ''' <summary>
+            ''' A message (.MAI) keeps its summary under the index's own tags (SUBJECT, FROM, FLAGSTATUS,
+            ''' CLASS, ...); the property names callers use for them are mapped to those tags.
+            ''' </summary>
+            Private Shared Function IndexName(ByVal e As XmlElement, ByVal PropName As String) As String
+                If Not e.GetAttribute("ID").EndsWith(".MAI", StringComparison.OrdinalIgnoreCase) Then Return PropName
+                Select Case PropName.ToUpperInvariant()
+                    Case "PR_SUBJECT" : Return "SUBJECT"
+                    Case "PR_ME_FROM" : Return "FROM"
+                    Case "PR_ME_FLAGSTATUS" : Return "FLAGSTATUS"
+                    Case "PR_ME_CLASS" : Return "CLASS"
+                    Case "PR_CATEGORIES" : Return "CATEGORIES"
+                    Case "PR_SENSITIVITY" : Return "SENSITIVITY"
+                    Case "PR_IMPORTANCE" : Return "IMPORTANCE"
+                End Select
+                Return PropName
             End Function
 
 #End Region
@@ -233,12 +252,13 @@ Partial Public Class Store
             Public Shared Function StoreItemProperty_GetType(ByVal PropName As String, ByVal MessageClass As Integer) As Integer
                 Dim n As String = If(PropName, "").ToUpperInvariant()
                 Select Case n
-                    Case "PR_BNP_NOENDDATE", "PR_BNP_ISRECURRING", "PR_BNP_ALLDAYEVENT", "PR_BNP_REMINDERSET", "PR_BNP_COMPLETE"
+                    Case "PR_BNP_NOENDDATE", "PR_BNP_ALLDAYEVENT", "PR_BNP_REMINDERSET", "PR_BNP_COMPLETE"
                         Return StoreItemPropertyType.PropType_BOOL
                     Case "PR_BNP_PERCENTCOMPLETE"
                         Return StoreItemPropertyType.PropType_DOUBLE
                     Case "PR_SENSITIVITY", "PR_BNP_OCCURRENCES", "PR_BNP_REMINDERMINUTESBEFORESTART", "PR_BNP_BUSYSTATUS", "PR_MESSAGE_SIZE",
-                         "PR_BNP_STATUS", "PR_BNP_IMPORTANCE", "PR_IMPORTANCE", "PR_ME_READSTATUS", "PR_BNP_TOTALWORK", "PR_BNP_ACTUALWORK", "PR_ME_NUMATTACHMENTS"
+                         "PR_BNP_STATUS", "PR_BNP_IMPORTANCE", "PR_IMPORTANCE", "PR_ME_READSTATUS", "PR_BNP_TOTALWORK", "PR_BNP_ACTUALWORK", "PR_ME_NUMATTACHMENTS",
+                         "PR_BNP_ISRECURRING", "ME_ITEM_MODIFIEDDATE"
                         Return StoreItemPropertyType.PropType_UNIXDATETIME
                     Case "PR_BNP_VCALENDAR", "PR_BODY", "PR_NOTE", "PR_ATTACHMENT_CONTACTPHOTO"
                         Return StoreItemPropertyType.PropType_LONG_STRING
