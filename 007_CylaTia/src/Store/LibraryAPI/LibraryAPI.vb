@@ -219,6 +219,8 @@ Partial Public Class Store
             Private Shared Function GetValue(ByVal st As FolderState, ByVal PropName As String) As String
                 If st Is Nothing OrElse st.Current Is Nothing OrElse String.IsNullOrEmpty(PropName) Then Return Nothing
                 If PropName = "ID" OrElse PropName = "UID" Then Return st.Current.GetAttribute(PropName)
+                ' An item with no ME_ITEM_ID of its own is named by its index ID.
+                If PropName = "ME_ITEM_ID" AndAlso st.Current(PropName) Is Nothing Then Return st.Current.GetAttribute("ID")
                 Return st.Current(IndexName(st.Current, PropName))?.InnerText
             End Function
 
