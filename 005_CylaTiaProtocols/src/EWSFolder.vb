@@ -299,7 +299,7 @@ Public Class EWSFolderMap
     Try
       If Not sRelativePath.Contains(":") And Not sRelativePath.StartsWith("$") Then
         sFullPath = String.Concat(Common.GetMailRoot(), "\", sPostoffice, "\MAILROOT\", sMailbox)
-        sFullPath &= "\" & sRelativePath
+        sFullPath &= StoreLibrary.MatchFolderCase(sFullPath, EWSUtility.NormalizeFolderPath(sRelativePath))
         Return System.IO.Directory.Exists(sFullPath)
       Else
         Return True

@@ -446,7 +446,7 @@ Public Class ItemPathDetailsType
         Else
             RelativeFolderPath = GetStoreUserRootPath(Mailbox, Postoffice)
             If Not bRootOnly Then
-                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + EWSUtility.NormalizeFolderPath(RelativePath))
+                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + StoreLibrary.MatchFolderCase(RelativeFolderPath, EWSUtility.NormalizeFolderPath(RelativePath)))
             End If
         End If
         Return RelativeFolderPath

@@ -7,7 +7,7 @@ Imports CylaTia.Protocols
 ''' <summary>
 ''' The EWS service over a temporary configuration directory and mail root: a GetFolder request
 ''' for the inbox answered by the processor as the program runs it once the licence check has
-''' passed, a FindFolder under the mailbox root listing the inbox, and the endpoint's handler answering wrong credentials with 401 and right ones with
+''' passed, a FindFolder under the mailbox root listing the inbox, a folder named with capitals deleted through its id, and the endpoint's handler answering wrong credentials with 401 and right ones with
 ''' what the licence check says when there is no licence.
 ''' </summary>
 Public Class EWSTests
@@ -105,6 +105,41 @@ Public Class EWSTests
         nm.AddNamespace("t", EWSSchema.Types)
         Assert.Equal("Inbox", xDoc.SelectSingleNode("//t:Folders/t:Folder/t:DisplayName", nm)?.InnerText)
     End Sub
+
+    <Fact>
+    Public Sub DeleteFolderRemovesAFolderNamedWithCapitals()
+        ' The folder map keeps "/inbox/projects" in lower case; the directory on disk is "Inbox/Projects".
+        Dim oRequest As New EWSSOAPRequest()
+        oRequest.User.Impersonator = "jo@example"
+        oRequest.User.UserName = "jo@example"
+        oRequest.User.Account = "example"
+        ' The mailbox's folder map is kept for the process: it is read again from this test's directory.
+        Dim oMailbox As EWSMailbox = EWSOrganizationCollection.GetMailbox(EWSData.Organizations, "example", "jo", True)
+        oMailbox.LoadFolderMap(True)
+        Assert.True(oRequest.TryParse(Soap("<m:CreateFolder><m:ParentFolderId><t:DistinguishedFolderId Id=""inbox""/></m:ParentFolderId><m:Folders><t:Folder><t:DisplayName>Projects</t:DisplayName></t:Folder></m:Folders></m:CreateFolder>")))
+        Dim oCreate As New CreateFolderRequestProcessor(oRequest)
+        oCreate.ParseRequest()
+        oCreate.Execute()
+        Dim xDoc As New XmlDocument()
+        xDoc.LoadXml(oCreate.SerialiseResponse())
+        Dim nm As New XmlNamespaceManager(xDoc.NameTable)
+        nm.AddNamespace("t", EWSSchema.Types)
+        Dim sId As String = DirectCast(xDoc.SelectSingleNode("//t:Folder/t:FolderId", nm), XmlElement).GetAttribute("Id")
+        Dim sFolder As String = IO.Path.Combine(sDirectory, "mail", "example", "MAILROOT", "jo", "Inbox", "Projects")
+        Assert.True(IO.Directory.Exists(sFolder))
+
+        ' Reloaded as a restart or SyncFolderHierarchy does, which drops entries whose folder is not found.
+        oMailbox.LoadFolderMap(True)
+        Assert.True(oRequest.TryParse(Soap("<m:DeleteFolder DeleteType=""HardDelete""><m:FolderIds><t:FolderId Id=""" & sId & """/></m:FolderIds></m:DeleteFolder>")))
+        Dim oDelete As New DeleteFolderRequestProcessor(oRequest)
+        oDelete.ParseRequest()
+        oDelete.Execute()
+        Assert.False(IO.Directory.Exists(sFolder))
+    End Sub
+
+    Private Shared Function Soap(ByVal sBody As String) As String
+        Return "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types"" xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""><soap:Body>" & sBody & "</soap:Body></soap:Envelope>"
+    End Function
 
     <Fact>
     Public Sub HandlerRefusesWrongCredentialsAndStopsAtTheLicenceCheck()

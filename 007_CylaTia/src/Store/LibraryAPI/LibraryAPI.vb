@@ -87,6 +87,23 @@ Partial Public Class Store
 
 #Region " Paths and index "
 
+            ''' <summary>
+            ''' The folder map keeps paths in lower case (BTS 11487), while file names on disk can be
+            ''' case-sensitive: a "\" segment that names no directory as written takes the name of the
+            ''' directory that matches it without regard to case, and stays as written where none exists.
+            ''' </summary>
+            Public Shared Function MatchFolderCase(RootFolder As String, ChildPath As String) As String
+                Dim sSegments As String() = ChildPath.Split("\"c)
+                For i As Integer = 1 To sSegments.Length - 1
+                    Dim sParent As String = RootFolder + String.Join("\", sSegments, 0, i)
+                    Dim sSegment As String = sSegments(i)
+                    If sSegment <> "" AndAlso IO.Directory.Exists(sParent) AndAlso Not IO.Directory.Exists(sParent + "\" + sSegment) Then
+                        sSegments(i) = If(IO.Directory.GetDirectories(sParent).Select(Function(d) IO.Path.GetFileName(d)).FirstOrDefault(Function(d) d.Equals(sSegment, StringComparison.OrdinalIgnoreCase)), sSegment)
+                    End If
+                Next
+                Return String.Join("\", sSegments)
+            End Function
+
             ''' <summary>The directory of a folder: PUBLIC\... is PUBROOT, $FILEROOT\... is FILEROOT\mailbox, others MAILROOT\mailbox\folder.</summary>
             Private Shared Function GetFolderPath(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String) As String
                 Dim sRoot As String = CylaTia.Common.GetMailRoot() & "\" & sPostoffice
@@ -98,7 +115,7 @@ Partial Public Class Store
                 ElseIf f.StartsWith("\$FILEROOT", StringComparison.OrdinalIgnoreCase) Then
                     sPath = sRoot & "\FILEROOT\" & sMailbox & f.Substring(10)
                 Else
-                    sPath = sRoot & "\MAILROOT\" & sMailbox & f
+                    sPath = sRoot & "\MAILROOT\" & sMailbox & MatchFolderCase(sRoot & "\MAILROOT\" & sMailbox, f)
                 End If
                 Return sPath.TrimEnd("\"c)
             End Function
