@@ -407,13 +407,13 @@ Public Class ItemPathDetailsType
             If Not bRootOnly Then
                 ' Cuts the 11 characters of "$publicroot"; the rest is lower-cased before it
                 ' is joined.
-                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + EWSUtility.NormalizeFolderPath(RelativePath.ToLower.Substring(ItemPathDetailsType.PublicMailboxRoot.Length)))
+                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + StoreLibrary.MatchFolderCase(RelativeFolderPath, EWSUtility.NormalizeFolderPath(RelativePath.ToLower.Substring(ItemPathDetailsType.PublicMailboxRoot.Length))))
             End If
         ElseIf sPath.StartsWith("/" + ItemPathDetailsType.PublicMailboxRoot) Then
             RelativeFolderPath = GetStorePublicRootPath(Postoffice)
             If Not bRootOnly Then
                 ' Cuts 12 characters, "/$publicroot".
-                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + EWSUtility.NormalizeFolderPath(RelativePath.ToLower.Substring(ItemPathDetailsType.PublicMailboxRoot.Length + 1)))
+                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + StoreLibrary.MatchFolderCase(RelativeFolderPath, EWSUtility.NormalizeFolderPath(RelativePath.ToLower.Substring(ItemPathDetailsType.PublicMailboxRoot.Length + 1))))
             End If
         ElseIf sPath.StartsWith("/" + ItemPathDetailsType.PublicMailbox) Then
             RelativeFolderPath = GetStorePublicRootPath(Postoffice)
@@ -426,7 +426,7 @@ Public Class ItemPathDetailsType
             RelativeFolderPath = GetStorePublicRootPath(Postoffice)
             If Not bRootOnly Then
                 ' Cuts the 7 characters of "$public".
-                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + EWSUtility.NormalizeFolderPath(RelativePath.ToLower.Substring(7)))
+                RelativeFolderPath = EnsurePathWithinRoot(RelativeFolderPath, RelativeFolderPath + StoreLibrary.MatchFolderCase(RelativeFolderPath, EWSUtility.NormalizeFolderPath(RelativePath.ToLower.Substring(7))))
             End If
         ElseIf sPath.StartsWith("$vcfroot") Then
             ' The VCF root takes no sub-path and is not passed through EnsurePathWithinRoot.

@@ -111,7 +111,7 @@ Partial Public Class Store
                 If Not f.StartsWith("\") Then f = "\" & f
                 Dim sPath As String
                 If f.StartsWith("\PUBLIC", StringComparison.OrdinalIgnoreCase) Then
-                    sPath = sRoot & "\PUBROOT" & f.Substring(7)
+                    sPath = sRoot & "\PUBROOT" & MatchFolderCase(sRoot & "\PUBROOT", f.Substring(7))
                 ElseIf f.StartsWith("\$FILEROOT", StringComparison.OrdinalIgnoreCase) Then
                     sPath = sRoot & "\FILEROOT\" & sMailbox & f.Substring(10)
                 Else
