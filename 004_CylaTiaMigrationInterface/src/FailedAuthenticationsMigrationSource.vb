@@ -60,10 +60,10 @@ Public Class FailedAuthenticationsMigrationSource
         ' overwritten. Capture Mode is set only when no value is read, so an existing setting is
         ' kept.
         If AutomaticallyEnableFailedAuthenticationCapturing Then
-            CylaTiaRegistry.SetValue("Providers\Authentication", "Migration Mode", 2)
+            CylaTia.Administration.RegistryAccess.SetRegistryLong("SOFTWARE\CylaTia\CylaTia\Providers\Authentication", "Migration Mode", 2)
 
-            If CylaTiaRegistry.GetValue("Providers\Authentication", "Capture Mode", Nothing) = Nothing Then
-                CylaTiaRegistry.SetValue("Providers\Authentication", "Capture Mode", 3)
+            If CylaTia.Administration.RegistryAccess.GetRegistryLong("SOFTWARE\CylaTia\CylaTia\Providers\Authentication", "Capture Mode", Nothing) = Nothing Then
+                CylaTia.Administration.RegistryAccess.SetRegistryLong("SOFTWARE\CylaTia\CylaTia\Providers\Authentication", "Capture Mode", 3)
             End If
         End If
 

@@ -8,8 +8,6 @@ Imports System.Xml
 Public Class AutoDiscoverRequestProcessor
     Inherits SOAPRequestProcessor
 
-    Public Const AutodiscoverNamespace As String = "http://schemas.microsoft.com/exchange/2010/Autodiscover"
-
     Public Mailboxes As New List(Of String)
     Public RequestedSettings As New List(Of String)
 
@@ -55,37 +53,37 @@ Public Class AutoDiscoverRequestProcessor
         WriteHeader(xmlWriter)
         WriteBodyStart(xmlWriter, True, True)
 
-        xmlWriter.WriteStartElement("GetUserSettingsResponseMessage", AutodiscoverNamespace)
-        xmlWriter.WriteStartElement("Response", AutodiscoverNamespace)
-        xmlWriter.WriteElementString("ErrorCode", AutodiscoverNamespace, "NoError")
-        xmlWriter.WriteElementString("ErrorMessage", AutodiscoverNamespace, "")
-        xmlWriter.WriteStartElement("UserResponses", AutodiscoverNamespace)
+        xmlWriter.WriteStartElement("GetUserSettingsResponseMessage", EWSSOAPRequest.nsDiscoURI)
+        xmlWriter.WriteStartElement("Response", EWSSOAPRequest.nsDiscoURI)
+        xmlWriter.WriteElementString("ErrorCode", EWSSOAPRequest.nsDiscoURI, "NoError")
+        xmlWriter.WriteElementString("ErrorMessage", EWSSOAPRequest.nsDiscoURI, "")
+        xmlWriter.WriteStartElement("UserResponses", EWSSOAPRequest.nsDiscoURI)
 
         For Each sMailbox As String In Mailboxes
-            xmlWriter.WriteStartElement("UserResponse", AutodiscoverNamespace)
-            xmlWriter.WriteElementString("ErrorCode", AutodiscoverNamespace, "NoError")
-            xmlWriter.WriteElementString("ErrorMessage", AutodiscoverNamespace, "No error.")
+            xmlWriter.WriteStartElement("UserResponse", EWSSOAPRequest.nsDiscoURI)
+            xmlWriter.WriteElementString("ErrorCode", EWSSOAPRequest.nsDiscoURI, "NoError")
+            xmlWriter.WriteElementString("ErrorMessage", EWSSOAPRequest.nsDiscoURI, "No error.")
 
-            xmlWriter.WriteStartElement("UserSettingErrors", AutodiscoverNamespace)
+            xmlWriter.WriteStartElement("UserSettingErrors", EWSSOAPRequest.nsDiscoURI)
             For Each sSetting As String In RequestedSettings
                 If GetSettingValue(sMailbox, sSetting) Is Nothing Then
-                    xmlWriter.WriteStartElement("UserSettingError", AutodiscoverNamespace)
-                    xmlWriter.WriteElementString("ErrorCode", AutodiscoverNamespace, "InvalidSetting")
-                    xmlWriter.WriteElementString("ErrorMessage", AutodiscoverNamespace, "The requested setting is not supported.")
-                    xmlWriter.WriteElementString("SettingName", AutodiscoverNamespace, sSetting)
+                    xmlWriter.WriteStartElement("UserSettingError", EWSSOAPRequest.nsDiscoURI)
+                    xmlWriter.WriteElementString("ErrorCode", EWSSOAPRequest.nsDiscoURI, "InvalidSetting")
+                    xmlWriter.WriteElementString("ErrorMessage", EWSSOAPRequest.nsDiscoURI, "The requested setting is not supported.")
+                    xmlWriter.WriteElementString("SettingName", EWSSOAPRequest.nsDiscoURI, sSetting)
                     xmlWriter.WriteEndElement()
                 End If
             Next
             xmlWriter.WriteEndElement()
 
-            xmlWriter.WriteStartElement("UserSettings", AutodiscoverNamespace)
+            xmlWriter.WriteStartElement("UserSettings", EWSSOAPRequest.nsDiscoURI)
             For Each sSetting As String In RequestedSettings
                 Dim sValue As String = GetSettingValue(sMailbox, sSetting)
                 If sValue IsNot Nothing Then
-                    xmlWriter.WriteStartElement("UserSetting", AutodiscoverNamespace)
+                    xmlWriter.WriteStartElement("UserSetting", EWSSOAPRequest.nsDiscoURI)
                     xmlWriter.WriteAttributeString("type", EWSSOAPRequest.nsInstanceURI, "StringSetting")
-                    xmlWriter.WriteElementString("Name", AutodiscoverNamespace, sSetting)
-                    xmlWriter.WriteElementString("Value", AutodiscoverNamespace, sValue)
+                    xmlWriter.WriteElementString("Name", EWSSOAPRequest.nsDiscoURI, sSetting)
+                    xmlWriter.WriteElementString("Value", EWSSOAPRequest.nsDiscoURI, sValue)
                     xmlWriter.WriteEndElement()
                 End If
             Next

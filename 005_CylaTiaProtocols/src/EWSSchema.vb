@@ -2,8 +2,8 @@
 ''' XML namespaces of the EWS schema, written on the elements of every reply.
 ''' </summary>
 Public Class EWSSchema
-    Public Const Types As String = "http://schemas.microsoft.com/exchange/services/2006/types"
-    Public Const Messages As String = "http://schemas.microsoft.com/exchange/services/2006/messages"
+    Public Const Types As String = EWSSOAPRequest.nsTypeURI
+    Public Const Messages As String = EWSSOAPRequest.nsMessagesURI
 End Class
 
 Public Class EWSConst

@@ -10,8 +10,7 @@ Imports CylaTia.Protocols.EWS
 
 Public Class EWSUtility
 
-    Public Const EWS_MSG_NAMESPACE As String = "http://schemas.microsoft.com/exchange/services/2006/messages"
-
+    Public Const EWS_MSG_NAMESPACE As String = EWSSOAPRequest.nsMessagesURI
 
     ''' <summary>
     ''' Local domain names, used to avoid config DB hit

@@ -11,7 +11,6 @@ Public Class MailFolders
     Public Structure IFOLDERSTATUSTYPE
         Public NumMessages As Integer
         Public NumSeen As Integer
-        Public NumRecent As Integer
     End Structure
 
     Private Shared ReadOnly StatusCache As New Dictionary(Of String, IFOLDERSTATUSTYPE)(StringComparer.OrdinalIgnoreCase)
@@ -29,7 +28,7 @@ Public Class MailFolders
 
     ''' <summary>
     ''' The folder's counts: those last set, else counted from its _index.xml (items whose UID does not
-    ''' start with "-"; seen ones have \Seen in FLAGSTATUS, recent ones \Recent). 1 when found, 0 when
+    ''' start with "-"; seen ones have \Seen in FLAGSTATUS). 1 when found, 0 when
     ''' the folder has no index.
     ''' </summary>
     Public Shared Function GetCachedStatus(ByVal Postoffice As String, ByVal Mailbox As String, ByVal FolderPath As String, ByRef Status As IFOLDERSTATUSTYPE) As Integer
@@ -58,7 +57,6 @@ Public Class MailFolders
             Status.NumMessages += 1
             Dim sFlags As String = If(e("FLAGSTATUS")?.InnerText, "")
             If sFlags.IndexOf("\SEEN", StringComparison.OrdinalIgnoreCase) >= 0 Then Status.NumSeen += 1
-            If sFlags.IndexOf("\RECENT", StringComparison.OrdinalIgnoreCase) >= 0 Then Status.NumRecent += 1
         Next
         SetCachedStatus(Postoffice, Mailbox, FolderPath, Status)
         Return 1

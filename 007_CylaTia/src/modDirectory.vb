@@ -70,9 +70,7 @@ Module modDirectory
     Public Function DirectoryEntry_Commit() As Integer
         Return Global.CylaTia.Administration.Directory.DirectoryEntry_Commit()
     End Function
-    Public Function Directory_SelectEntry(ByVal URI As String, ByVal XMLParams As String) As Integer
-        Return Global.CylaTia.Administration.Directory.Directory_SelectEntry(URI, XMLParams)
-    End Function
+    Public Declare Function Directory_SelectEntry Lib "MEAIDP.DLL" (ByVal URI As String, ByVal XMLParams As String) As Integer
     Public Function Directory_ClearFilter() As Integer
         Return Global.CylaTia.Administration.Directory.Directory_ClearFilter()
     End Function
@@ -82,9 +80,7 @@ Module modDirectory
     Public Function Directory_SetFilterProperty(ByVal PropName As String, ByVal PropValue As String) As Integer
         Return Global.CylaTia.Administration.Directory.Directory_SetFilterProperty(PropName, PropValue)
     End Function
-    Public Function Directory_DeleteEntry() As Integer
-        Return Global.CylaTia.Administration.Directory.Directory_DeleteEntry()
-    End Function
+    Public Declare Function Directory_DeleteEntry Lib "MEAIDP.DLL" () As Integer
     Public Declare Function Directory_SinkFindFirstEntry Lib "MEAIDP.DLL" () As Integer
     Public Declare Function Directory_SinkFindNextEntry Lib "MEAIDP.DLL" () As Integer
     Public Declare Function Directory_SinkFindClose Lib "MEAIDP.DLL" () As Integer

@@ -153,9 +153,7 @@ Public Module modStore
     Public Function Direct_StoreIndex_UpdateItem(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String, ByVal Data As String) As Integer
         Return EditFolderIndex(IndexFolderPath(Postoffice, Mailbox, Folder), MessageID, Data, 0)
     End Function
-    Public Function Direct_StoreIndex_InsertItem(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String) As Integer
-        Return Direct_StoreIndex_InsertItemEx(Postoffice, Mailbox, Folder, MessageID, "")
-    End Function
+    Public Declare Function Direct_StoreIndex_InsertItem Lib "MEAISP.DLL" (ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String) As Integer
     Public Function Direct_StoreIndex_InsertItemEx(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Folder As String, ByVal MessageID As String, ByVal Flags As String) As Integer
         Return EditFolderIndex(IndexFolderPath(Postoffice, Mailbox, Folder), MessageID, Flags, 1)
     End Function
@@ -262,7 +260,7 @@ Public Module modStore
         Return doc.DocumentElement.AppendChild(e)
     End Function
 
-    Private Function FindIndexElement(ByVal doc As Xml.XmlDocument, ByVal MessageID As String) As Xml.XmlElement
+    Friend Function FindIndexElement(ByVal doc As Xml.XmlDocument, ByVal MessageID As String) As Xml.XmlElement
         For Each e As Xml.XmlElement In doc.DocumentElement.SelectNodes("ELEMENT")
             If String.Equals(e.GetAttribute("ID"), MessageID, StringComparison.OrdinalIgnoreCase) AndAlso Not e.GetAttribute("UID").StartsWith("-") Then Return e
         Next

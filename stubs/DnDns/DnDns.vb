@@ -5,11 +5,8 @@ Imports System.Net.Sockets
 
 Namespace DnDns.Enums
   Public Enum NsType
-    A = 1
     NS = 2
-    CNAME = 5
     MX = 15
-    TXT = 16
     SRV = 33
   End Enum
 
@@ -35,25 +32,19 @@ Namespace DnDns.Records
 
   Public Class MxRecord
     Inherits DnsRecordBase
-    Public ReadOnly Property Preference As Integer
     Public ReadOnly Property MailExchange As String
     Friend Sub New(Record As DnsClient.Protocol.MxRecord)
       MyBase.New(Record.Exchange.Value)
-      Preference = Record.Preference
       MailExchange = Record.Exchange.Value
     End Sub
   End Class
 
   Public Class SrvRecord
     Inherits DnsRecordBase
-    Public ReadOnly Property Priority As Integer
-    Public ReadOnly Property Weight As Integer
     Public ReadOnly Property Port As Integer
     Public ReadOnly Property HostName As String
     Friend Sub New(Record As DnsClient.Protocol.SrvRecord)
       MyBase.New(Record.Target.Value)
-      Priority = Record.Priority
-      Weight = Record.Weight
       Port = Record.Port
       HostName = Record.Target.Value
     End Sub
@@ -61,10 +52,8 @@ Namespace DnDns.Records
 
   Public Class NsRecord
     Inherits DnsRecordBase
-    Public ReadOnly Property NsDomainName As String
     Friend Sub New(Record As DnsClient.Protocol.NsRecord)
       MyBase.New(Record.NSDName.Value)
-      NsDomainName = Record.NSDName.Value
     End Sub
   End Class
 End Namespace

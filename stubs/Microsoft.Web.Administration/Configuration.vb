@@ -40,10 +40,6 @@ Namespace Microsoft.Web.Administration
             Return New ConfigurationAttribute(Me, attributeName)
         End Function
 
-        Public Function GetChildElement(ByVal elementName As String) As ConfigurationElement
-            Return New ConfigurationElement(Child(Element, elementName))
-        End Function
-
         Public Function GetCollection(ByVal collectionName As String) As ConfigurationElementCollection
             Return New ConfigurationElementCollection(Child(Element, collectionName))
         End Function

@@ -5,9 +5,6 @@ Imports System.Net
 Namespace Microsoft.Web.Administration
 
     Public Enum ProcessModelIdentityType
-        LocalSystem = 0
-        LocalService = 1
-        NetworkService = 2
         SpecificUser = 3
         ApplicationPoolIdentity = 4
     End Enum
@@ -18,9 +15,7 @@ Namespace Microsoft.Web.Administration
     End Enum
 
     Public Enum AuthenticationLogonMethod
-        Interactive = 0
         Batch = 1
-        Network = 2
         ClearText = 3
     End Enum
 
@@ -205,12 +200,6 @@ Namespace Microsoft.Web.Administration
             Dim parts() As String = BindingInformation.Split(":"c)
             Return If(parts.Length > index, parts(index), "")
         End Function
-
-        Public ReadOnly Property Host As String
-            Get
-                Return Part(2)
-            End Get
-        End Property
 
         ''' <summary>"*" or an empty address gives IPAddress.Any.</summary>
         Public ReadOnly Property EndPoint As IPEndPoint

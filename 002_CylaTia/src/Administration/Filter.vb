@@ -12,7 +12,6 @@ Namespace Administration
     ''' <summary>How the criteria of a filter combine.</summary>
     Public Enum FilterOperators
         OperatorAnd = 0
-        OperatorOr = 1
     End Enum
 
     Public Property Host() As String

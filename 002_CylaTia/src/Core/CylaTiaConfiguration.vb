@@ -4,10 +4,7 @@ Namespace Core
     ''' <summary>
     ''' The folders of this installation, read from HKLM\SOFTWARE\CylaTia\CylaTia.
     ''' </summary>
-    Public NotInheritable Class CylaTiaConfiguration
-
-        Private Sub New()
-        End Sub
+    Public Class CylaTiaConfiguration
 
         ''' <summary>The "Configuration Directory" value, or "" when it is not set.</summary>
         Public Shared ReadOnly Property ConfigurationDirectory() As String

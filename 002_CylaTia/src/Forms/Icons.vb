@@ -7,10 +7,7 @@ Namespace Forms
     ''' Loads icons and images embedded in an assembly as manifest resources named
     ''' Namespace.FileName. Returns Nothing when the assembly holds no such resource.
     ''' </summary>
-    Public NotInheritable Class Icons
-
-        Private Sub New()
-        End Sub
+    Public Class Icons
 
         Public Shared Function LoadIcon(ByVal Assembly As Assembly, ByVal Name As String, ByVal [Namespace] As String) As Icon
             Using Stream As IO.Stream = Assembly.GetManifestResourceStream(String.Concat([Namespace], ".", Name))

@@ -30,12 +30,6 @@ Namespace Platform
             End Get
         End Property
 
-        Public ReadOnly Property Server() As String
-            Get
-                Return _Server
-            End Get
-        End Property
-
         ''' <summary>"_autodiscover._tcp." plus the domain: the SRV name Outlook looks up.</summary>
         Public Shared Function GetAutoDiscoverLookupForDomain(ByVal DomainName As String) As String
             Return "_autodiscover._tcp." & DomainName

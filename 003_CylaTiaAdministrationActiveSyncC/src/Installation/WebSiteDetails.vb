@@ -9,9 +9,9 @@ Namespace Global.CylaTia.Installation
     ''' </summary>
     Public Class WebSiteDetails
 
-        Public Const ProtocolsSiteName As String = "CylaTia Protocols"
-        Public Const ActiveSyncApplicationName As String = "/Microsoft-Server-ActiveSync"
-        Public Const AutoDiscoverApplicationName As String = "/Autodiscover"
+        Private Const ProtocolsSiteName As String = "CylaTia Protocols"
+        Private Const ActiveSyncApplicationName As String = "/Microsoft-Server-ActiveSync"
+        Private Const AutoDiscoverApplicationName As String = "/Autodiscover"
 
         Private ReadOnly Site As IWebSite
 
@@ -47,11 +47,7 @@ Namespace Global.CylaTia.Installation
         ''' </summary>
         Public Shared Function ByteArraysEqual(ByVal First As Byte(), ByVal Second As Byte()) As Boolean
             If First Is Nothing OrElse Second Is Nothing Then Return First Is Second
-            If First.Length <> Second.Length Then Return False
-            For i As Integer = 0 To First.Length - 1
-                If First(i) <> Second(i) Then Return False
-            Next
-            Return True
+            Return First.SequenceEqual(Second)
         End Function
 
     End Class

@@ -3,7 +3,8 @@ Option Explicit On
 
 ' The completion delegates and event argument classes of the client proxy
 ' ExchangeServiceBinding (EWS/ExchangeServiceBinding*.vb), in the form wsdl.exe gives them:
-' one pair per asynchronous operation, Result typed as the operation's response.
+' one pair per asynchronous operation. The event arguments hold only the constructor that the
+' proxy calls.
 
 Namespace EWS
 
@@ -18,20 +19,9 @@ Namespace EWS
     Partial Public Class MoveFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As MoveFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),MoveFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -45,20 +35,9 @@ Namespace EWS
     Partial Public Class CopyFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CopyFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CopyFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -72,20 +51,9 @@ Namespace EWS
     Partial Public Class SubscribeCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SubscribeResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SubscribeResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -95,20 +63,9 @@ Namespace EWS
     Partial Public Class UnsubscribeCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UnsubscribeResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UnsubscribeResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -122,20 +79,9 @@ Namespace EWS
     Partial Public Class GetEventsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetEventsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetEventsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -149,20 +95,9 @@ Namespace EWS
     Partial Public Class GetStreamingEventsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetStreamingEventsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetStreamingEventsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -176,20 +111,9 @@ Namespace EWS
     Partial Public Class SyncFolderHierarchyCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SyncFolderHierarchyResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SyncFolderHierarchyResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -203,20 +127,9 @@ Namespace EWS
     Partial Public Class SyncFolderItemsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SyncFolderItemsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SyncFolderItemsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -230,20 +143,9 @@ Namespace EWS
     Partial Public Class CreateManagedFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateManagedFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateManagedFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -257,20 +159,9 @@ Namespace EWS
     Partial Public Class GetItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -284,20 +175,9 @@ Namespace EWS
     Partial Public Class CreateItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -311,20 +191,9 @@ Namespace EWS
     Partial Public Class DeleteItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DeleteItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DeleteItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -334,20 +203,9 @@ Namespace EWS
     Partial Public Class UpdateItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -357,20 +215,9 @@ Namespace EWS
     Partial Public Class UpdateItemInRecoverableItemsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateItemInRecoverableItemsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateItemInRecoverableItemsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -384,20 +231,9 @@ Namespace EWS
     Partial Public Class SendItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SendItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SendItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -411,20 +247,9 @@ Namespace EWS
     Partial Public Class MoveItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As MoveItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),MoveItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -438,20 +263,9 @@ Namespace EWS
     Partial Public Class CopyItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CopyItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CopyItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -461,20 +275,9 @@ Namespace EWS
     Partial Public Class ArchiveItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ArchiveItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ArchiveItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -488,20 +291,9 @@ Namespace EWS
     Partial Public Class CreateAttachmentCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateAttachmentResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateAttachmentResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -515,20 +307,9 @@ Namespace EWS
     Partial Public Class DeleteAttachmentCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DeleteAttachmentResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DeleteAttachmentResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -542,20 +323,9 @@ Namespace EWS
     Partial Public Class GetAttachmentCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetAttachmentResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetAttachmentResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -569,20 +339,9 @@ Namespace EWS
     Partial Public Class GetClientAccessTokenCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetClientAccessTokenResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetClientAccessTokenResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -596,20 +355,9 @@ Namespace EWS
     Partial Public Class GetDelegateCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetDelegateResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetDelegateResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -619,20 +367,9 @@ Namespace EWS
     Partial Public Class AddDelegateCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As AddDelegateResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),AddDelegateResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -646,20 +383,9 @@ Namespace EWS
     Partial Public Class RemoveDelegateCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As RemoveDelegateResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),RemoveDelegateResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -669,20 +395,9 @@ Namespace EWS
     Partial Public Class UpdateDelegateCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateDelegateResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateDelegateResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -696,20 +411,9 @@ Namespace EWS
     Partial Public Class CreateUserConfigurationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateUserConfigurationResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateUserConfigurationResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -723,20 +427,9 @@ Namespace EWS
     Partial Public Class DeleteUserConfigurationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DeleteUserConfigurationResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DeleteUserConfigurationResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -750,20 +443,9 @@ Namespace EWS
     Partial Public Class GetUserConfigurationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetUserConfigurationResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetUserConfigurationResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -777,20 +459,9 @@ Namespace EWS
     Partial Public Class GetSpecificUserConfigurationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetSpecificUserConfigurationResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetSpecificUserConfigurationResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -800,20 +471,9 @@ Namespace EWS
     Partial Public Class UpdateUserConfigurationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateUserConfigurationResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateUserConfigurationResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -827,20 +487,9 @@ Namespace EWS
     Partial Public Class GetUserAvailabilityCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetUserAvailabilityResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetUserAvailabilityResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -854,20 +503,9 @@ Namespace EWS
     Partial Public Class GetUserOofSettingsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetUserOofSettingsResponse
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetUserOofSettingsResponse)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -881,20 +519,9 @@ Namespace EWS
     Partial Public Class SetUserOofSettingsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SetUserOofSettingsResponse
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SetUserOofSettingsResponse)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -908,20 +535,9 @@ Namespace EWS
     Partial Public Class GetServiceConfigurationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetServiceConfigurationResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetServiceConfigurationResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -935,20 +551,9 @@ Namespace EWS
     Partial Public Class GetMailTipsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetMailTipsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetMailTipsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -962,20 +567,9 @@ Namespace EWS
     Partial Public Class PlayOnPhoneCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As PlayOnPhoneResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),PlayOnPhoneResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -989,20 +583,9 @@ Namespace EWS
     Partial Public Class GetPhoneCallInformationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetPhoneCallInformationResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetPhoneCallInformationResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1016,20 +599,9 @@ Namespace EWS
     Partial Public Class DisconnectPhoneCallCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DisconnectPhoneCallResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DisconnectPhoneCallResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1043,20 +615,9 @@ Namespace EWS
     Partial Public Class GetSharingMetadataCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetSharingMetadataResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetSharingMetadataResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1070,20 +631,9 @@ Namespace EWS
     Partial Public Class RefreshSharingFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As RefreshSharingFolderResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),RefreshSharingFolderResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1097,20 +647,9 @@ Namespace EWS
     Partial Public Class GetSharingFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetSharingFolderResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetSharingFolderResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1124,20 +663,9 @@ Namespace EWS
     Partial Public Class SetTeamMailboxCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SetTeamMailboxResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SetTeamMailboxResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1147,20 +675,9 @@ Namespace EWS
     Partial Public Class UnpinTeamMailboxCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UnpinTeamMailboxResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UnpinTeamMailboxResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1174,20 +691,9 @@ Namespace EWS
     Partial Public Class GetRoomListsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetRoomListsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetRoomListsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1201,20 +707,9 @@ Namespace EWS
     Partial Public Class GetRoomsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetRoomsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetRoomsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1228,20 +723,9 @@ Namespace EWS
     Partial Public Class FindMessageTrackingReportCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindMessageTrackingReportResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindMessageTrackingReportResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1255,20 +739,9 @@ Namespace EWS
     Partial Public Class GetMessageTrackingReportCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetMessageTrackingReportResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetMessageTrackingReportResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1282,20 +755,9 @@ Namespace EWS
     Partial Public Class FindConversationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindConversationResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindConversationResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1305,20 +767,9 @@ Namespace EWS
     Partial Public Class ApplyConversationActionCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ApplyConversationActionResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ApplyConversationActionResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1332,20 +783,9 @@ Namespace EWS
     Partial Public Class GetConversationItemsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetConversationItemsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetConversationItemsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1359,20 +799,9 @@ Namespace EWS
     Partial Public Class FindPeopleCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindPeopleResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindPeopleResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1386,20 +815,9 @@ Namespace EWS
     Partial Public Class FindTagsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindTagsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindTagsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1409,20 +827,9 @@ Namespace EWS
     Partial Public Class AddTagCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As AddTagResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),AddTagResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1436,20 +843,9 @@ Namespace EWS
     Partial Public Class HideTagCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As HideTagResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),HideTagResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1463,20 +859,9 @@ Namespace EWS
     Partial Public Class GetPersonaCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetPersonaResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetPersonaResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1490,20 +875,9 @@ Namespace EWS
     Partial Public Class GetInboxRulesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetInboxRulesResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetInboxRulesResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1513,20 +887,9 @@ Namespace EWS
     Partial Public Class UpdateInboxRulesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateInboxRulesResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateInboxRulesResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1540,20 +903,9 @@ Namespace EWS
     Partial Public Class GetPasswordExpirationDateCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetPasswordExpirationDateResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetPasswordExpirationDateResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1567,20 +919,9 @@ Namespace EWS
     Partial Public Class GetSearchableMailboxesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetSearchableMailboxesResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetSearchableMailboxesResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1594,20 +935,9 @@ Namespace EWS
     Partial Public Class SearchMailboxesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SearchMailboxesResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SearchMailboxesResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1621,20 +951,9 @@ Namespace EWS
     Partial Public Class GetDiscoverySearchConfigurationCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetDiscoverySearchConfigurationResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetDiscoverySearchConfigurationResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1648,20 +967,9 @@ Namespace EWS
     Partial Public Class GetHoldOnMailboxesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetHoldOnMailboxesResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetHoldOnMailboxesResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1675,20 +983,9 @@ Namespace EWS
     Partial Public Class SetHoldOnMailboxesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SetHoldOnMailboxesResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SetHoldOnMailboxesResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1702,20 +999,9 @@ Namespace EWS
     Partial Public Class GetNonIndexableItemStatisticsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetNonIndexableItemStatisticsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetNonIndexableItemStatisticsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1729,20 +1015,9 @@ Namespace EWS
     Partial Public Class GetNonIndexableItemDetailsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetNonIndexableItemDetailsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetNonIndexableItemDetailsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1756,20 +1031,9 @@ Namespace EWS
     Partial Public Class MarkAllItemsAsReadCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As MarkAllItemsAsReadResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),MarkAllItemsAsReadResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1783,20 +1047,9 @@ Namespace EWS
     Partial Public Class MarkAsJunkCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As MarkAsJunkResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),MarkAsJunkResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1810,20 +1063,9 @@ Namespace EWS
     Partial Public Class ReportMessageCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ReportMessageResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ReportMessageResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1837,20 +1079,9 @@ Namespace EWS
     Partial Public Class GetAppManifestsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetAppManifestsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetAppManifestsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1860,20 +1091,9 @@ Namespace EWS
     Partial Public Class AddNewImContactToGroupCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As AddNewImContactToGroupResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),AddNewImContactToGroupResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1883,20 +1103,9 @@ Namespace EWS
     Partial Public Class AddNewTelUriContactToGroupCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As AddNewTelUriContactToGroupResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),AddNewTelUriContactToGroupResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1906,20 +1115,9 @@ Namespace EWS
     Partial Public Class AddImContactToGroupCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As AddImContactToGroupResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),AddImContactToGroupResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1933,20 +1131,9 @@ Namespace EWS
     Partial Public Class RemoveImContactFromGroupCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As RemoveImContactFromGroupResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),RemoveImContactFromGroupResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1956,20 +1143,9 @@ Namespace EWS
     Partial Public Class AddImGroupCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As AddImGroupResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),AddImGroupResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -1979,20 +1155,9 @@ Namespace EWS
     Partial Public Class AddDistributionGroupToImListCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As AddDistributionGroupToImListResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),AddDistributionGroupToImListResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2006,20 +1171,9 @@ Namespace EWS
     Partial Public Class GetImItemListCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetImItemListResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetImItemListResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2033,20 +1187,9 @@ Namespace EWS
     Partial Public Class GetImItemsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetImItemsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetImItemsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2060,20 +1203,9 @@ Namespace EWS
     Partial Public Class RemoveContactFromImListCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As RemoveContactFromImListResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),RemoveContactFromImListResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2087,20 +1219,9 @@ Namespace EWS
     Partial Public Class RemoveDistributionGroupFromImListCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As RemoveDistributionGroupFromImListResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),RemoveDistributionGroupFromImListResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2114,20 +1235,9 @@ Namespace EWS
     Partial Public Class RemoveImGroupCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As RemoveImGroupResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),RemoveImGroupResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2141,20 +1251,9 @@ Namespace EWS
     Partial Public Class SetImGroupCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SetImGroupResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SetImGroupResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2168,20 +1267,9 @@ Namespace EWS
     Partial Public Class SetImListMigrationCompletedCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SetImListMigrationCompletedResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SetImListMigrationCompletedResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2195,20 +1283,9 @@ Namespace EWS
     Partial Public Class GetUserRetentionPolicyTagsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetUserRetentionPolicyTagsResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetUserRetentionPolicyTagsResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2222,20 +1299,9 @@ Namespace EWS
     Partial Public Class InstallAppCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As InstallAppResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),InstallAppResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2245,20 +1311,9 @@ Namespace EWS
     Partial Public Class UpdateExtensionUsageCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateExtensionUsageResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateExtensionUsageResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2268,20 +1323,9 @@ Namespace EWS
     Partial Public Class UninstallAppCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UninstallAppResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UninstallAppResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2295,20 +1339,9 @@ Namespace EWS
     Partial Public Class DisableAppCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DisableAppResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DisableAppResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2322,20 +1355,9 @@ Namespace EWS
     Partial Public Class GetAppMarketplaceUrlCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetAppMarketplaceUrlResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetAppMarketplaceUrlResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2349,20 +1371,9 @@ Namespace EWS
     Partial Public Class FindAvailableMeetingTimesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindAvailableMeetingTimesResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindAvailableMeetingTimesResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2376,20 +1387,9 @@ Namespace EWS
     Partial Public Class FindMeetingTimeCandidatesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindMeetingTimeCandidatesResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindMeetingTimeCandidatesResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2403,20 +1403,9 @@ Namespace EWS
     Partial Public Class GetUserPhotoCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetUserPhotoResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetUserPhotoResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2430,20 +1419,9 @@ Namespace EWS
     Partial Public Class SetUserPhotoCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As SetUserPhotoResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),SetUserPhotoResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2457,20 +1435,9 @@ Namespace EWS
     Partial Public Class GetMeetingSpaceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetMeetingSpaceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetMeetingSpaceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2484,20 +1451,9 @@ Namespace EWS
     Partial Public Class DeleteMeetingSpaceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DeleteMeetingSpaceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DeleteMeetingSpaceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2507,20 +1463,9 @@ Namespace EWS
     Partial Public Class UpdateMeetingSpaceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateMeetingSpaceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateMeetingSpaceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2534,20 +1479,9 @@ Namespace EWS
     Partial Public Class CreateMeetingSpaceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateMeetingSpaceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateMeetingSpaceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2561,20 +1495,9 @@ Namespace EWS
     Partial Public Class FindMeetingSpaceByJoinUrlCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindMeetingSpaceByJoinUrlResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindMeetingSpaceByJoinUrlResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2588,20 +1511,9 @@ Namespace EWS
     Partial Public Class GetMeetingInstanceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetMeetingInstanceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetMeetingInstanceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2615,20 +1527,9 @@ Namespace EWS
     Partial Public Class DeleteMeetingInstanceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DeleteMeetingInstanceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DeleteMeetingInstanceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2638,20 +1539,9 @@ Namespace EWS
     Partial Public Class UpdateMeetingInstanceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateMeetingInstanceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateMeetingInstanceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2665,20 +1555,9 @@ Namespace EWS
     Partial Public Class CreateMeetingInstanceCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateMeetingInstanceResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateMeetingInstanceResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2692,20 +1571,9 @@ Namespace EWS
     Partial Public Class StartSearchSessionCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As StartSearchSessionResponseMessage
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),StartSearchSessionResponseMessage)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2719,20 +1587,9 @@ Namespace EWS
     Partial Public Class GetSearchSuggestionsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetSearchSuggestionsResponseMessage
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetSearchSuggestionsResponseMessage)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2746,20 +1603,9 @@ Namespace EWS
     Partial Public Class DeleteSearchSuggestionCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DeleteSearchSuggestionResponseMessageType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DeleteSearchSuggestionResponseMessageType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2773,20 +1619,9 @@ Namespace EWS
     Partial Public Class ExecuteSearchCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ExecuteSearchResponseMessage
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ExecuteSearchResponseMessage)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2800,20 +1635,9 @@ Namespace EWS
     Partial Public Class EndSearchSessionCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As EndSearchSessionResponseMessage
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),EndSearchSessionResponseMessage)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2827,20 +1651,9 @@ Namespace EWS
     Partial Public Class GetLastPrivateCatalogUpdateCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetLastPrivateCatalogUpdateResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetLastPrivateCatalogUpdateResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2854,20 +1667,9 @@ Namespace EWS
     Partial Public Class GetPrivateCatalogAddInsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetPrivateCatalogAddInsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetPrivateCatalogAddInsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2881,20 +1683,9 @@ Namespace EWS
     Partial Public Class ResolveNamesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ResolveNamesResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ResolveNamesResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2908,20 +1699,9 @@ Namespace EWS
     Partial Public Class ExpandDLCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ExpandDLResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ExpandDLResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2935,20 +1715,9 @@ Namespace EWS
     Partial Public Class GetServerTimeZonesCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetServerTimeZonesResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetServerTimeZonesResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2962,20 +1731,9 @@ Namespace EWS
     Partial Public Class FindFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -2989,20 +1747,9 @@ Namespace EWS
     Partial Public Class FindItemCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As FindItemResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),FindItemResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3016,20 +1763,9 @@ Namespace EWS
     Partial Public Class GetFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As GetFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),GetFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3039,20 +1775,9 @@ Namespace EWS
     Partial Public Class UploadItemsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UploadItemsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UploadItemsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3066,20 +1791,9 @@ Namespace EWS
     Partial Public Class ExportItemsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ExportItemsResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ExportItemsResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3093,20 +1807,9 @@ Namespace EWS
     Partial Public Class ConvertIdCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As ConvertIdResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),ConvertIdResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3120,20 +1823,9 @@ Namespace EWS
     Partial Public Class CreateFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3147,20 +1839,9 @@ Namespace EWS
     Partial Public Class CreateFolderPathCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As CreateFolderPathResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),CreateFolderPathResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3174,20 +1855,9 @@ Namespace EWS
     Partial Public Class DeleteFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As DeleteFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),DeleteFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3201,20 +1871,9 @@ Namespace EWS
     Partial Public Class EmptyFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As EmptyFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),EmptyFolderResponseType)
-            End Get
-        End Property
     End Class
 
     '''<remarks/>
@@ -3224,19 +1883,8 @@ Namespace EWS
     Partial Public Class UpdateFolderCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
-        Private results() As Object
-
         Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
             MyBase.New(exception, cancelled, userState)
-            Me.results = results
         End Sub
-
-        '''<remarks/>
-        Public ReadOnly Property Result() As UpdateFolderResponseType
-            Get
-                Me.RaiseExceptionIfNecessary
-                Return CType(Me.results(0),UpdateFolderResponseType)
-            End Get
-        End Property
     End Class
 End Namespace

@@ -540,8 +540,8 @@ Partial Public Class Settings
         ' Otherwise only 0 and 1 are offered.
         If GetProductVersion("") > 9 Then
             Select Case Licensing.GetEdition("")
-                Case Licensing.ProductEdition.Enterprise,
-                    Licensing.ProductEdition.Premium
+                Case Licensing.ProductEdition.EnterpriseWithMailStore, Licensing.ProductEdition.EnterpriseWithMicrosoftStore,
+                    Licensing.ProductEdition.EnterprisePlusWithMailStore
 
                     list.Add(New SettingKeyValuePair("2", "Both (Smarthost and copy if mailbox is local)"))
             End Select

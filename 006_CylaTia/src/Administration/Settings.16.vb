@@ -32,7 +32,7 @@ Partial Public Class Settings
             If (Me.FetchControlValue(dicParams)) Then
 
                 Dim sLock As String = ""
-                If (Me.ControlState = SettingState.Disabled) Then
+                If (Me.ControlState = ControlEnabledState.Disabled) Then
                     sLock = " disabled=""disabled"""
                 Else
                     sLock = ""
@@ -130,7 +130,7 @@ Partial Public Class Settings
                         End If
 
 
-                        If (Me.ControlState = SettingState.Inherited) Then
+                        If (Me.ControlState = ControlEnabledState.Overridden) Then
                             bIsInherited = True
                             sHtml &= Me.GetInheritedDisabled
                         End If
@@ -308,7 +308,7 @@ Partial Public Class Settings
                             End If
 
 
-                            If (Me.ControlState = SettingState.Inherited) Then
+                            If (Me.ControlState = ControlEnabledState.Overridden) Then
                                 bIsInherited = True
                                 sHtml &= Me.GetInheritedDisabled
                             End If
@@ -332,7 +332,7 @@ Partial Public Class Settings
                 sHtml = "Not Available"
             End If
 
-            If (Me.ControlState = SettingState.Inherited) AndAlso (Not bIsInherited) Then
+            If (Me.ControlState = ControlEnabledState.Overridden) AndAlso (Not bIsInherited) Then
                 sHtml = "This value is inherited"
             End If
             Dim sTable As String
@@ -420,7 +420,7 @@ Partial Public Class Settings
             If Not String.IsNullOrEmpty(sPostoffice) Then
 
                 Try
-                    If (Scope = SystemOptionScope.Global) Then
+                    If (Scope = SystemOptionScope.SystemGlobal) Then
                         sRestrictionType = dicParams("sysGeo-Login-RestrictionType")
                     Else
                         sRestrictionType = dicParams("poGeo-Login-RestrictionType")

@@ -121,7 +121,7 @@ Partial Public Class Settings
                                 ' Not Implented, included as per controls
                                 iResult = 1
                             Else
-                                iResult = SystemOption.SetSystemOption(SystemOptionScope.Global, "GLOBAL", Me.keyname, Me.value, "")
+                                iResult = SystemOption.SetSystemOption(SystemOptionScope.SystemGlobal, "GLOBAL", Me.keyname, Me.value, "")
 
                                 ' Unlike the registry branch, only a result of 0 is treated as
                                 ' failure for SetSystemOption.

@@ -54,12 +54,12 @@ Namespace Administration
 								End If
 							End If
 
-							sValue = SystemOption.GetSystemOption(SystemOptionScope.Global, "GLOBAL", "Geo-Login-" & scope, "", "")
+							sValue = SystemOption.GetSystemOption(SystemOptionScope.SystemGlobal, "GLOBAL", "Geo-Login-" & scope, "", "")
 						ElseIf (keyname = "Geo-Login-RestrictionType") Then
 							' The restriction type is not stored on its own. It is inferred from
 							' the blacklist entry: a blacklist of exactly "*" means whitelist
 							' mode. Anything else, including empty, means blacklist mode.
-							Dim geoValue As String = SystemOption.GetSystemOption(SystemOptionScope.Global, "GLOBAL", "Geo-Login-Blacklist", "", sHost)
+							Dim geoValue As String = SystemOption.GetSystemOption(SystemOptionScope.SystemGlobal, "GLOBAL", "Geo-Login-Blacklist", "", sHost)
 							If (geoValue = "*") Then
 								sValue = "Whitelist"
 							Else
@@ -67,7 +67,7 @@ Namespace Administration
 							End If
 						Else
 							' An empty stored global option falls back to DefaultValue.
-							sValue = SystemOption.GetSystemOption(SystemOptionScope.Global, "GLOBAL", keyname, "", sHost)
+							sValue = SystemOption.GetSystemOption(SystemOptionScope.SystemGlobal, "GLOBAL", keyname, "", sHost)
 							If String.IsNullOrEmpty(sValue) Then
 								sValue = DefaultValue
 							End If

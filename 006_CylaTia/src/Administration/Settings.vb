@@ -391,7 +391,7 @@ Namespace Administration
                 ' Free returns True. An edition value not listed here matches no Case and leaves
                 ' the result False.
                 Select Case Licensing.GetEdition("")
-                    Case Licensing.ProductEdition.Premium
+                    Case Licensing.ProductEdition.Free
                         bAvailable = True
                     Case Licensing.ProductEdition.Standard
                         bAvailable = True

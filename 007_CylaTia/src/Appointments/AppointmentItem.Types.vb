@@ -14,8 +14,6 @@ Namespace Appointments
 
         ''' <summary>Kinds of calendar rows (X-MICROSOFT-CDO-INSTTYPE values).</summary>
         Public Enum InstanceTypes
-            NonRecurring = 0
-            RecurringMaster = 1
             RecurringInstance = 2
             ModifiedInstance = 3
         End Enum

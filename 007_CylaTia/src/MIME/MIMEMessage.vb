@@ -8,15 +8,10 @@ Namespace MIME
     Public Class HeaderItem
         Public Enum EncodingType
             None = 0
-            QuotedPrintable = 1
-            Base64 = 2
         End Enum
 
         Public HeaderName As String = ""
         Public HeaderValue As String = ""
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(ByVal Name As String, ByVal Value As String)
             HeaderName = Name
@@ -878,7 +873,7 @@ Namespace MIME
 
         ''' <summary>A new unique message file name/ID: a GUID with the .MAI extension of message files.</summary>
         Public Shared Function GetUniqueMessageID() As String
-            Return Guid.NewGuid().ToString("N").ToUpperInvariant() & ".MAI"
+            Return StoreLibrary.getGUID() & ".MAI"
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose

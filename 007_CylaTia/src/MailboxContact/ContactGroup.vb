@@ -175,7 +175,7 @@ Namespace MailboxContact
         Public Function AddGroup(ByVal Name As String) As ContactGroup
             Dim sFolder As String = ContactGroup.FolderPath(Postoffice, UserName, RelativeFolderPath)
             If sFolder Is Nothing OrElse Not System.IO.Directory.Exists(sFolder) Then Return Nothing
-            Dim oGroup As ContactGroup = NewGroup(Guid.NewGuid().ToString("N").ToUpperInvariant() & ".GRP")
+            Dim oGroup As ContactGroup = NewGroup(StoreLibrary.getGUID() & ".GRP")
             oGroup.GroupName = Name
             If Not oGroup.Save(New List(Of String)) Then Return Nothing
             Return oGroup

@@ -1,4 +1,3 @@
-Imports System.Text
 Imports System.Text.RegularExpressions
 
 Namespace Global.PriraTo
@@ -151,13 +150,7 @@ Namespace Global.PriraTo
 
         ''' <summary>Reads a one-byte-per-character string in CharSet and returns it as a Unicode string.</summary>
         Public Function LocalizeStringToUTFString(ByVal CharSet As String, ByVal Text As String) As String
-            Dim oEncoding As Encoding
-            Try
-                oEncoding = If(String.IsNullOrEmpty(CharSet), Encoding.Default, Encoding.GetEncoding(CharSet))
-            Catch ex As ArgumentException
-                oEncoding = Encoding.Default
-            End Try
-            Return oEncoding.GetString(ConvertStringToByteArrayEx(Text))
+            Return CylaTia.Common.MakeUTF8ResponseString(ConvertStringToByteArrayEx(Text), CharSet)
         End Function
 
         Public Function BoolToString(ByVal Value As Boolean) As String

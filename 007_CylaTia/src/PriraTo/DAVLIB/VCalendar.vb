@@ -13,10 +13,7 @@ Namespace Global.PriraTo.DAVLIB
 
     ''' <summary>Item kinds a scan can ask the store for; the values are StoreItem.ItemClass values.</summary>
     Public Enum ListItemTypes As Long
-        Mail = 0
-        Contact = 1
         Appointment = 2
-        Task = 3
     End Enum
 
     ''' <summary>One content line of a vCalendar/vCard: NAME;attributes:value.</summary>
@@ -74,9 +71,6 @@ Namespace Global.PriraTo.DAVLIB
         Public Name As String = ""
         Public Values As New List(Of KeyValuePair(Of String, VDataValue))
         Public Sections As New List(Of KeyValuePair(Of String, VDataSection))
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(ByVal sName As String)
             Name = sName.ToUpperInvariant()
@@ -612,7 +606,6 @@ Namespace Global.PriraTo.DAVLIB
         Public Class RecurrenceInfo
             Public Frequency As String = ""
             Public Interval As Integer = 1
-            Public Count As Integer
             Public ByMonth As Integer
             Public ByDay As String = ""
             Public ByMonthDay As Integer
@@ -662,7 +655,6 @@ Namespace Global.PriraTo.DAVLIB
             Dim s As String = ""
             If Not d.TryGetValue("FREQ", Info.Frequency) Then Return False
             If d.TryGetValue("INTERVAL", s) Then Info.Interval = CInt(Val(s))
-            If d.TryGetValue("COUNT", s) Then Info.Count = CInt(Val(s))
             If d.TryGetValue("BYMONTH", s) Then Info.ByMonth = CInt(Val(s.Split(","c)(0)))
             If d.TryGetValue("BYMONTHDAY", s) Then Info.ByMonthDay = CInt(Val(s.Split(","c)(0)))
             If d.TryGetValue("BYDAY", s) Then Info.ByDay = s

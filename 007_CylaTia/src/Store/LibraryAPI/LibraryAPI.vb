@@ -80,7 +80,7 @@ Partial Public Class Store
             End Function
 
             Public Shared Function getGUID() As String
-                Return Guid.NewGuid().ToString("N").ToUpperInvariant()
+                Return Global.CylaTia.Administration.modConfig.GetGUID().ToUpperInvariant()
             End Function
 
 #End Region
@@ -106,7 +106,7 @@ Partial Public Class Store
 
             ''' <summary>The directory of a folder: PUBLIC\... is PUBROOT, $FILEROOT\... is FILEROOT\mailbox, others MAILROOT\mailbox\folder.</summary>
             Private Shared Function GetFolderPath(ByVal sPostoffice As String, ByVal sMailbox As String, ByVal sFolder As String) As String
-                Dim sRoot As String = CylaTia.Common.GetMailRoot() & "\" & sPostoffice
+                Dim sRoot As String = CylaTia.Common.GetPostofficeRoot(sPostoffice)
                 Dim f As String = If(sFolder, "").Replace("/", "\")
                 If Not f.StartsWith("\") Then f = "\" & f
                 Dim sPath As String
@@ -170,10 +170,7 @@ Partial Public Class Store
 
             Private Shared Function FindItem(ByVal st As FolderState, ByVal sId As String) As XmlElement
                 If st Is Nothing OrElse String.IsNullOrEmpty(sId) Then Return Nothing
-                For Each e As XmlElement In st.Index.DocumentElement.SelectNodes("ELEMENT")
-                    If String.Equals(e.GetAttribute("ID"), sId, StringComparison.OrdinalIgnoreCase) AndAlso Not e.GetAttribute("UID").StartsWith("-") Then Return e
-                Next
-                Return Nothing
+                Return FindIndexElement(st.Index, sId)
             End Function
 
             Private Shared Function SaveState(ByVal st As FolderState) As Integer
@@ -367,13 +364,12 @@ Partial Public Class Store
             End Function
 
             Public Shared Function UnixTimeFromFileTime(ByVal ft As FILETIME) As Long
-                Dim l As Long = (CLng(ft.dwHighDateTime) << 32) Or (CLng(ft.dwLowDateTime) And &HFFFFFFFFL)
-                Return (l - UnixEpochFileTime) \ 10000000L
+                Return (StoreItem.FILETIMEToLong(ft) - UnixEpochFileTime) \ 10000000L
             End Function
 
             ''' <summary>A FILETIME (UTC) as a UTC date.</summary>
             Public Shared Function FileTimeToDateTime(ByVal ft As FILETIME) As Date
-                Return Date.FromFileTimeUtc((CLng(ft.dwHighDateTime) << 32) Or (CLng(ft.dwLowDateTime) And &HFFFFFFFFL))
+                Return Date.FromFileTimeUtc(StoreItem.FILETIMEToLong(ft))
             End Function
 
             ''' <summary>A date as an MS-DOS date and time: the date ((year - 1980) &lt;&lt; 9 | month &lt;&lt; 5 | day) in the high 16 bits, the time (hour &lt;&lt; 11 | minute &lt;&lt; 5 | second / 2) in the low 16 bits.</summary>
@@ -385,7 +381,7 @@ Partial Public Class Store
             End Function
 
             Private Shared Function FileTimeToText(ByVal ft As FILETIME) As String
-                Return ((CLng(ft.dwHighDateTime) << 32) Or (CLng(ft.dwLowDateTime) And &HFFFFFFFFL)).ToString(Globalization.CultureInfo.InvariantCulture)
+                Return StoreItem.FILETIMEToLong(ft).ToString(Globalization.CultureInfo.InvariantCulture)
             End Function
 
 #End Region

@@ -33,21 +33,14 @@ Namespace Administration.Web.Servers
         Public Property Password() As String Implements IAnonymousAuthenticationConfiguration.Password
 
         ''' <summary>Writes the setting to the authentication section of a web configuration.</summary>
-        Friend Sub Apply(ByVal Configuration As MWA.Configuration)
-            Dim Section As MWA.ConfigurationSection = Configuration.GetSection("system.webServer/security/authentication/" & _Method.ToString().ToLowerInvariant().Substring(0, 1) & _Method.ToString().Substring(1) & "Authentication")
-            Section("enabled") = Enabled
-            If UserName IsNot Nothing Then Section("userName") = UserName
-            If Password IsNot Nothing Then Section("password") = Password
-        End Sub
-
         Friend Shared Sub Apply(ByVal Configuration As MWA.Configuration, ByVal Method As IAuthenticationMethodConfiguration)
-            Dim Setting As New IISAuthenticationConfiguration(Method.Method)
-            Setting.Enabled = Method.Enabled
-            If TypeOf Method Is IAnonymousAuthenticationConfiguration Then
-                Setting.UserName = CType(Method, IAnonymousAuthenticationConfiguration).UserName
-                Setting.Password = CType(Method, IAnonymousAuthenticationConfiguration).Password
-            End If
-            Setting.Apply(Configuration)
+            Dim sName As String = Method.Method.ToString()
+            Dim Section As MWA.ConfigurationSection = Configuration.GetSection("system.webServer/security/authentication/" & sName.ToLowerInvariant().Substring(0, 1) & sName.Substring(1) & "Authentication")
+            Section("enabled") = Method.Enabled
+            Dim Anonymous As IAnonymousAuthenticationConfiguration = TryCast(Method, IAnonymousAuthenticationConfiguration)
+            If Anonymous Is Nothing Then Return
+            If Anonymous.UserName IsNot Nothing Then Section("userName") = Anonymous.UserName
+            If Anonymous.Password IsNot Nothing Then Section("password") = Anonymous.Password
         End Sub
     End Class
 
